@@ -1,0 +1,54 @@
+Imports System.Text
+Imports log4net
+Imports MailKit
+
+''' <summary>
+''' Sends MailKit's SMTP protocol traffic to a log4net logger. Each connect, client write and server
+''' reply becomes one Info entry.
+''' </summary>
+Public Class Log4NetProtocolLogger
+    Implements IProtocolLogger
+
+    Private ReadOnly _logger As ILog
+
+    Public Sub New(logger As ILog)
+        _logger = logger
+        _logger.Info("[RemotePlay] - [SMTP Logger] Creating Logger")
+    End Sub
+
+    Public Property AuthenticationSecretDetector As IAuthenticationSecretDetector Implements IProtocolLogger.AuthenticationSecretDetector
+        Get
+            Throw New NotImplementedException()
+        End Get
+        Set(value As IAuthenticationSecretDetector)
+        End Set
+    End Property
+
+    Public Sub LogConnect(uri As Uri) Implements IProtocolLogger.LogConnect
+        _logger.Info("[RemotePlay] - [SMTP Logger] Connecting to: " + uri.ToString())
+    End Sub
+
+    Public Sub LogClient(buffer() As Byte, offset As Integer, count As Integer) Implements IProtocolLogger.LogClient
+        ' A null buffer throws instead of logging an empty line.
+        If (buffer Is Nothing) Then
+            Throw New ArgumentNullException("buffer")
+        End If
+        ' The bytes are decoded as ASCII, so any byte above 127 in the transcript shows up as '?'.
+        Dim value As String = System.Text.Encoding.ASCII.GetString(buffer, offset, count)
+        _logger.Info("[RemotePlay] - [SMTP Client] : " + value)
+    End Sub
+
+    Public Sub LogServer(buffer() As Byte, offset As Integer, count As Integer) Implements IProtocolLogger.LogServer
+        If (buffer Is Nothing) Then
+            Throw New ArgumentNullException("buffer")
+        End If
+        Dim value As String = System.Text.Encoding.ASCII.GetString(buffer, offset, count)
+        _logger.Info("[RemotePlay] - [SMTP Server] : " + value)
+    End Sub
+
+    ''' <summary>
+    ''' Holds no resources of its own. The ILog passed in is left as it is.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
+End Class
