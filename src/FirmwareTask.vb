@@ -20,7 +20,7 @@ Public Class FirmwareTask
     Public Property IP As String Implements ITask.IP
     Public Property Payload As String Implements ITask.Payload
     Private _status As TaskStatus
-    Public Property Status As TaskStatus
+    Public Property Status As TaskStatus Implements ITask.Status
         Get
             Return _status
         End Get

@@ -90,11 +90,11 @@ Public Class Helpers
     ''' </summary>
     Public Shared Function SearchFiles(_directory As String, ipAddress As String) As List(Of FileDetails)
         Dim fileList As New List(Of FileDetails)
-        If IO.Directory.Exists(_directory) Then
-            For Each diag In IO.Directory.GetDirectories(_directory)
-                For Each xmlFile In IO.Directory.GetFiles(diag, "*.xml")
-                    If ipAddress = "*.xml" OrElse IO.Path.GetFileName(xmlFile).Contains(ipAddress) Then
-                        Dim fi As New IO.FileInfo(xmlFile)
+        If System.IO.Directory.Exists(_directory) Then
+            For Each diag In System.IO.Directory.GetDirectories(_directory)
+                For Each xmlFile In System.IO.Directory.GetFiles(diag, "*.xml")
+                    If ipAddress = "*.xml" OrElse System.IO.Path.GetFileName(xmlFile).Contains(ipAddress) Then
+                        Dim fi As New System.IO.FileInfo(xmlFile)
                         fileList.Add(New FileDetails With {
                                      .Name = fi.Name,
                                      .DateModified = fi.LastWriteTime,
@@ -150,7 +150,7 @@ Public Class Helpers
     ''' </summary>
     Friend Shared Function createNewDirectory() As String
         Dim newDirectory = My.Application.Info.DirectoryPath & "\deviceBackups\" & DateTime.Now.ToString(RpServer.settings.timeformat)
-        Dim di As New IO.DirectoryInfo(newDirectory)
+        Dim di As New System.IO.DirectoryInfo(newDirectory)
         Try
             If Not di.Exists Then
                 RpServer.logger.Info($"[DeviceBackup] - Create new backup directory - {di.FullName}")

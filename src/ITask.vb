@@ -36,6 +36,7 @@ Public Interface ITask
     Property TaskType As String
     Event StatusChanged As EventHandler(Of TaskStatusChangedEventArgs)
     Property ErrorMessage As String
+    Property Status As TaskStatus
 
     ''' <summary>
     ''' The signature matches WaitCallback, so Execute can be queued on the thread pool.

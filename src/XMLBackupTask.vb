@@ -18,7 +18,7 @@ Public Class XMLBackupTask
     Public Property TaskType As String = "RemotePlayerServer.XMLBackupTask" Implements ITask.TaskType
     Public Property Payload As String Implements ITask.Payload
     Public _status As TaskStatus
-    Public Property Status As TaskStatus
+    Public Property Status As TaskStatus Implements ITask.Status
         Get
             Return _status
         End Get

@@ -41,6 +41,7 @@ Public Class XMLTask
     Public Property Username As String Implements ITask.Username
 
     Public Property Password As String Implements ITask.Password
+    Public Property ErrorMessage As String = "" Implements ITask.ErrorMessage
 
     Sub New()
         TaskType = "RemotePlayerServer.XMLTask"

@@ -152,7 +152,7 @@ Public Class rpsocket
             Me._wavein.Dispose()
             Me._wavein = Nothing
         End If
-        Close()
+        Context.WebSocket.Close()
 
     End Sub
 
@@ -440,7 +440,7 @@ Public Class rpsocket
         Dim dbusers = settings.db.GetCollection(Of rpuser)("users")
         dbusers.EnsureIndex(Function(x) x.Username)
 
-        Dim dbuser = dbusers.Find(Function(x) x.Username = username).FirstOrDefault()
+        Dim dbuser = dbusers.Find(Function(x) x.Username.Equals(username)).FirstOrDefault()
 
         If dbuser Is Nothing Then
             Context.WebSocket.Send("User Unable to Authenticate - No User Found")

@@ -108,7 +108,7 @@ Public Class rpsocketLinear
             _wavein.Dispose()
             _wavein = Nothing
         End If
-        Me.Close()
+        Me.Context.WebSocket.Close()
     End Sub
 
     ''' <summary>

@@ -119,7 +119,7 @@ Namespace DordaTro.RemotePlay
             If RPC IsNot Nothing Then
 
                 Dim expiry As DateTime
-                DateTime.TryParseExact(RPC.Expirey, "yyyy-MM-ddTHH:mm:ssZ", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal Or Globalization.DateTimeStyles.AdjustToUniversal, expiry)
+                DateTime.TryParseExact(RPC.Expirey, "yyyy-MM-ddTHH:mm:ssZ", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AssumeUniversal Or System.Globalization.DateTimeStyles.AdjustToUniversal, expiry)
 
                 If expiry > DateTime.UtcNow Then
 

@@ -122,7 +122,7 @@ Partial Public Class Http
                 User = Utils.getAdGroupFromSessionID(db, extendedCookie)
 
                 If User IsNot Nothing Then
-                    Dim preset As aduserpreset = db.GetCollection(Of aduserpreset)("aduserpresets").FindOne(Function(x) x.Username = extendedCookie.user.Username)
+                    Dim preset As aduserpreset = db.GetCollection(Of aduserpreset)("aduserpresets").FindOne(Function(x) x.Username.Equals(extendedCookie.user.Username))
 
                     If preset IsNot Nothing Then
                         presetDoc = preset.presets
@@ -644,7 +644,7 @@ Partial Public Class Http
                     buffer = Encoding.UTF8.GetBytes(JsonString.ToString())
 
                 Else
-                    response.httplisenter.Redirect("login.html")
+                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -777,7 +777,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect("login.html")
+                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                 End If
 
@@ -803,7 +803,7 @@ Partial Public Class Http
 
                         Else
 
-                            response.httplisenter.Redirect("login.html")
+                            response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                         End If
 
@@ -820,7 +820,7 @@ Partial Public Class Http
                         Dim LiteColl As LiteCollection(Of RPList) = db.GetCollection(Of RPList)("customlists")
                         LiteColl.EnsureIndex(Function(x) x._guid)
 
-                        Dim results As IEnumerable(Of RPList) = LiteColl.Find(Function(x) x._guid = listid)
+                        Dim results As IEnumerable(Of RPList) = LiteColl.Find(Function(x) x._guid.Equals(listid))
                         If results.Count < 1 Then
 
                             buffer = System.Text.Encoding.UTF8.GetBytes("Error - List not found")
@@ -886,7 +886,7 @@ Partial Public Class Http
 
                     Else
 
-                        response.httplisenter.Redirect("login.html")
+                        response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                     End If
@@ -904,6 +904,7 @@ Partial Public Class Http
                     If RemotePlayServer.EPLicence.isValid Then
                         Dim matched As Boolean = False
                         rawurl = rawurl.Replace("/srcname?", "")
+                        Dim buildSrcID As String = request.QueryString("src")
                         For Each term In advd._Terminals
 
                             If term.Value.Sources.Where(Function(kvp) kvp.Key.Equals(System.Net.IPAddress.Parse(buildSrcID))).Any() = True Then
@@ -941,7 +942,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect("login.html")
+                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                 End If
 
@@ -958,7 +959,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect("login.html")
+                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -993,7 +994,7 @@ Partial Public Class Http
                         ' Stream till it drops
 
                         ' Use this command to flush the headers
-                        TryCast(response.httplisenter.OutputStream, WebSocketSharp.Net.ResponseStream).GetBaseStream().Flush()
+                        Utils.GetBaseStream(response.httplisenter).Flush()
 
                         'Here we add the user to the encoder queue
 
@@ -1039,7 +1040,7 @@ Partial Public Class Http
                         ' Stream till it drops
 
                         ' Use this command to flush the headers
-                        TryCast(response.httplisenter.OutputStream, WebSocketSharp.Net.ResponseStream).GetBaseStream().Flush()
+                        Utils.GetBaseStream(response.httplisenter).Flush()
 
                         Dim writer As New WaveFileWriter1(response, New WaveFormat(48000, 16, 2), fxx(0).Replace("src=", ""), extendedCookie, settings, True)
                     Catch ex As Exception
@@ -1117,7 +1118,7 @@ Partial Public Class Http
                             ' Stream till it drops
 
                             ' Use this command to flush the headers
-                            TryCast(response.httplisenter.OutputStream, WebSocketSharp.Net.ResponseStream).GetBaseStream().Flush()
+                            Utils.GetBaseStream(response.httplisenter).Flush()
 
                             'Here we add the user to the encoder queue
 
@@ -1196,7 +1197,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect("login.html")
+                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
                     response.httplisenter.RedirectLocation = "login.html"
 
 
@@ -1211,7 +1212,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect("login.html")
+                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -1226,7 +1227,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect("login.html")
+                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -1241,7 +1242,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect("login.html")
+                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -1260,7 +1261,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect("login.html")
+                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -1280,7 +1281,7 @@ Partial Public Class Http
 
                     Else
 
-                        response.httplisenter.Redirect("login.html")
+                        response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                     End If
 

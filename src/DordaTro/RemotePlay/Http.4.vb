@@ -79,7 +79,7 @@ Partial Public Class Http
             col.EnsureIndex(Function(x) x.Username)
 
             Dim extendeduserlow = username.ToLower
-            Dim res = col.Find(Function(x) x.Username.ToLower = extendeduserlow, 0, Integer.MaxValue)
+            Dim res = col.Find(Function(x) x.Username.ToLower.Equals(extendeduserlow), 0, Integer.MaxValue)
 
             logger.Info($"User lookup results count: {res.Count}")
 

@@ -33,7 +33,7 @@ Partial Public Class Http
         ' to, nested memberships included.
         userEntry.RefreshCache(New String() {"tokenGroups"})
         For Each groupSid As Byte() In userEntry.Properties("tokenGroups")
-            Dim sid As New Security.Principal.SecurityIdentifier(groupSid, 0)
+            Dim sid As New System.Security.Principal.SecurityIdentifier(groupSid, 0)
             ' One directory query per SID, rooted at the same place as the user search. SIDs with
             ' no matching object under that root are skipped, so the list can be shorter than
             ' tokenGroups.
@@ -343,7 +343,7 @@ Partial Public Class Http
         ' Headers are written to the underlying base stream, outside the response object's own
         ' header handling. This requires OutputStream to be a ResponseStream; otherwise TryCast
         ' yields Nothing and the call throws.
-        Dim sw As Stream = TryCast(web.OutputStream, WebSocketSharp.Net.ResponseStream).GetBaseStream
+        Dim sw As Stream = Utils.GetBaseStream(web)
         Writeline(sw, "HTTP/1.1 200 OK")
         Writeline(sw, "Access-Control-Allow-Origin: *")
         Writeline(sw, "Content-Type: audio/mpeg")
@@ -364,7 +364,7 @@ Partial Public Class Http
     End Sub
 
     Public Sub WriteWave(guid As String, web As WebSocketSharp.Net.HttpListenerResponse)
-        Dim sw As Stream = TryCast(web.OutputStream, WebSocketSharp.Net.ResponseStream).GetBaseStream
+        Dim sw As Stream = Utils.GetBaseStream(web)
         Writeline(sw, "HTTP/1.1 200 OK")
         Writeline(sw, "Access-Control-Allow-Origin: *")
         Writeline(sw, "Content-Type: audio/x-wav")

@@ -86,10 +86,10 @@ Namespace DordaTro.RemotePlay
                 httpsv.SslConfiguration.ServerCertificate = cert
                 httpsv.SslConfiguration.EnabledSslProtocols = SslProtocols.Tls12
             End If
-            httpsv.AddWebSocketService(Of rpsocket)("/opus", Function() New rpsocket())
-            httpsv.AddWebSocketService(Of rpsocket)("/api/stream", Function() New rpsocket())
+            httpsv.AddWebSocketService(Of rpsocket)("/opus", Function() New rpsocket(settings))
+            httpsv.AddWebSocketService(Of rpsocket)("/api/stream", Function() New rpsocket(settings))
             httpsv.AddWebSocketService(Of rpsocketdevicemgmt)("/", Function() New rpsocketdevicemgmt())
-            httpsv.AddWebSocketService(Of rpsocketLinear)("/wav", Function() New rpsocketLinear())
+            httpsv.AddWebSocketService(Of rpsocketLinear)("/wav", Function() New rpsocketLinear(settings))
             httpsv.AddWebSocketService(Of rpsocketftp)("/ftpmanagement", Function() New rpsocketftp())
             httpsv.Start()
         End Sub
