@@ -1193,7 +1193,7 @@ Partial Public Class Http
 
                 If checkIsLoggedInandAdmin(extendedCookie) = True Then
 
-                    rawurl = "views\settings.html"
+                    rawurl = "views/settings.html"
 
                 Else
 

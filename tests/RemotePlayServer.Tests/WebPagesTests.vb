@@ -1,0 +1,108 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports LiteDB
+Imports RemotePlayServer.DordaTro.RemotePlay
+Imports Xunit
+
+''' <summary>
+''' The pages of the WebserverResources assembly as the real Http serves them on loopback.
+''' </summary>
+Public Class WebPagesTests
+    Shared ReadOnly db As New LiteDatabase(New IO.MemoryStream())
+    Shared ReadOnly settings As New RemoteServerSettings With {.db = db}
+    Shared http As Http
+    Shared port As Integer
+    Shared bob As rpuser
+
+    Shared Sub New()
+        Dim l As New TcpListener(IPAddress.Loopback, 0) : l.Start()
+        port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
+        settings.webservport = port
+        RpServer.settings = settings
+        RpServer.EPLicence = New Licence()
+        http = New Http(New List(Of CCUtilities.TCP_Client), "test", db, settings, Nothing, New Dictionary(Of String, AxiaDeviceManagementPattern), False)
+        http.logger = log4net.LogManager.GetLogger("web")
+        Dim users = db.GetCollection(Of rpuser)("users")
+        users.Insert(New rpuser With {.Username = "admin", .isAdmin = True, .presets = "[]"})
+        bob = New rpuser With {.Username = "bob", .localSources = True, .presets = "[]"}
+        users.Insert(bob)
+        Dim lists = db.GetCollection(Of RPList)("customlists")
+        lists.Insert(New RPList With {.ListName = "Studio A", .TreeList = "[]", .AllowedUsers = {bob._guid}})
+        lists.Insert(New RPList With {.ListName = "Newsroom", .TreeList = "[]", .AllowedUsers = {"someone-else"}})
+        For Each name In {"admin", "bob"}
+            db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = name, .SessionID = name & "-sid",
+                .Expirey = Date.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
+        Next
+    End Sub
+
+    Private Shared Function [Get](path As String, Optional session As String = Nothing) As String
+        Using c As New WebClient()
+            If session IsNot Nothing Then c.Headers.Add("Cookie", "JSESSIONID=" & session & "-sid")
+            Return System.Text.Encoding.UTF8.GetString(c.DownloadData("http://127.0.0.1:" & port & path))
+        End Using
+    End Function
+
+    Private Shared Function Page(path As String, Optional session As String = Nothing) As HtmlAgilityPack.HtmlDocument
+        Dim doc As New HtmlAgilityPack.HtmlDocument()
+        doc.LoadHtml([Get](path, session))
+        Return doc
+    End Function
+
+    <Fact>
+    Public Sub LoginPageHasTheFormAndGuestButtonFollowsTheSetting()
+        Dim doc = Page("/")
+        Assert.NotNull(doc.DocumentNode.SelectSingleNode("//form[@id='frmLogin'][@class][@method='post']"))
+        For Each field In {"member_name", "member_password", "remember"}
+            Assert.NotNull(doc.DocumentNode.SelectSingleNode("//form[@id='frmLogin']//input[@name='" & field & "']"))
+        Next
+        Assert.NotNull(doc.DocumentNode.SelectSingleNode("//div[@id='error-message']"))
+        Assert.Null(doc.DocumentNode.SelectSingleNode("//button[@id='guestlogin']").GetAttributeValue("style", CStr(Nothing)))
+        settings.allowGuestLogin = False
+        Try
+            Assert.Equal("display:none;", Page("/login.html").DocumentNode.SelectSingleNode("//button[@id='guestlogin']").GetAttributeValue("style", ""))
+        Finally
+            settings.allowGuestLogin = True
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AdminIndexHasMenusAllListsAndAllSourcesButNoDevicePanelsWithoutLicence()
+        Dim doc = Page("/", "admin")
+        For Each id In {"menu_settings", "menu_listeditor", "menu_usereditor"}
+            Assert.NotNull(doc.DocumentNode.SelectSingleNode("//a[@id='" & id & "']"))
+        Next
+        Assert.Contains("Logout | admin", doc.DocumentNode.SelectSingleNode("//a[@id='logout']").InnerText)
+        ' The licence stand-in refuses, so device management is taken out.
+        Assert.Null(doc.DocumentNode.SelectSingleNode("//a[@id='menu_deviceeditor']"))
+        Assert.Null(doc.DocumentNode.SelectSingleNode("//div[@id='devicemanagementpanel']"))
+        Assert.Null(doc.DocumentNode.SelectSingleNode("//div[@id='devicebackuppanel']"))
+        Dim lists = doc.DocumentNode.SelectNodes("//div[@class='src dropdown-container']/a").Select(Function(a) a.InnerText.Trim).ToList
+        Assert.Equal({"All Sources", "Newsroom", "Studio A"}, lists)
+    End Sub
+
+    <Fact>
+    Public Sub NonAdminIndexLosesAdminMenusAndSeesOnlyItsLists()
+        Dim doc = Page("/", "bob")
+        For Each id In {"menu_settings", "menu_listeditor", "menu_usereditor", "menu_deviceeditor"}
+            Assert.Null(doc.DocumentNode.SelectSingleNode("//a[@id='" & id & "']"))
+        Next
+        Assert.Contains("Logout | bob", doc.DocumentNode.SelectSingleNode("//a[@id='logout']").InnerText)
+        Dim guids = doc.DocumentNode.SelectNodes("//div[@class='src dropdown-container']/a").Select(Function(a) a.GetAttributeValue("data-guid", "")).ToList
+        Assert.Equal(2, guids.Count)
+        Assert.Equal("soundcard", guids(0))
+        Assert.Equal("Studio A", doc.DocumentNode.SelectSingleNode("//a[@data-guid='" & guids(1) & "']").InnerText.Trim)
+    End Sub
+
+    <Fact>
+    Public Sub ScreensLanguageAndSmallResourcesAnswer()
+        ' Each route rewrites its name to a resource (views/settings.html sits in a folder).
+        For Each route In {"/settings", "/editor", "/loadusermodal", "/loaddevicebackupmodal", "/listeditor.html?id=1", "/remoteplaymini?src=239.192.0.1"}
+            Assert.Contains("<script src=""/app.js"">", [Get](route, "admin"))
+        Next
+        Assert.Contains("function get(", [Get]("/app.js"))
+        Assert.Equal("Logout", Newtonsoft.Json.Linq.JObject.Parse([Get]("/loadLanguage"))("logout").ToString)
+        Assert.Contains("font-family", [Get]("/css?family=Lato:400"))
+        Assert.Contains(".fa", [Get]("/fonts/fontello"))
+        Assert.NotEmpty([Get]("/favicon.ico"))
+    End Sub
+End Class
