@@ -25,15 +25,30 @@ Public Class Helpers
     ''' SHA-256.
     ''' </summary>
     Public Shared Function GenerateCertificate(Optional host As String = "locahost") As X509Certificate2
-        Using rsa As RSA = RSA.Create(2048)
-            Dim certificateRequest As New CertificateRequest("cn=" & host, rsa, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
+        ' Mono has no CertificateRequest, so the key pair and the certificate come from BouncyCastle.
+        Dim keyGenerator As New Org.BouncyCastle.Crypto.Generators.RsaKeyPairGenerator()
+        keyGenerator.Init(New Org.BouncyCastle.Crypto.KeyGenerationParameters(New Org.BouncyCastle.Security.SecureRandom(), 2048))
+        Dim rsa = keyGenerator.GenerateKeyPair()
+        Dim certificateRequest As New Org.BouncyCastle.X509.X509V3CertificateGenerator()
+        Dim subject As New Org.BouncyCastle.Asn1.X509.X509Name("CN=" & host)
 
             Dim startDate As DateTimeOffset = DateTimeOffset.Now
             Dim endDate As DateTimeOffset = startDate.AddYears(1)
 
             Dim serialNumber As Byte() = BitConverter.GetBytes(DateTime.Now.Ticks)
-
-            Dim certificate = certificateRequest.CreateSelfSigned(startDate, endDate)
+        certificateRequest.SetSerialNumber(New Org.BouncyCastle.Math.BigInteger(1, serialNumber))
+        certificateRequest.SetIssuerDN(subject)
+        certificateRequest.SetSubjectDN(subject)
+        certificateRequest.SetNotBefore(startDate.UtcDateTime)
+        certificateRequest.SetNotAfter(endDate.UtcDateTime)
+        certificateRequest.SetPublicKey(rsa.Public)
+        Dim signed = certificateRequest.Generate(New Org.BouncyCastle.Crypto.Operators.Asn1SignatureFactory("SHA256WITHRSA", rsa.Private))
+        Dim store = New Org.BouncyCastle.Pkcs.Pkcs12StoreBuilder().Build()
+        store.SetKeyEntry(host, New Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(rsa.Private), {New Org.BouncyCastle.Pkcs.X509CertificateEntry(signed)})
+        Dim pfxPassword = Guid.NewGuid.ToString
+        Using pfx As New System.IO.MemoryStream()
+            store.Save(pfx, pfxPassword.ToCharArray, New Org.BouncyCastle.Security.SecureRandom())
+            Dim certificate = New X509Certificate2(pfx.ToArray, pfxPassword, X509KeyStorageFlags.Exportable)
             certificate.FriendlyName = "RemotePlay Self-Signed Certificate"
             Return certificate
         End Using

@@ -540,6 +540,8 @@ Public Class LivewireAdvertismentClient
             _NodeUdp.Close()
             _NodeUdp = Nothing
         End If
+        ' Closing the socket ends the blocking ReceiveFrom, so the listen thread stops.
+        mcastSocket.Close()
         ' After this, the timer handler no longer removes lapsed terminals.
         RemoveHandler _Timer_CheckTerminals.Elapsed, AddressOf _Timer_CheckTerminals_Elapsed
     End Sub
