@@ -21,6 +21,8 @@ Public Class RemotePlayService
     Public http As Http
     Public terminals As New Dictionary(Of String, AxiaDeviceManagementPattern)
     Private _clientListener As TcpListener
+    ''' <summary>Re-reads a licence that expires or is a demo, once an hour.</summary>
+    Private ReadOnly _licenceCheck As New Timers.Timer(3600000)
 
     Public Sub New()
         ServiceName = "RemotePlayServer"
@@ -58,8 +60,12 @@ Public Class RemotePlayService
         End If
 
         EPLicence = New Licence
-        AddHandler EPLicence.StartCheckTimer, Sub() logger.Info("[RemotePlay] - Licence has an expiry date")
-        AddHandler EPLicence.DisableCheckTimer, Sub() logger.Info("[RemotePlay] - Licence check timer disabled")
+        AddHandler EPLicence.StartCheckTimer, Sub() _licenceCheck.Start()
+        AddHandler EPLicence.DisableCheckTimer, Sub() _licenceCheck.Stop()
+        AddHandler _licenceCheck.Elapsed, Sub()
+                                              EPLicence.CheckLicenceFeatures()
+                                              EPLicence.isValid = EPLicence.tlli.MyLicense IsNot Nothing
+                                          End Sub
         settings.licence = New TreeksLicensingLibrary2.EasyIntegration.TLLInterface(license.bytInitChunk)
         EPLicence.tlli = settings.licence
         EPLicence.isValid = settings.licence.MyLicense IsNot Nothing
@@ -113,6 +119,7 @@ Public Class RemotePlayService
             c.Close()
         Next
         RpServer.taskManager?.Shutdown()
+        _licenceCheck.Stop()
         http?.backupserver?.updatetimer.Stop()
         db?.Dispose()
         logger?.Info("[RemotePlay] - Stopped")
