@@ -1,3 +1,4 @@
+Imports LiteDB
 Imports Xunit
 
 Public Class UtilsTests
@@ -5,5 +6,34 @@ Public Class UtilsTests
     Public Sub LivewireNumberAndAddressAreInverse()
         Assert.Equal("239.192.1.44", Common.ToLivewireAddress(300).ToString)
         Assert.Equal(300, Utils.get_livewirenumber("239.192.1.44"))
+    End Sub
+
+    <Fact>
+    Public Sub SessionLookupFindsTheUserInAnyCaseAndTheDirectoryGroupSeparately()
+        Using db As New LiteDatabase(New IO.MemoryStream())
+            db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "bob"})
+            db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "Studio", .adGroup = True, .isAdmin = True})
+            db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "BOB", .SessionID = "s1"})
+            db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "carol", .SessionID = "s2", .adGroup = "Studio"})
+
+            Assert.Equal("bob", Utils.getUserFromSessionID(db, "s1").Username)
+            Assert.Null(Utils.getAdGroupFromSessionID(db, "s1"))
+            Assert.Null(Utils.getUserFromSessionID(db, "s2"))
+            Assert.True(Utils.getAdGroupFromSessionID(db, "s2").isAdmin)
+            Assert.Null(Utils.getUserFromSessionID(db, "unknown"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OnlyDottedAddressesCountAsSources()
+        Assert.True(Utils.IsValidIPAddress("239.192.0.1"))
+        Assert.False(Utils.IsValidIPAddress("3"))
+        Assert.False(Utils.IsValidIPAddress("soundcard"))
+    End Sub
+
+    <Fact>
+    Public Sub MissingCertificateLoadsNothing()
+        Assert.Null(Utils.TryLoadCert(New RemoteServerSettings With {.sslcertpath = "missing.pfx"}))
+        Assert.Null(Utils.TryLoadCert(New RemoteServerSettings))
     End Sub
 End Class
