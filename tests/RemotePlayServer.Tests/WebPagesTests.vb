@@ -23,7 +23,7 @@ Public Class WebPagesTests
         http = New Http(New List(Of CCUtilities.TCP_Client), "test", db, settings, Nothing, New Dictionary(Of String, AxiaDeviceManagementPattern), False)
         http.logger = log4net.LogManager.GetLogger("web")
         Dim users = db.GetCollection(Of rpuser)("users")
-        users.Insert(New rpuser With {.Username = "admin", .isAdmin = True, .presets = "[]"})
+        users.Insert(New rpuser With {.Username = "admin", .isAdmin = True})
         bob = New rpuser With {.Username = "bob", .localSources = True, .presets = "[]"}
         users.Insert(bob)
         Dim lists = db.GetCollection(Of RPList)("customlists")
@@ -78,6 +78,8 @@ Public Class WebPagesTests
         Assert.Null(doc.DocumentNode.SelectSingleNode("//div[@id='devicebackuppanel']"))
         Dim lists = doc.DocumentNode.SelectNodes("//div[@class='src dropdown-container']/a").Select(Function(a) a.InnerText.Trim).ToList
         Assert.Equal({"All Sources", "Newsroom", "Studio A"}, lists)
+        ' The page then reads the presets, which a user that never saved any has none of.
+        Assert.Equal("[]", [Get]("/getuserpresets", "admin"))
     End Sub
 
     <Fact>

@@ -133,7 +133,7 @@ Partial Public Class Http
 
             Else
 
-                presetDoc = User.presets
+                presetDoc = If(User.presets, presetDoc)
 
 
             End If
