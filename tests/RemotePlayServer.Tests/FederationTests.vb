@@ -59,7 +59,7 @@ Public Class FederationFixture
         End Using
     End Function
 
-    Private Shared Function FreePort() As Integer
+    Public Shared Function FreePort() As Integer
         Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
         l.Start()
         FreePort = DirectCast(l.LocalEndpoint, IPEndPoint).Port
@@ -144,9 +144,26 @@ Public Class FederationTests
     End Sub
 
     <Fact>
+    Public Sub PeerGoingDownIsMarkedOfflineAndTheOthersStayAggregated()
+        Dim up = F.AddPeer("peer-secret")
+        Dim otherPort = FederationFixture.FreePort()
+        Dim other = FederationPeer.Peer.Start(otherPort, F.PeerDir)
+        Dim down As New FederatedServer With {.Name = "Down", .Url = "http://127.0.0.1:" & otherPort, .ClientId = "peer-client", .Secret = "peer-secret"}
+        F.Manager.AddServer(down)
+        Assert.True(CBool(F.Manager.TestServerAsync(down._guid).Result("success")))
+        other.Stop()
+        Dim devices = JObject.Parse(F.Send("GET", "/getsources").Item2)("devices")
+        Assert.Equal({up._guid, up._guid}, devices.Select(Function(d) CStr(d("serverGuid"))))
+        Dim status = JArray.Parse(F.Send("GET", "/api/federation/servers").Item2).Single(Function(s) CStr(s("guid")) = down._guid)
+        Assert.False(CBool(status("isOnline")))
+        Assert.NotEmpty(CStr(status("lastError")))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesServerFromStatusesAndSettingsXml()
         Dim server = F.AddPeer("peer-secret")
-        Assert.Contains(server._guid, File.ReadAllText(F.SettingsXml))
+        Dim loaded = RemotePlayService.ReadSettings(F.SettingsXml).federatedServers.Single(Function(s) s.Server._guid = server._guid).Server
+        Assert.Equal({server.Url, server.ClientId, server.Secret}, {loaded.Url, loaded.ClientId, loaded.Secret})
         Assert.Equal(200, F.Send("DELETE", "/api/federation/servers?guid=" & server._guid).Item1)
         Assert.DoesNotContain(server._guid, File.ReadAllText(F.SettingsXml))
         Assert.Equal("[]", F.Send("GET", "/api/federation/servers").Item2)
