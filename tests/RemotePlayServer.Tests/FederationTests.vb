@@ -21,7 +21,6 @@ Public Class FederationFixture
 
     Public Sub New()
         Dim logger = log4net.LogManager.GetLogger("federation-tests")
-        If RpServer.logger Is Nothing Then RpServer.logger = logger
         If Not File.Exists(SettingsXml) Then File.WriteAllText(SettingsXml, "<configuration><globalSettings/></configuration>")
         File.Delete(_dbPath)
         Settings.logger = logger
