@@ -21,7 +21,6 @@ Public Class FederationFixture
 
     Public Sub New()
         Dim logger = log4net.LogManager.GetLogger("federation-tests")
-        If Not File.Exists(SettingsXml) Then File.WriteAllText(SettingsXml, "<configuration><globalSettings/></configuration>")
         File.Delete(_dbPath)
         Settings.logger = logger
         Settings.webservport = WebPort
@@ -67,6 +66,7 @@ Public Class FederationFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Peer.Stop()
+        Web.Stop()
         _advd.Dispose()
         Settings.db.Dispose()
         File.Delete(_dbPath)
