@@ -82,7 +82,6 @@ Public Class LivewireAdvertismentClient
         ' This has to run before the listen thread starts, because BeginListen receives into
         ' dataBuffer. ReDim with an upper bound of 20000 gives 20001 bytes.
         ReDim dataBuffer(bufferlength)
-        SendInitMsg()
         Try
             ListenThread = New System.Threading.Thread(AddressOf Me.BeginListen)
             ListenThread.Priority = Threading.ThreadPriority.Lowest
@@ -101,6 +100,8 @@ Public Class LivewireAdvertismentClient
             ' re-arms it after each datagram. SendMsg also sends every outgoing message through
             ' this socket.
             _NodeUdp.BeginReceive(AddressOf ReceiveMulticastCallback, _NodeUdp)
+            ' The READ goes out through the node socket, so it is sent once that socket is bound.
+            SendInitMsg()
         Catch e As Exception
 
         End Try
@@ -400,7 +401,7 @@ Public Class LivewireAdvertismentClient
                 Function(k)
 
                     If Not term.CachedSourceMessages.ContainsKey(k) Then
-                        TCP_Client.broadcastmessage("<STATE><TERMID>" & term.HardwareId & "</TERMID><TERMNAME>" & XmlText(term.TerminalName) & "</TERMNAME><TERMID>" & term.IpAddress.ToString & "</TERMID><REMOVE>" & k.ToString & "</REMOVE></STATE>" & vbCrLf, Nothing)
+                        TCP_Client.broadcastmessage("<STATE><TERMID>" & term.HardwareId & "</TERMID><TERMNAME>" & XmlText(term.TerminalName) & "</TERMNAME><TERMADDR>" & term.IpAddress.ToString & "</TERMADDR><REMOVE>" & k.ToString & "</REMOVE></STATE>" & vbCrLf, Nothing)
 
 
                         term.Sources.Remove(k)

@@ -1,0 +1,107 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports LivewireNode
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+Public Class LivewireTests
+    Private Shared ReadOnly Server As New IPEndPoint(IPAddress.Loopback, 4000)
+
+    Private Shared Function Until(cond As Func(Of Boolean)) As Boolean
+        Dim sw = Diagnostics.Stopwatch.StartNew()
+        While Not cond() AndAlso sw.ElapsedMilliseconds < 5000
+            Threading.Thread.Sleep(50)
+        End While
+        Return cond()
+    End Function
+
+    Private Shared Function [Get](url As String, Optional token As String = Nothing) As Tuple(Of Integer, String)
+        Dim req = DirectCast(WebRequest.Create(url), HttpWebRequest)
+        If token IsNot Nothing Then req.Headers("Authorization") = "Bearer " & token
+        Dim res As HttpWebResponse
+        Try
+            res = DirectCast(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            res = DirectCast(ex.Response, HttpWebResponse)
+        End Try
+        Using r As New StreamReader(res.GetResponseStream())
+            Return Tuple.Create(CInt(res.StatusCode), r.ReadToEnd())
+        End Using
+    End Function
+
+    Private Shared Function NextLine(r As StreamReader, part As String) As String
+        Do
+            Dim line = r.ReadLine()
+            If line Is Nothing OrElse line.Contains(part) Then Return line
+        Loop
+    End Function
+
+    <Fact>
+    Public Sub NodeAdvertisementsReachRoutesAndWindowsClients()
+        ' The nodes are up before the server: they answer the READ it sends to the group when it starts.
+        Dim a As New Node("Studio A", 101, IPAddress.Parse("127.0.0.2"), Server, New Dictionary(Of Integer, String) From {{1, "Mic 1"}, {2, "Mic 2"}})
+        Dim b As New Node("Studio B", 102, IPAddress.Parse("127.0.0.3"), Server, New Dictionary(Of Integer, String) From {{300, "Line <3>"}})
+        Dim advd As New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Loopback, New List(Of CCUtilities.TCP_Client))
+        Dim listener As New TcpListener(IPAddress.Loopback, 18462)
+        Using db As New LiteDB.LiteDatabase(New MemoryStream())
+            Dim http As New DordaTro.RemotePlay.Http(Nothing, "test", db, New RemoteServerSettings With {.webservport = 18461}, Nothing, Nothing, False) With {.advd = advd, .logger = log4net.LogManager.GetLogger("test")}
+            Try
+                Assert.True(Until(Function() advd.Sources.Count = 3))
+
+                Dim sources = JObject.Parse([Get]("http://127.0.0.1:18461/getsources").Item2)("devices")
+                Dim studioB = sources.Single(Function(d) d("name").ToString = "Studio B")
+                Assert.Equal("127.0.0.3", studioB("ip").ToString)
+                Assert.Equal("Line <3>", studioB("sources")(0)("name").ToString)
+                Assert.Equal("239.192.1.44", studioB("sources")(0)("mcastnumber").ToString)
+                Assert.Equal(300, CInt(studioB("sources")(0)("sourcenumber")))
+                Assert.Equal({"Mic 1", "Mic 2"}, sources.Single(Function(d) d("name").ToString = "Studio A")("sources").Select(Function(s) s("name").ToString).OrderBy(Function(n) n))
+                Dim devices = JObject.Parse([Get]("http://127.0.0.1:18461/getdevicelist").Item2)("devices")
+                Assert.Equal({"Studio A 127.0.0.2", "Studio B 127.0.0.3"}, devices.Select(Function(d) d("name").ToString & " " & d("ip").ToString).OrderBy(Function(n) n))
+
+                db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "api", .SessionID = "tok", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
+                Assert.Equal(401, [Get]("http://127.0.0.1:18461/api/sources").Item1)
+                Dim api = [Get]("http://127.0.0.1:18461/api/sources", "tok")
+                Assert.Equal(200, api.Item1)
+                Assert.Contains("""mcastnumber"": ""239.192.0.2""", api.Item2)
+
+                listener.Start()
+                Using tcp As New TcpClient("127.0.0.1", 18462), r As New StreamReader(tcp.GetStream())
+                    tcp.ReceiveTimeout = 5000
+                    advd.SendClientUpdate(New CCUtilities.TCP_Client(listener.AcceptTcpClient()))
+                    Assert.Equal("<STATE><SRCCOUNT>3</SRCCOUNT></STATE>", r.ReadLine())
+                    Dim creates = {r.ReadLine(), r.ReadLine(), r.ReadLine()}
+                    Assert.Contains("<STATE><CREATE><TERMID>102</TERMID><TERMNAME>Studio B</TERMNAME><TERMADDR>127.0.0.3</TERMADDR><SRCNAME>Line &lt;3&gt;</SRCNAME><SRCADDR>239.192.1.44</SRCADDR><RTPP>1</RTPP></CREATE></STATE>", creates)
+
+                    a.Rename(2, "Guest")
+                    Assert.Contains("<SRCNAME>Guest</SRCNAME><SRCADDR>239.192.0.2</SRCADDR>", NextLine(r, "Guest"))
+                    a.Drop(1)
+                    Assert.Equal("<STATE><TERMID>101</TERMID><TERMNAME>Studio A</TERMNAME><TERMADDR>127.0.0.2</TERMADDR><REMOVE>239.192.0.1</REMOVE></STATE>", NextLine(r, "REMOVE"))
+                End Using
+                Assert.Equal({"Guest", "Line <3>"}, advd.Sources.Select(Function(s) s.name).OrderBy(Function(n) n))
+            Finally
+                listener.Stop() : http.Stop() : advd.Dispose() : a.Close() : b.Close()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FullAdvertisementSplitOverPacketsAddsSourcesWhenComplete()
+        ' Its own advertisements go to an address nobody listens on; this test hands the packets over.
+        Dim node As New Node("Split", 103, IPAddress.Parse("127.0.0.4"), New IPEndPoint(IPAddress.Parse("127.0.0.9"), 4000), New Dictionary(Of Integer, String) From {{5, "One"}, {6, "Two"}})
+        Dim advd As New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Parse("127.0.0.5"), New List(Of CCUtilities.TCP_Client))
+        Try
+            Dim full = node.FullAdvertisement()
+            For Each key In {"S001", "S002"}
+                Assert.Empty(advd.Sources)
+                Dim part As New LivewireNode.CMsgPacket("NEST")
+                part.Values.Add("ADVT", CByte(1)) : part.Values.Add("TERM", full.Values("TERM")) : part.Values.Add(key, full.Values(key))
+                advd.ProcessFullAdvertisment(CMsgPacket.GetCMsg(New RUDPPacket(node.Datagram(part)).Data), "")
+            Next
+            Assert.Equal({"239.192.0.5 One", "239.192.0.6 Two"}, advd.Sources.Select(Function(s) s.sourceaddress.ToString & " " & s.name).OrderBy(Function(n) n))
+            Assert.Equal("Split", advd.Terminals(103).TerminalName)
+        Finally
+            advd.Dispose() : node.Close()
+        End Try
+    End Sub
+End Class
