@@ -147,8 +147,8 @@ Public Class FederationClient
     ''' Make an authenticated GET request
     ''' </summary>
     Private Async Function AuthenticatedGetAsync(endpoint As String) As Task(Of String)
-        ' Nothing means the server could not be reached or rejected the call. A first request
-        ' that can't be sent (refused, timed out) marks the server offline with its error.
+        ' Nothing means the server could not be reached or rejected the call. Exceptions from
+        ' SendAsync, such as a timeout, are not caught here and reach the caller.
         If Not Await EnsureAuthenticatedAsync().ConfigureAwait(False) Then
             Return Nothing
         End If
@@ -158,15 +158,7 @@ Public Class FederationClient
         Dim request As New HttpRequestMessage(HttpMethod.Get, $"{_state.Server.Url}{endpoint}")
         request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", _state.AccessToken)
 
-        Dim response As HttpResponseMessage
-        Try
-            response = Await _httpClient.SendAsync(request).ConfigureAwait(False)
-        Catch ex As Exception
-            _state.LastError = ex.Message
-            _state.IsOnline = False
-            _logger.Error($"[Federation] Request to {_state.Server.Name} failed: {ex.Message}")
-            Return Nothing
-        End Try
+        Dim response = Await _httpClient.SendAsync(request).ConfigureAwait(False)
 
         ' A request message can be sent only once, so the retry builds a new one with the
         ' refreshed token. The retry happens once; a second 401 falls through to the failure

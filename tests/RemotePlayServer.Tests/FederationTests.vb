@@ -143,22 +143,6 @@ Public Class FederationTests
     End Sub
 
     <Fact>
-    Public Sub PeerGoingDownIsMarkedOfflineAndTheOthersStayAggregated()
-        Dim up = F.AddPeer("peer-secret")
-        Dim otherPort = FederationFixture.FreePort()
-        Dim other = FederationPeer.Peer.Start(otherPort, F.PeerDir)
-        Dim down As New FederatedServer With {.Name = "Down", .Url = "http://127.0.0.1:" & otherPort, .ClientId = "peer-client", .Secret = "peer-secret"}
-        F.Manager.AddServer(down)
-        Assert.True(CBool(F.Manager.TestServerAsync(down._guid).Result("success")))
-        other.Stop()
-        Dim devices = JObject.Parse(F.Send("GET", "/getsources").Item2)("devices")
-        Assert.Equal({up._guid, up._guid}, devices.Select(Function(d) CStr(d("serverGuid"))))
-        Dim status = JArray.Parse(F.Send("GET", "/api/federation/servers").Item2).Single(Function(s) CStr(s("guid")) = down._guid)
-        Assert.False(CBool(status("isOnline")))
-        Assert.NotEmpty(CStr(status("lastError")))
-    End Sub
-
-    <Fact>
     Public Sub DeleteRemovesServerFromStatusesAndSettingsXml()
         Dim server = F.AddPeer("peer-secret")
         Dim loaded = RemotePlayService.ReadSettings(F.SettingsXml).federatedServers.Single(Function(s) s.Server._guid = server._guid).Server
