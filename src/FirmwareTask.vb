@@ -212,7 +212,6 @@ Public Class FirmwareTask
             ' This catches only the commit and upload phase. Exceptions inside the timer handler
             ' are swallowed there and never reach this block.
             RpServer.logger.Info($"[TaskManager] - Exception occurred for device {TerminalName} on IP {IP.ToString()}, type FirmwareTask, deviceType {DeviceType}: {ex.Message}")
-            RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
             ErrorMessage = $"Exception occurred: {ex.Message}"
             Me.Status = TaskStatus.Failed
         Finally

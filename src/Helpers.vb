@@ -149,7 +149,7 @@ Public Class Helpers
     ''' result.
     ''' </summary>
     Friend Shared Function createNewDirectory() As String
-        Dim newDirectory = My.Application.Info.DirectoryPath & "\deviceBackups\" & DateTime.Now.ToString(RpServer.settings.timeformat)
+        Dim newDirectory = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "deviceBackups", DateTime.Now.ToString(RpServer.settings.timeformat))
         Dim di As New System.IO.DirectoryInfo(newDirectory)
         Try
             If Not di.Exists Then
@@ -171,7 +171,7 @@ Public Class Helpers
         RpServer.logger.Info("[DeviceBackup] - Loading Backup Urls from backurls.xml")
         ' A missing or malformed file throws to the caller. URLs are appended without removing
         ' duplicates.
-        xmlDoc.Load(My.Application.Info.DirectoryPath & "\backupurls.xml")
+        xmlDoc.Load(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "backupurls.xml"))
 
         Dim nodes As XmlNodeList = xmlDoc.SelectNodes("/urls/url")
 
@@ -194,7 +194,7 @@ Public Class Helpers
                 }
             ' The name has a month without a leading zero and a minute-level time. A second backup
             ' of the same device and IP in the same minute gets the same path.
-            Dim xmlWriter As XmlWriter = XmlWriter.Create($"{newDirectory}\{DateTime.Now.ToString("yyyy-M-dd_HH-mm")} [{devn}] {ip}.xml", settings)
+            Dim xmlWriter As XmlWriter = XmlWriter.Create(System.IO.Path.Combine(newDirectory, $"{DateTime.Now.ToString("yyyy-M-dd_HH-mm")} [{devn}] {ip}.xml"), settings)
             xmlDoc.Save(xmlWriter)
             xmlWriter.Close()
             xmlDoc = Nothing

@@ -8,6 +8,7 @@ Public Module RpServer
     Public logger As log4net.ILog
     Public EPLicence As Licence
     Public mailsettings As EmailSettings
+    Public taskManager As TaskManager
 
     Sub Main()
         ServiceBase.Run(New ServiceBase() {New RemotePlayService()})

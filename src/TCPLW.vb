@@ -60,6 +60,7 @@ Public Class TcpLW
         root.AppendChild(global1)
         root.AppendChild(audioSources)
         root.AppendChild(audiodestinations)
+        root.AppendChild(xml.CreateElement("cfgGpo"))
         xml.AppendChild(root)
         ' Connecting starts inside the constructor, so the callbacks may run before the caller has
         ' attached handlers.
@@ -118,10 +119,10 @@ Public Class TcpLW
                 For i As Integer = 0 To msgs.Count - 1
                     parseMessages(msgs(i))
                 Next
-                ' IP is the last query sent in OnConnect, so a reply containing "IP hostname" is
-                ' taken to mean every earlier reply has arrived. Only then is the XML built, saved
+                ' IP is the last query sent in OnConnect, so its reply (IP address:... hostname:...)
+                ' is taken to mean every earlier reply has arrived. Only then is the XML built, saved
                 ' and the socket disconnected.
-                If sRecieved.Contains("IP hostname") Then
+                If sRecieved.Contains(" hostname:") Then
                     BuildXML()
                     Dim settings As XmlWriterSettings = New XmlWriterSettings()
                     settings.Indent = True
@@ -130,8 +131,9 @@ Public Class TcpLW
                     ' The name looks like "<date>_HH-mm [devn] ip.xml". The month has no leading
                     ' zero, and the time stops at minutes. Two backups of one device within the
                     ' same minute get the same name, and the later one replaces the file.
-                    Dim writer As XmlWriter = XmlWriter.Create(directory + "\" + datetime1.ToString(format) + " [" + devn + "] " + ip + ".xml", settings)
+                    Dim writer As XmlWriter = XmlWriter.Create(IO.Path.Combine(directory, datetime1.ToString(format) + " [" + devn + "] " + ip + ".xml"), settings)
                     xml.Save(writer)
+                    writer.Close()
                     ' Only the file name is passed, not the directory. The event is Shared, so
                     ' handlers hear it from every instance.
                     RaiseEvent FileUpdate(datetime1.ToString(format) + " [" + devn + "] " + ip + ".xml", hwid)

@@ -122,6 +122,7 @@ Public Class TcpLWSendConfig
                RpServer.logger.Info("[TcpLWSendConfig] - [RX] - " & ip & " - " & receivedData)
                SetupRecieveCallback(lwcm)
            End If
+       Catch ex As ObjectDisposedException
        Catch ex As Exception
            Me.Status = TaskStatus.Failed
            RpServer.logger.Error("[TcpLWSendConfig] - " & ip & "- TCPLW OnDataReceived Error - " & ex.ToString)
@@ -168,8 +169,7 @@ Public Class TcpLWSendConfig
            For Each m As XmlNode In xml.SelectNodes("//lwrpCommand")
                SendMessage(m.InnerText & vbCrLf)
            Next
-           ' Completed means every send has been started; replies and send completion are not
-           ' awaited.
+           ' Completed means every command has been sent; replies are not awaited.
            Me.Status = TaskStatus.Completed
            Me.disconnect()
 
@@ -184,7 +184,7 @@ Public Class TcpLWSendConfig
 
            ' Sent as UTF-8, while replies are decoded as ASCII.
            Dim byteDataToSend As Byte() = System.Text.Encoding.UTF8.GetBytes(msg)
-           clientSocket.BeginSend(byteDataToSend, 0, byteDataToSend.Length, SocketFlags.None, AddressOf OnSend, Nothing)
+           clientSocket.Send(byteDataToSend)
 
            RpServer.logger.Info("[TcpLWSendConfig] - [TX] - " & ip & " - " & msg)
 
@@ -209,15 +209,6 @@ Public Class TcpLWSendConfig
        End Try
    End Sub
 
-   Private Sub OnSend(ByVal ar As IAsyncResult)
-       Try
-           clientSocket.EndSend(ar)
-       Catch ex As ObjectDisposedException
-       Catch ex As Exception
-           Me.Status = TaskStatus.Failed
-           RpServer.logger.Info("[TcpLWSendConfig] - OnSend Error: " & ex.ToString)
-       End Try
-   End Sub
 
 End Class
 

@@ -24,8 +24,7 @@ Public Class XMLBackupTask
         End Get
         Set(value As TaskStatus)
             ' The event fires only on a real change, so assigning the current value again raises
-            ' nothing. Execute raises StatusChanged directly rather than through this setter, so
-            ' _status does not follow those events.
+            ' nothing.
             If _status <> value Then
                 _status = value
                 RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(value))
@@ -84,7 +83,7 @@ Public Class XMLBackupTask
         Dim success As Boolean = False
         ' Without the licence, no status event is raised at all. The task only logs.
         If EPLicence.DeviceMgmt Then
-            RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.InProgress))
+            Status = TaskStatus.InProgress
             ' Option Compare Text makes this comparison case-insensitive.
             If DeviceType = "PC Windows Driver" Then
                 ' This driver type is backed up over TCP and reports through its own events. Exit
@@ -92,13 +91,13 @@ Public Class XMLBackupTask
                 ' handlers.
                 Dim backupConfig = New TcpLWBackupConfig(IP, Helpers.createNewDirectory(), DeviceType, TerminalName)
                 AddHandler backupConfig.FailedConnect, Sub()
-                                                           RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
+                                                           Status = TaskStatus.Failed
                                                        End Sub
                 AddHandler backupConfig.SuccessfulBackup, Sub()
-                                                              RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Completed))
+                                                              Status = TaskStatus.Completed
                                                           End Sub
                 AddHandler backupConfig.Failed, Sub()
-                                                    RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
+                                                    Status = TaskStatus.Failed
                                                 End Sub
                 success = True
                 Exit Sub
@@ -167,9 +166,9 @@ Public Class XMLBackupTask
             End If
 
             If success Then
-                RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Completed))
+                Status = TaskStatus.Completed
             Else
-                RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
+                Status = TaskStatus.Failed
             End If
         Else
             RpServer.logger.Info("[TaskManager] - No Valid Licence found for Device Management")

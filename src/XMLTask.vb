@@ -93,8 +93,7 @@ Public Class XMLTask
                 RpServer.logger.Info(String.Format("[TaskManager] - Running XML Task for device {0} on IP {1}, type XMLTask, url http://{2}/{3}",
                                                     TerminalName, IP.ToString, IP, URL))
 
-                ' InProgress is announced to listeners but never stored in _status.
-                RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.InProgress))
+                Status = TaskStatus.InProgress
 
                 Try
                     ' .Result blocks this worker thread until the response arrives or the token
@@ -106,24 +105,18 @@ Public Class XMLTask
                     ' Only 204 No Content counts as success; any other code, including 200 OK,
                     ' marks the task Failed.
                     If postResult.StatusCode = Net.HttpStatusCode.NoContent Then
-                        ' This direct raise leaves _status unchanged; the assignment below stores
-                        ' the value and raises again only if _status held something else.
-                        RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Completed))
                         Status = TaskStatus.Completed
                         RpServer.logger.Info(String.Format("[TaskManager] - Task successfully completed for device {0} on IP {1}, type XMLTask, deviceType {2}", TerminalName, IP.ToString, DeviceType))
                     Else
                         RpServer.logger.Info(String.Format("[TaskManager] - Task failed for device {0} on IP {1}, type XMLTask, deviceType {2}, errorCode {3}", TerminalName, IP.ToString, DeviceType, postResult.StatusCode))
-                        RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
                         Status = TaskStatus.Failed
                     End If
 
                 Catch Oce As OperationCanceledException
                     RpServer.logger.Info(String.Format("[TaskManager] - Task failed for device {0} on IP {1}, type XMLTask, deviceType {2}, errorCode OperationCancelled Exception", TerminalName, IP.ToString, DeviceType))
-                    RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
                     Status = TaskStatus.Failed
                 Catch ex As Exception
                     RpServer.logger.Info(String.Format("[TaskManager] - Task failed for device {0} on IP {1}, type XMLTask, deviceType {2}, errorCode {3}", TerminalName, IP.ToString, DeviceType, ex.Message))
-                    RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
                     Status = TaskStatus.Failed
                 Finally
                     ' A new client is created on every run and disposed here on success, failure

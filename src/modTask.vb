@@ -319,9 +319,7 @@ Public Class XMLRestoreTask : Implements ITask
 
             RpServer.logger.Info($"[TaskManager] - Running XML Restore Task for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, url http://{IP}/{URL}")
 
-            ' This only raises the event. _status is not set to InProgress, so the Status property
-            ' keeps its earlier value during the request.
-            RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.InProgress))
+            Status = TaskStatus.InProgress
 
             Try
                 Dim content = New StringContent(Payload, Encoding.UTF8, "text/xml")
@@ -332,25 +330,19 @@ Public Class XMLRestoreTask : Implements ITask
                 ' Only 200 and 204 count as success. Every other code, including other 2xx codes,
                 ' marks the task Failed.
                 If responsek.StatusCode = HttpStatusCode.NoContent Or responsek.StatusCode = HttpStatusCode.OK Then
-                    RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Completed))
-                    ' The setter raises StatusChanged again when the value changes, so listeners
-                    ' can get the final status twice.
                     Status = TaskStatus.Completed
                     RpServer.logger.Info($"[TaskManager] - Task successfully completed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}")
                 Else
                     RpServer.logger.Info($"[TaskManager] - Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode {responsek.StatusCode}")
-                    RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
                     ErrorMessage = $"Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode {responsek.StatusCode}"
                     Status = TaskStatus.Failed
                 End If
             Catch ex As OperationCanceledException
                 RpServer.logger.Info($"[TaskManager] - Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode OperationCancelled Exception")
-                RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
                 ErrorMessage = $"Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode OperationCancelled Exception"
                 Status = TaskStatus.Failed
             Catch ex As Exception
                 RpServer.logger.Info($"[TaskManager] - Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode {ex.Message}")
-                RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(TaskStatus.Failed))
                 ErrorMessage = $"Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode {ex.Message}"
                 Status = TaskStatus.Failed
             Finally
