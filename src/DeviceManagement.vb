@@ -18,6 +18,14 @@ Public NotInheritable Class DeviceManagement
     Public Shared patterns As New JArray
     Public Shared terminals As New Dictionary(Of String, AxiaDeviceManagementPattern)
 
+    ''' <summary>The device passwords stay out of "deviceSchedule" (and /getdeviceschedules).</summary>
+    Shared Sub New()
+        LiteDB.BsonMapper.Global.Entity(Of XMLTask).Ignore(Function(t) t.Password)
+        LiteDB.BsonMapper.Global.Entity(Of XMLRestoreTask).Ignore(Function(t) t.Password)
+        LiteDB.BsonMapper.Global.Entity(Of XMLBackupTask).Ignore(Function(t) t.Password)
+        LiteDB.BsonMapper.Global.Entity(Of FirmwareTask).Ignore(Function(t) t.Password)
+    End Sub
+
     ''' <summary>
     ''' Reads devicepatterns.json beside the program and matches the terminals known now and those
     ''' the Livewire client reports later. The start hands the result to Http.

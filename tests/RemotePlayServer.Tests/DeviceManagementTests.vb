@@ -105,7 +105,7 @@ Public Class DeviceManagementTests
         RpServer.taskManager = New TaskManager(1, 2)
         Try
             ' Nothing listens on port 9, so the due firmware update fails at its first request.
-            Dim due As New FirmwareTask("127.0.0.1:9", "user", "", "fw.bin", Date.Now, New CancellationToken, "/fw", "Studio", "xNode")
+            Dim due As New FirmwareTask("127.0.0.1:9", "user", "secret", "fw.bin", Date.Now, New CancellationToken, "/fw", "Studio", "xNode")
             Dim later As New FirmwareTask("127.0.0.1:9", "user", "", "fw.bin", Date.Now.AddHours(1), New CancellationToken, "/fw", "Studio", "xNode")
             DeviceManagement.Schedule(due, New CancellationTokenSource)
             DeviceManagement.Schedule(later, New CancellationTokenSource)
@@ -117,6 +117,7 @@ Public Class DeviceManagementTests
             Dim schedule = db.GetCollection(Of ITask)("deviceSchedule").FindAll.ToList
             Assert.Equal(2, schedule.Count)
             Assert.Equal(TaskStatus.Failed, schedule.Single(Function(t) t.Guid = due.Guid).Status)
+            Assert.Null(schedule(0).Password)
 
             Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(mailbox, "new")) AndAlso Directory.GetFiles(Path.Combine(mailbox, "new")).Length > 0))
             Thread.Sleep(1000)
