@@ -19,7 +19,7 @@ Public Class RemotePlayService
     Public clients As New List(Of TCP_Client)
     Public ws As websocket
     Public http As Http
-    Public terminals As New Dictionary(Of String, AxiaDeviceManagementPattern)
+    Public terminals As Dictionary(Of String, AxiaDeviceManagementPattern)
     Private _clientListener As TcpListener
     ''' <summary>Re-reads a licence that expires or is a demo, once an hour.</summary>
     Private ReadOnly _licenceCheck As New Timers.Timer(3600000)
@@ -87,21 +87,8 @@ Public Class RemotePlayService
         ws.listen()
         settings.ws = ws
 
-        Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
-        If settings.usessl Then
-            cert = Utils.TryLoadCert(settings)
-            If cert Is Nothing Then cert = Helpers.GenerateCertificate("localhost")
-            settings.sslcert = cert
-        End If
-
-        http = New Http(clients, settings.site, db, settings, ws, terminals, settings.usessl, cert)
-        http.advd = advd
-        http.logger = logger
-        http.backupserver = New deviceBackup(settings.devicebackup, advd, settings.devicebackupfrequency, db)
-        http.federationManager = New FederationManager(settings, logger)
-        AddHandler http.RestartServices, Sub() Http.RestartService(ServiceName, 30000)
-        AddHandler http.ReloadWebService, AddressOf ReloadWebService
-        AddHandler http.SendEmail, AddressOf SendEmail
+        terminals = DeviceManagement.LoadTerminals(advd)
+        StartHttp(New deviceBackup(settings.devicebackup, advd, settings.devicebackupfrequency, db), New FederationManager(settings, logger))
 
         RpServer.taskManager = New TaskManager(1, 4)
 
@@ -126,36 +113,34 @@ Public Class RemotePlayService
     End Sub
 
     ''' <summary>Starts Http again with the current settings (a new port or certificate).</summary>
-    Private Sub ReloadWebService()
-        Dim old = http
-        old.Stop()
-        Dim cert = If(settings.usessl, Utils.TryLoadCert(settings), Nothing)
+    ''' <summary>
+    ''' Http with the current settings (port, certificate), its event handlers and device management's.
+    ''' </summary>
+    Private Sub StartHttp(backupserver As deviceBackup, federationManager As FederationManager)
+        Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
+        If settings.usessl Then
+            cert = Utils.TryLoadCert(settings)
+            If cert Is Nothing Then cert = Helpers.GenerateCertificate("localhost")
+            settings.sslcert = cert
+        End If
         http = New Http(clients, settings.site, db, settings, ws, terminals, settings.usessl, cert)
-        http.advd = old.advd
-        http.logger = old.logger
-        http.backupserver = old.backupserver
-        http.federationManager = old.federationManager
+        http.advd = advd
+        http.logger = logger
+        http.backupserver = backupserver
+        http.federationManager = federationManager
         AddHandler http.RestartServices, Sub() Http.RestartService(ServiceName, 30000)
         AddHandler http.ReloadWebService, AddressOf ReloadWebService
-        AddHandler http.SendEmail, AddressOf SendEmail
+        AddHandler http.SendEmail, AddressOf DeviceManagement.SendNotice
+        DeviceManagement.server = http
+        AddHandler http.requestDeviceUpdate, AddressOf DeviceManagement.OnRequestDeviceUpdate
+        AddHandler http.requestDeviceDownload, AddressOf DeviceManagement.OnRequestDeviceDownload
+        AddHandler http.runDeviceUpdate, AddressOf DeviceManagement.OnRunDeviceUpdate
     End Sub
 
-    ''' <summary>A task's status change, mailed to mailTo.</summary>
-    Private Sub SendEmail(sender As Object, e As TaskStatusChangedEventArgs)
-        Dim task = TryCast(sender, ITask)
-        Dim addresses = mailsettings.Server.mailTo.Split({","c, ";"c, " "c}, StringSplitOptions.RemoveEmptyEntries).ToList
-        Dim subject = $"Remote Play - {If(task?.TaskType, "Task")} {e.NewStatus} - {task?.TerminalName} {task?.IP}"
-        Dim email As New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, addresses, mailsettings.Server.mailFrom, subject & If(task?.ErrorMessage, ""), subject)
-        Using smtp As New MailKit.Net.Smtp.SmtpClient(New Log4NetProtocolLogger(logger))
-            Try
-                smtp.Connect(email.server, CInt(Val(email.port)), MailKit.Security.SecureSocketOptions.Auto)
-                If mailsettings.Server.auth Then smtp.Authenticate(mailsettings.Server.user, mailsettings.Server.pass)
-                smtp.Send(email.msg)
-                smtp.Disconnect(True)
-            Catch ex As Exception
-                logger.Error("[RemotePlay] - SMTP Error: " & ex.Message)
-            End Try
-        End Using
+    ''' <summary>Starts Http again with the current settings (a new port or certificate).</summary>
+    Private Sub ReloadWebService()
+        http.Stop()
+        StartHttp(http.backupserver, http.federationManager)
     End Sub
 
     Private Sub AcceptClient(ar As IAsyncResult)
