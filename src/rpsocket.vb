@@ -422,8 +422,8 @@ Public Class rpsocket
             dbuser = Utils.getAdGroupFromSessionID(settings.db, rpcookie.SessionID)
         End If
 
-        SetupSession(dbuser, rpcookie)
         Context.WebSocket.Send("Authentication Successful for " & rpcookie.Username)
+        SetupSession(dbuser, rpcookie)
         Return True
     End Function
 

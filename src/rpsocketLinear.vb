@@ -307,6 +307,7 @@ Public Class rpsocketLinear
                     If EPLicence.isValid = False Then
                         Me.Context.WebSocket.Send("Licence=Not Valid")
                         Me.Dispose()
+                        Exit Sub
                     End If
                     If Me.Context.QueryString("audiotype") = "4" Or Me.Context.QueryString("audiotype") = "soundcard" Then
                         AddSoundCardReciever(Me.Context.QueryString("source"))

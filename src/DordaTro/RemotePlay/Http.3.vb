@@ -951,7 +951,7 @@ Partial Public Class Http
 
                 If checkIsLoggedIn(extendedCookie) = True Then
                     rawurl = rawurl.Replace("/leavesrc?src=", "")
-                    For i = 0 To LameList.Count - 1
+                    For i = LameList.Count - 1 To 0 Step -1
                         If LameList(i).currentsource = rawurl Then
                             LameList(i).DropSource()
                         End If
@@ -998,7 +998,11 @@ Partial Public Class Http
 
                         'Here we add the user to the encoder queue
 
-                        LameList.Add(New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, fxx(0).Replace("src=", ""), extendedCookie, settings, LameList, fxx(2).Replace("bitrate=", ""), True))
+                        Dim lame As New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, fxx(0).Replace("src=", ""), extendedCookie, settings, LameList, fxx(2).Replace("bitrate=", ""), True)
+                        LameList.Add(lame)
+                        ' The connection is the writer's until the listener goes: websocket-sharp would end it when this returns
+                        lame.Done.WaitOne()
+                        Return
 
                     Catch ex As Exception
 
@@ -1043,6 +1047,8 @@ Partial Public Class Http
                         Utils.GetBaseStream(response.httplisenter).Flush()
 
                         Dim writer As New WaveFileWriter1(response, New WaveFormat(48000, 16, 2), fxx(0).Replace("src=", ""), extendedCookie, settings, True)
+                        writer.Done.WaitOne()
+                        Return
                     Catch ex As Exception
 
 
@@ -1122,7 +1128,11 @@ Partial Public Class Http
 
                             'Here we add the user to the encoder queue
 
-                            LameList.Add(New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, fxx(0).Replace("src=", ""), extendedCookie, settings, LameList, fxx(2).Replace("bitrate=", ""), False))
+                            Dim lame As New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, fxx(0).Replace("src=", ""), extendedCookie, settings, LameList, fxx(2).Replace("bitrate=", ""), False)
+                            LameList.Add(lame)
+                            ' The connection is the writer's until the listener goes: websocket-sharp would end it when this returns
+                            lame.Done.WaitOne()
+                            Return
 
                         End If
 
