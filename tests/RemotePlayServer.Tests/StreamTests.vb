@@ -36,9 +36,8 @@ Public Class StreamTests
         t.Start()
     End Sub
 
-    Private Shared Function Connect(url As String, received As BlockingCollection(Of WebSocketSharp.MessageEventArgs), Optional cookie As String = Nothing) As WebSocketSharp.WebSocket
+    Private Shared Function Connect(url As String, received As BlockingCollection(Of WebSocketSharp.MessageEventArgs)) As WebSocketSharp.WebSocket
         Dim ws As New WebSocketSharp.WebSocket(url)
-        If cookie IsNot Nothing Then ws.SetCookie(New WebSocketSharp.Net.Cookie("JSESSIONID", cookie))
         AddHandler ws.OnMessage, Sub(s, e) received.Add(e)
         ws.Connect()
         Return ws
@@ -60,43 +59,95 @@ Public Class StreamTests
         Return m.RawData
     End Function
 
-    <Fact>
-    Public Sub Mp3WriterStreamsTheToneUntilTheListenerGoesThenLeavesTheList()
-        Dim list As New List(Of LameMP3FileWriter1)
-        Dim srv As New HttpServer(IPAddress.Loopback, 18571)
+    ''' <summary>A test server whose GET starts an MP3 writer of source for the listener (guid from the query) in list.</summary>
+    Private Shared Function Mp3Server(port As Integer, source As String, list As List(Of LameMP3FileWriter1)) As HttpServer
+        Dim srv As New HttpServer(IPAddress.Loopback, port)
         AddHandler srv.OnGet, Sub(s, e)
-                                  Dim w As New LameMP3FileWriter1(New DordaTroHttpListnerResponse(e.Response), New WaveFormat(48000, 16, 2), LAMEPreset.V9, "239.192.0.7", New ExtendedCookie With {.sessionid = "s1"}, Loopback, list, "64", False)
+                                  Dim cookie As New ExtendedCookie With {.sessionid = "s1", .guid = e.Request.QueryString("guid")}
+                                  Dim w As New LameMP3FileWriter1(New DordaTroHttpListnerResponse(e.Response), New WaveFormat(48000, 16, 2), LAMEPreset.V9, source, cookie, Loopback, list, "64", False)
                                   list.Add(w)
                                   w.Done.WaitOne()
                               End Sub
         srv.Start()
+        Return srv
+    End Function
+
+    Private Shared Function [Get](port As Integer, path As String, Optional cookie As String = "", Optional headers As String = "") As NetworkStream
+        Dim ns = New TcpClient("127.0.0.1", port).GetStream
+        Dim req = Text.Encoding.ASCII.GetBytes($"GET {path} HTTP/1.1{vbCrLf}Host: 127.0.0.1:{port}{vbCrLf}Cookie: JSESSIONID={cookie}{vbCrLf}{headers}{vbCrLf}")
+        ns.Write(req, 0, req.Length)
+        ns.ReadTimeout = 5000
+        Return ns
+    End Function
+
+    Private Shared Function Read(ns As NetworkStream, count As Integer) As Byte()
+        Dim bytes(count - 1) As Byte, got = 0
+        Do While got < count
+            Dim n = ns.Read(bytes, got, count - got)
+            If n = 0 Then Return bytes.Take(got).ToArray
+            got += n
+        Loop
+        Return bytes
+    End Function
+
+    Private Shared Sub WaitForEmpty(list As List(Of LameMP3FileWriter1))
+        Dim clock = Diagnostics.Stopwatch.StartNew
+        Do While list.Count > 0 AndAlso clock.ElapsedMilliseconds < 3000
+            Threading.Thread.Sleep(50)
+        Loop
+        Assert.Empty(list)
+    End Sub
+
+    <Fact>
+    Public Sub Mp3WriterStreamsTheToneUntilTheListenerGoesThenLeavesTheList()
+        Dim list As New List(Of LameMP3FileWriter1)
+        Dim srv = Mp3Server(18571, "239.192.0.7", list)
         Try
             SendTone("239.192.0.7", 4)
-            Using c As New TcpClient("127.0.0.1", 18571)
-                Dim ns = c.GetStream
-                Dim req = Text.Encoding.ASCII.GetBytes("GET /src HTTP/1.1" & vbCrLf & "Host: 127.0.0.1:18571" & vbCrLf & vbCrLf)
-                ns.Write(req, 0, req.Length)
-                ns.ReadTimeout = 5000
-                Dim mp3(1919) As Byte, got = 0
-                Do While got < mp3.Length
-                    got += ns.Read(mp3, got, mp3.Length - got)
-                Loop
-                Assert.Single(list)
-                Assert.Equal("s1", list(0).sessionid)
+            Using ns = [Get](18571, "/src?guid=a")
+                Dim mp3 = Read(ns, 1920)
+                Assert.Equal("s1", Assert.Single(list).sessionid)
                 ' At 64 kbit/s LAME resamples to 24 kHz: 192-byte MPEG-2 layer III frames, each starting with the sync FF F3.
                 For i = 0 To mp3.Length - 1 Step 192
                     Assert.Equal(&HFF, CInt(mp3(i)))
                     Assert.Equal(&HF3, CInt(mp3(i + 1)))
                 Next
             End Using
-            Dim clock = Diagnostics.Stopwatch.StartNew
-            Do While list.Count > 0 AndAlso clock.ElapsedMilliseconds < 3000
-                Threading.Thread.Sleep(50)
-            Loop
-            Assert.Empty(list)
+            WaitForEmpty(list)
         Finally
             srv.Stop()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ListenersAreConnectedClientsBitrateFollowsTheGuidAndLeavingTheSourceEndsEachOfThem()
+        Using db As New LiteDB.LiteDatabase(New IO.MemoryStream())
+            db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "bob", .isAdmin = True})
+            db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "bob", .SessionID = "s1", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
+            Dim settings As New RemoteServerSettings With {.webservport = 18576, .db = db}
+            Dim http As New Http(New List(Of CCUtilities.TCP_Client), "", db, settings, Nothing, Nothing, False) With {.logger = log4net.LogManager.GetLogger("StreamTests")}
+            Dim srv = Mp3Server(18575, "239.192.0.11", http.LameList)
+            Try
+                SendTone("239.192.0.11", 4)
+                Dim a = [Get](18575, "/src?guid=a"), b = [Get](18575, "/src?guid=b")
+                Read(a, 192) : Read(b, 192)
+                http.UpdateEncoderBitrate(128, "b")
+                ' 128 kbit/s keeps 48 kHz: MPEG-1 frames, bitrate index 9.
+                Dim mp3 = Read(b, 4096)
+                Assert.Contains(Enumerable.Range(0, mp3.Length - 2), Function(i) mp3(i) = &HFF AndAlso mp3(i + 1) = &HFB AndAlso mp3(i + 2) >> 4 = 9)
+                Assert.Equal(&HF3, CInt(Read(a, 192)(1)))
+                Dim wc As New Net.WebClient
+                wc.Headers.Add("Cookie", "JSESSIONID=s1")
+                Dim clients = Newtonsoft.Json.Linq.JObject.Parse(wc.DownloadString("http://127.0.0.1:18576/connectedclients"))("settings")(0)("clients")
+                Assert.Equal({"a mp3 239.192.0.11", "b mp3 239.192.0.11"}, clients.Select(Function(c) $"{c("guid")} {c("type")} {c("source")}").OrderBy(Function(x) x))
+                Read([Get](18576, "/leavesrc?src=239.192.0.11", "s1"), 1)
+                WaitForEmpty(http.LameList)
+                Read(a, 1 << 20) : Read(b, 1 << 20)
+            Finally
+                srv.Stop()
+                http.Stop()
+            End Try
+        End Using
     End Sub
 
     Private Class OpusBehindTheCheck
@@ -178,13 +229,21 @@ Public Class StreamTests
             Dim srv As New WebSocketServer(IPAddress.Loopback, 18574)
             srv.AddWebSocketService(Of rpsocket)("/opus", Function() New rpsocket(New RemoteServerSettings With {.db = db}))
             srv.Start()
-            Dim received As New BlockingCollection(Of WebSocketSharp.MessageEventArgs)
             Try
-                Using ws = Connect("ws://127.0.0.1:18574/opus", received, "s1")
-                    Assert.Equal("Authentication Successful for bob", NextText(received))
-                    Assert.Equal("Encoder_Rate=64000", NextText(received))
-                    Assert.Equal("Licence=Not Valid", NextText(received))
-                End Using
+                ' A raw client: websocket-sharp's own drops the messages still queued when the close comes.
+                Dim ns = [Get](18574, "/opus", "s1", $"Upgrade: websocket{vbCrLf}Connection: Upgrade{vbCrLf}Sec-WebSocket-Key: dGhlIHNhbXBsZSBub25jZQ=={vbCrLf}Sec-WebSocket-Version: 13{vbCrLf}")
+                Dim response = ""
+                Do Until response.EndsWith(vbCrLf & vbCrLf)
+                    response &= ChrW(Read(ns, 1)(0))
+                Loop
+                Dim texts As New List(Of String)
+                Do
+                    Dim head = Read(ns, 2)
+                    Dim payload = Read(ns, head(1))
+                    If head(0) <> &H81 Then Exit Do
+                    texts.Add(Text.Encoding.UTF8.GetString(payload))
+                Loop
+                Assert.Equal({"Authentication Successful for bob", "Encoder_Rate=64000", "Licence=Not Valid"}, texts)
             Finally
                 srv.Stop()
             End Try

@@ -235,7 +235,7 @@ Partial Public Class Http
                 New JProperty("source", rp.currentsource),
                 New JProperty("user", rp.user.Username),
                     New JProperty("guid", rp._guid),
-                    New JProperty("sessionid", rp.cuser.cookie.SessionID),
+                    New JProperty("sessionid", rp.sessionid),
                     New JProperty("ip", rp.EndPoint),
                        New JProperty("type", "opus")
                 ))
