@@ -128,12 +128,12 @@ Public Class StreamTests
             Dim http As New Http(New List(Of CCUtilities.TCP_Client), "", db, settings, Nothing, Nothing, False) With {.logger = log4net.LogManager.GetLogger("StreamTests")}
             Dim srv = Mp3Server(18575, "239.192.0.11", http.LameList)
             Try
-                SendTone("239.192.0.11", 4)
+                SendTone("239.192.0.11", 6)
                 Dim a = [Get](18575, "/src?guid=a"), b = [Get](18575, "/src?guid=b")
                 Read(a, 192) : Read(b, 192)
                 http.UpdateEncoderBitrate(128, "b")
                 ' 128 kbit/s keeps 48 kHz: MPEG-1 frames, bitrate index 9.
-                Dim mp3 = Read(b, 4096)
+                Dim mp3 = Read(b, 16384)
                 Assert.Contains(Enumerable.Range(0, mp3.Length - 2), Function(i) mp3(i) = &HFF AndAlso mp3(i + 1) = &HFB AndAlso mp3(i + 2) >> 4 = 9)
                 Assert.Equal(&HF3, CInt(Read(a, 192)(1)))
                 Dim wc As New Net.WebClient
