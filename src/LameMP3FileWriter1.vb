@@ -35,8 +35,8 @@ Namespace DordaTro.RemotePlay
             Me.preset = preset
             Integer.TryParse(bitrate, Me.bitrate)
             output = Utils.GetBaseStream(response.httplisenter)
-            encoder = NewEncoder()
             Me.source = New SourceReader(source, settings, soundcard, AddressOf Write)
+            encoder = NewEncoder()
         End Sub
 
         ''' <summary>Constant bit rate when one is set (kbit/s), else the preset.</summary>
