@@ -243,7 +243,7 @@ Partial Public Class Http
         col.EnsureIndex(Function(x) x.Username)
         Dim res = col.Find(Function(x) x.Username.Equals(user), 0, Integer.MaxValue)
         If res IsNot Nothing And res.Count > 0 Then
-            col.Delete(res(0).Id)
+            For Each c In res.ToList : col.Delete(c.Id) : Next
             Return True
         Else
             Return False

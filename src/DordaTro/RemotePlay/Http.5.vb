@@ -57,13 +57,13 @@ Partial Public Class Http
     ''' </summary>
     Function AuthenticateUser(path As String, user As String, pass As String) As String
         logger.Info("Attempting user " & user & " authentication...")
+        Try
         Dim fqdn As String = GetFQDN(path)
 
         ' Creating the entry does not contact the server; the bind, and any bad-credential error,
         ' happens at FindOne inside the Try.
         Dim entry As New DirectoryEntry("LDAP://" & fqdn, user, pass, AuthenticationTypes.Secure)
 
-        Try
             Dim search As New DirectorySearcher(entry)
             Dim result As SearchResult = search.FindOne()
             logger.Info("User authentication successful.")
