@@ -36,9 +36,10 @@ Namespace DordaTro.RemotePlay
             Dim page As String = Nothing
             Dim answer As String = Nothing
             Dim reload As Boolean = False, restart As Boolean = False
+            Dim body = Function() If(GetRequestPostData(req), "")
             Try
                 If reqpath = "/" Or reqpath = "/login.html" Then
-                    page = processintialGet(If(GetRequestPostData(req), ""), Nothing, res)
+                    page = processintialGet(body(), Nothing, res)
                 ElseIf reqpath = "/guestlogin" Then
                     page = If(settings.allowGuestLogin, GuestLogin(res), sendLoginFormError(Nothing, "Guest Login Disabled"))
                 ElseIf reqpath = "/logout" Then
@@ -46,9 +47,9 @@ Namespace DordaTro.RemotePlay
                     res.httplisenter.AppendCookie(New WebSocketSharp.Net.Cookie("JSESSIONID", ""))
                     page = sendLoginForm()
                 ElseIf reqpath = "/oauth/token" Then
-                    answer = IssueToken(HttpUtility.ParseQueryString(If(GetRequestPostData(req), "")), res)
+                    answer = IssueToken(HttpUtility.ParseQueryString(body()), res)
                 ElseIf reqpath = "/getuserpresets" Then
-                    answer = If(checkIsLoggedIn(cookie), SavePresets(cookie, GetRequestPostData(req), res), Refuse(res, 401, "Unauthorized"))
+                    answer = If(checkIsLoggedIn(cookie), SavePresets(cookie, body(), res), Refuse(res, 401, "Unauthorized"))
                 ElseIf reqpath.StartsWith("/api/") AndAlso Not adminRoutes.Contains(reqpath) Then
                     If checkIsLoggedIn(cookie) OrElse CheckBearerToken(req, "Write").isSuccess OrElse AuthenticateFromBasicAuth(req) Then
                         ProcessApiPost(req, res.httplisenter)
@@ -58,22 +59,22 @@ Namespace DordaTro.RemotePlay
                 ElseIf adminRoutes.Contains(reqpath) AndAlso Not checkIsLoggedInandAdmin(cookie) Then
                     answer = Refuse(res, 401, "Unauthorized")
                 ElseIf reqpath = "/users" Then
-                    answer = PostRecord(Of rpuser)(JObject.Parse(GetRequestPostData(req)), res, "users", "Username", "Username", "Password", "isAdmin", "adUser", "adGroup", "localSources")
+                    answer = PostRecord(Of rpuser)(JObject.Parse(body()), res, "users", "Username", "Username", "Password", "isAdmin", "adUser", "adGroup", "localSources")
                 ElseIf reqpath = "/customlists" Then
-                    answer = PostRecord(Of RPList)(JObject.Parse(GetRequestPostData(req)), res, "customlists", "ListName", "ListName", "TreeList", "AllowedUsers")
+                    answer = PostRecord(Of RPList)(JObject.Parse(body()), res, "customlists", "ListName", "ListName", "TreeList", "AllowedUsers")
                 ElseIf reqpath = "/getdevicebackup" Then
-                    answer = PostRecord(Of RPDeviceCred)(JObject.Parse(GetRequestPostData(req)), res, "devicebackup", "DeviceIP", "DeviceIP", "DeviceName", "User", "Password")
+                    answer = PostRecord(Of RPDeviceCred)(JObject.Parse(body()), res, "devicebackup", "DeviceIP", "DeviceIP", "DeviceName", "User", "Password")
                 ElseIf reqpath = "/getapikeys" Then
-                    answer = PostRecord(Of apiuser)(JObject.Parse(GetRequestPostData(req)), res, "apiusers", "ClientID", "ClientID", "Read", "Write")
+                    answer = PostRecord(Of apiuser)(JObject.Parse(body()), res, "apiusers", "ClientID", "ClientID", "Read", "Write")
                 ElseIf reqpath = "/serversettings" Then
-                    answer = SaveServerSettings(JObject.Parse(GetRequestPostData(req)), reload, restart)
+                    answer = SaveServerSettings(JObject.Parse(body()), reload, restart)
                 ElseIf reqpath = "/testemail" Then
                     res.httplisenter.ContentType = "text/plain"
                     data = System.Text.Encoding.UTF8.GetBytes(Helpers.TestEmail())
                 ElseIf reqpath = "/getcerts" Then
                     answer = PostCertificate(req, res, reload)
                 ElseIf reqpath = "/api/federation/servers" Then
-                    answer = PostFederatedServer(JObject.Parse(GetRequestPostData(req)), res)
+                    answer = PostFederatedServer(JObject.Parse(body()), res)
                 ElseIf reqpath = "/getFirmware" Then
                     Dim name = PlainFileName(req.QueryString("name"))
                     If name Is Nothing Then
@@ -85,9 +86,9 @@ Namespace DordaTro.RemotePlay
                         answer = New JObject From {{"status", "uploaded"}, {"Name", name}}.ToString
                     End If
                 ElseIf reqpath = "/getdeviceschedules" Then
-                    answer = RequestDeviceTask(JObject.Parse(GetRequestPostData(req)), res)
+                    answer = RequestDeviceTask(JObject.Parse(body()), res)
                 End If
-            Catch ex As Exception When TypeOf ex Is JsonException Or TypeOf ex Is ArgumentException Or TypeOf ex Is FormatException
+            Catch ex As Exception When TypeOf ex Is JsonException Or TypeOf ex Is FormatException
                 answer = Refuse(res, 400, ex.Message)
             Catch ex As Exception
                 logger.Error("ProcessPost " & reqpath & ": " & ex.Message, ex)
@@ -142,8 +143,8 @@ Namespace DordaTro.RemotePlay
                 If rec Is Nothing Then Return Refuse(res, 404, "Not found")
                 If TypeOf rec Is rpuser Then expireSessionfromUser(rec.Username)
                 If action = "delete" Then
-                    col.Delete(rec.Id)
-                    Return New JObject From {{"status", "deleted"}, {"Id", rec.Id}}.ToString
+                    col.Delete(CInt(rec.Id))
+                    Return New JObject From {{"status", "deleted"}, {"Id", CInt(rec.Id)}}.ToString
                 End If
             Else
                 Return Refuse(res, 400, "Missing action")
@@ -163,15 +164,15 @@ Namespace DordaTro.RemotePlay
             If action = "add" Then
                 If TypeOf rec Is apiuser Then
                     rec.Secret = GetApiSecret()
-                    answer("ClientID") = rec.ClientID
-                    answer("Secret") = rec.Secret
+                    answer("ClientID") = CStr(rec.ClientID)
+                    answer("Secret") = CStr(rec.Secret)
                 End If
                 col.Insert(DirectCast(rec, T))
                 answer("status") = "added"
             Else
                 col.Update(DirectCast(rec, T))
             End If
-            answer("Id") = rec.Id
+            answer("Id") = CInt(rec.Id)
             Return answer.ToString
         End Function
 
@@ -211,7 +212,7 @@ Namespace DordaTro.RemotePlay
         ''' Saves the logged-in user's presets (a JSON array) where GET /getuserpresets reads them.
         ''' </summary>
         Private Function SavePresets(cookie As ExtendedCookie, body As String, res As DordaTroHttpListnerResponse) As String
-            JArray.Parse(If(body, ""))
+            JArray.Parse(body)
             Dim user = getUserFromCookie(cookie.user.Username)
             If user IsNot Nothing Then
                 user.presets = body
