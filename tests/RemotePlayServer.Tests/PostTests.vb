@@ -19,11 +19,13 @@ Public Class PostServer
     Public AdminSession As String, UserSession As String
     Public Events As New List(Of String)
     Private ReadOnly dbFile As String = Path.GetTempFileName
+    Private ReadOnly settingsFile As String = Path.Combine(Folder, "Settings.xml")
+    Private ReadOnly settingsKept As String = File.ReadAllText(settingsFile)
 
     Sub New()
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start() : Port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
-        File.WriteAllText(Path.Combine(Folder, "Settings.xml"), "<configuration><globalSettings><webPort>" & Port &
+        File.WriteAllText(settingsFile, "<configuration><globalSettings><webPort>" & Port &
             "</webPort><siteName>test</siteName><useSSL>False</useSSL><sslCertPath></sslCertPath><sslCertPass></sslCertPass></globalSettings></configuration>")
         Settings.logger = log4net.LogManager.GetLogger("PostTests")
         Settings.webservport = Port : Settings.site = "test" : Settings.axiabind = "127.0.0.1" : Settings.ctlport = "0"
@@ -93,6 +95,10 @@ Public Class PostServer
         Http.Stop()
         Db.Dispose()
         File.Delete(dbFile)
+        File.WriteAllText(settingsFile, settingsKept)
+        For Each made In {"EmailSettings.json", "site.pfx", "firmware/xnode.bin"}
+            File.Delete(Path.Combine(Folder, made))
+        Next
     End Sub
 End Class
 
