@@ -240,7 +240,8 @@ Public Class Helpers
 
         Dim smtp As New MailKit.Net.Smtp.SmtpClient(New Log4NetProtocolLogger(RemotePlayServer.logger))
         Try
-            smtp.Connect(email.server, 0, SecureSocketOptions.Auto)
+            smtp.Connect(email.server, CInt(Val(email.port)), SecureSocketOptions.Auto)
+            If mailsettings.Server.auth Then smtp.Authenticate(mailsettings.Server.user, mailsettings.Server.pass)
             smtp.Send(email.msg)
             smtp.Disconnect(True)
 
