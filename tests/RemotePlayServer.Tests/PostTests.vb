@@ -111,6 +111,37 @@ Public Class PostTests
     End Sub
 
     <Fact>
+    Public Sub LoginGuestLoginAndLogout()
+        Dim form = Function(body As String) s.Send("POST", "/login.html", body, contentType:="application/x-www-form-urlencoded")
+        Dim ok = form("member_name=admin&member_password=pw&remember=on")
+        Assert.Equal(200, ok.Status)
+        Assert.Contains("id=""logout""", ok.Body)
+        Dim sid = ok.SetCookie.Split(";"c)(0).Replace("JSESSIONID=", "")
+        Assert.Equal("admin", Utils.getTokenBySessionID(s.Db, sid).Username)
+        Assert.Contains("Error Wrong Password", form("member_name=admin&member_password=nope").Body)
+        Assert.Contains("Error in Form", form("member_name=admin").Body)
+        Assert.Contains("Error in Username or Password", form("member_name=nobody&member_password=x").Body)
+        ' A directory user: no directory here (WMI throws under Mono), so the login form shows the error.
+        s.AddUser("dirk", "", False, adUser:=True)
+        Dim ad = form("member_name=CORP\dirk&member_password=x")
+        Assert.Equal(200, ad.Status)
+        Assert.Contains("frmLogin", ad.Body)
+        Assert.Null(ad.SetCookie)
+
+        Dim guest = s.Post("/guestlogin", "")
+        Assert.Contains("id=""logout""", guest.Body)
+        Assert.DoesNotContain("menu_settings", guest.Body)
+        Assert.NotNull(guest.SetCookie)
+        s.Settings.allowGuestLogin = False
+        Assert.Contains("Guest Login Disabled", s.Post("/guestlogin", "").Body)
+        s.Settings.allowGuestLogin = True
+
+        Dim out = s.Post("/logout", "", sid)
+        Assert.Contains("frmLogin", out.Body)
+        Assert.Null(Utils.getTokenBySessionID(s.Db, sid))
+    End Sub
+
+    <Fact>
     Public Sub RefusesWithoutLoginOrAdmin()
         For Each route In {"/users", "/customlists", "/serversettings", "/getapikeys", "/getcerts", "/api/federation/servers", "/getdevicebackup", "/getFirmware?name=x", "/getdeviceschedules", "/testemail"}
             Assert.Equal(401, s.Post(route, "{}").Status)
