@@ -157,7 +157,7 @@ Public Class PostTests
     <Fact>
     Public Sub UsersAddChangeDelete()
         Dim added = s.Post("/users", "{""action"":""add"",""Username"":""carol"",""Password"":""c1"",""localSources"":true}", s.AdminSession)
-        Assert.True(added.Status = 200, added.Body)
+        Assert.Equal(200, added.Status)
         Dim id = added.Json()("Id").Value(Of Integer)
         Dim carol = s.Db.GetCollection(Of rpuser)("users").FindById(id)
         Assert.Equal("c1", PasswordHash.Decode(carol.Password))

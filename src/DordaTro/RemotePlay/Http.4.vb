@@ -255,7 +255,8 @@ Partial Public Class Http
 
         Dim col = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.SessionID)
-        Dim res = col.Find(Function(x) x.SessionID.Equals(header.cookie("JSESSIONID").Value), 0, Integer.MaxValue)
+        Dim sid = header.cookie("JSESSIONID").Value
+        Dim res = col.Find(Function(x) x.SessionID.Equals(sid), 0, Integer.MaxValue)
         If res IsNot Nothing And res.Count > 0 Then
             col.Delete(res(0).Id)
         End If
