@@ -36,4 +36,10 @@ Public Class UtilsTests
         Assert.Null(Utils.TryLoadCert(New RemoteServerSettings With {.sslcertpath = "missing.pfx"}))
         Assert.Null(Utils.TryLoadCert(New RemoteServerSettings))
     End Sub
+
+    <Fact>
+    Public Sub LivewireValuesAreReadMostSignificantFirst()
+        Assert.Equal("239.192.0.7", Common.GetIp(&HEFC00007).ToString)
+        Assert.Equal("Mic", Common.GetString(New Byte() {77, 105, 99, 0, 0}))
+    End Sub
 End Class
