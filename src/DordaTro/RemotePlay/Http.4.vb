@@ -243,7 +243,7 @@ Partial Public Class Http
         col.EnsureIndex(Function(x) x.Username)
         Dim res = col.Find(Function(x) x.Username.Equals(user), 0, Integer.MaxValue)
         If res IsNot Nothing And res.Count > 0 Then
-            col.Delete(res(0).Id)
+            For Each c In res.ToList : col.Delete(c.Id) : Next
             Return True
         Else
             Return False
@@ -255,7 +255,8 @@ Partial Public Class Http
 
         Dim col = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.SessionID)
-        Dim res = col.Find(Function(x) x.SessionID.Equals(header.cookie("JSESSIONID").Value), 0, Integer.MaxValue)
+        Dim sid = header.cookie("JSESSIONID").Value
+        Dim res = col.Find(Function(x) x.SessionID.Equals(sid), 0, Integer.MaxValue)
         If res IsNot Nothing And res.Count > 0 Then
             col.Delete(res(0).Id)
         End If
