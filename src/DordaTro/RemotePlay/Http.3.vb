@@ -838,7 +838,7 @@ Partial Public Class Http
 
                             ' Check user permissions for the custom list
                             If customList.AllowedUsers.Count > 0 Then
-                                If Not customList.AllowedUsers.Contains(User._guid) And listUser.isAdmin = False Then
+                                If Not customList.AllowedUsers.Contains(listUser._guid) And listUser.isAdmin = False Then
                                     rawurl = "login.html"
                                 End If
                             End If
