@@ -107,4 +107,17 @@ Public Class WebPagesTests
         Assert.Contains(".fa", [Get]("/fonts/fontello"))
         Assert.NotEmpty([Get]("/favicon.ico"))
     End Sub
+
+    <Fact>
+    Public Sub AdminRoutesRedirectOthersToTheLoginPage()
+        For Each session In {"bob-sid", ""}
+            Dim request = DirectCast(WebRequest.Create("http://127.0.0.1:" & port & "/settings"), HttpWebRequest)
+            request.AllowAutoRedirect = False
+            request.Headers.Add("Cookie", "JSESSIONID=" & session)
+            Using response = DirectCast(request.GetResponse(), HttpWebResponse)
+                Assert.Equal(HttpStatusCode.Redirect, response.StatusCode)
+                Assert.Equal("http://127.0.0.1:" & port & "/login.html", response.Headers("Location"))
+            End Using
+        Next
+    End Sub
 End Class

@@ -1208,7 +1208,7 @@ Partial Public Class Http
                 Else
 
                     response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
-                    response.httplisenter.RedirectLocation = "login.html"
+                    response.httplisenter.RedirectLocation = New Uri(request.Url, "/login.html").ToString
 
 
                 End If
@@ -1305,7 +1305,8 @@ Partial Public Class Http
         End If
 
 
-        If buffer Is Nothing Then
+        ' A redirect to the login page is answered as it is, without looking for a file.
+        If buffer Is Nothing AndAlso response.httplisenter.StatusCode <> 302 Then
 
             Dim fn As String = rawurl.Replace("/", ".")
             Dim filename As String() = fn.Split(".")
@@ -1366,6 +1367,8 @@ Partial Public Class Http
         End If
 
 
+        ' A redirect, a refusal or a missing file leaves no body; the headers still have to go out.
+        If buffer Is Nothing Then buffer = New Byte() {}
         response.httplisenter.ContentLength64 = buffer.Length
         response.httplisenter.Close(buffer, True)
 
