@@ -60,7 +60,7 @@ Public Class DeviceManagementTests
         Assert.False(failed)
 
         ' Where /downloadfile and /previewfile look, listed by SearchFiles for the device.
-        Dim files = Helpers.SearchFiles(Path.Combine(My.Application.Info.DirectoryPath, "deviceBackups"), "127.0.0.1")
+        Dim files = Helpers.SearchFiles(Path.Combine(My.Application.Info.DirectoryPath, "deviceBackups"), "[Studio] 127.0.0.1")
         Dim file = files.OrderBy(Function(f) f.DateModified).Last
         Assert.EndsWith("[Studio] 127.0.0.1.xml", file.Name)
         Dim xml = IO.File.ReadAllText(file.FullPath)

@@ -45,6 +45,7 @@ Public Class FederationFixture
     Public Function Send(method As String, path As String, Optional withCookie As Boolean = True) As Tuple(Of Integer, String)
         Dim req = DirectCast(WebRequest.Create("http://127.0.0.1:" & WebPort & path), HttpWebRequest)
         req.Method = method
+        req.KeepAlive = False
         If withCookie Then req.Headers.Add("Cookie", "JSESSIONID=" & Sid)
         Dim res As HttpWebResponse
         Try

@@ -68,6 +68,7 @@ Public Class PostServer
                   Optional contentType As String = "application/json", Optional auth As String = Nothing) As Answer
         Dim req = CType(WebRequest.Create($"http://127.0.0.1:{Port}{path}"), HttpWebRequest)
         req.Method = method
+        req.KeepAlive = False
         If session IsNot Nothing Then req.Headers.Add("Cookie", "JSESSIONID=" & session)
         If auth IsNot Nothing Then req.Headers.Add("Authorization", auth)
         If method = "POST" Then
@@ -222,7 +223,9 @@ Public Class PostTests
         Assert.True(File.Exists(Path.Combine(s.Folder, "site.pfx")))
         s.Events.Clear()
         Assert.Equal(200, s.Post("/getcerts?activate=" & up.Json()("Id").ToString, "", s.AdminSession).Status)
-        Assert.Equal({"reload"}, s.Events)
+        ' The reload is raised once the answer has gone out.
+        Threading.SpinWait.SpinUntil(Function() s.Events.Count > 0, 5000)
+        Assert.Equal({"reload"}, s.Events.ToArray)
         Assert.NotNull(Utils.TryLoadCert(s.Settings))
         Assert.True(s.Db.GetCollection(Of sslcertificates)("sslcertificates").FindAll.Single(Function(c) c.isActive).Filename = "site.pfx")
         s.Settings.usessl = False : s.Settings.sslcertpath = "" : s.Http.SaveSettings()
