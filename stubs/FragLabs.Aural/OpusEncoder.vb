@@ -10,7 +10,6 @@ End Namespace
 
 Namespace FragLabs.Aural.Encoding
     Public Class OpusEncoder
-        Implements IDisposable
         Private ReadOnly _enc As Concentus.IOpusEncoder
         Private ReadOnly _channels As Integer
 
@@ -47,9 +46,5 @@ Namespace FragLabs.Aural.Encoding
             Buffer.BlockCopy(outBuf, 0, result, 0, encodedLength)
             Return result
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            TryCast(_enc, IDisposable)?.Dispose()
-        End Sub
     End Class
 End Namespace

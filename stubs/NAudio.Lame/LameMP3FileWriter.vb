@@ -6,14 +6,8 @@ Imports System.Runtime.InteropServices
 Imports NAudio.Wave
 
 Namespace NAudio.Lame
-    ''' <summary>lame.h's preset_mode values.</summary>
+    ''' <summary>lame.h's preset_mode values of the V presets.</summary>
     Public Enum LAMEPreset As Integer
-        ABR_32 = 32
-        ABR_64 = 64
-        ABR_128 = 128
-        ABR_160 = 160
-        ABR_256 = 256
-        ABR_320 = 320
         V9 = 410
         V8 = 420
         V7 = 430
@@ -24,10 +18,6 @@ Namespace NAudio.Lame
         V2 = 480
         V1 = 490
         V0 = 500
-        STANDARD = 1001
-        EXTREME = 1002
-        INSANE = 1003
-        MEDIUM = 1006
     End Enum
 
     ''' <summary>Encodes the 16-bit PCM written to it as MP3 into the output stream.</summary>
@@ -49,8 +39,6 @@ Namespace NAudio.Lame
         <DllImport(LameLib, CallingConvention:=CallingConvention.Cdecl)> Private Shared Function lame_init_params(gfp As IntPtr) As Integer
         End Function
         <DllImport(LameLib, CallingConvention:=CallingConvention.Cdecl)> Private Shared Function lame_encode_buffer_interleaved(gfp As IntPtr, pcm As Short(), samplesPerChannel As Integer, mp3buf As Byte(), size As Integer) As Integer
-        End Function
-        <DllImport(LameLib, CallingConvention:=CallingConvention.Cdecl)> Private Shared Function lame_encode_buffer(gfp As IntPtr, left As Short(), right As Short(), samples As Integer, mp3buf As Byte(), size As Integer) As Integer
         End Function
         <DllImport(LameLib, CallingConvention:=CallingConvention.Cdecl)> Private Shared Function lame_encode_flush(gfp As IntPtr, mp3buf As Byte(), size As Integer) As Integer
         End Function
@@ -75,7 +63,7 @@ Namespace NAudio.Lame
         End Sub
 
         Private Sub New(outStream As Stream, format As WaveFormat, configure As Action(Of IntPtr))
-            If format.Encoding <> WaveFormatEncoding.Pcm OrElse format.BitsPerSample <> 16 Then Throw New ArgumentException("Only 16-bit PCM input is supported", NameOf(format))
+            If format.Encoding <> WaveFormatEncoding.Pcm OrElse format.BitsPerSample <> 16 OrElse format.Channels <> 2 Then Throw New ArgumentException("Only 16-bit stereo PCM input is supported", NameOf(format))
             _out = outStream
             _channels = format.Channels
             _gfp = lame_init()
@@ -90,7 +78,7 @@ Namespace NAudio.Lame
             System.Buffer.BlockCopy(buffer, offset, pcm, 0, pcm.Length * 2)
             Dim samples = pcm.Length \ _channels
             Dim mp3(CInt(1.25 * samples) + 7200 - 1) As Byte
-            Dim n = If(_channels = 1, lame_encode_buffer(_gfp, pcm, pcm, samples, mp3, mp3.Length), lame_encode_buffer_interleaved(_gfp, pcm, samples, mp3, mp3.Length))
+            Dim n = lame_encode_buffer_interleaved(_gfp, pcm, samples, mp3, mp3.Length)
             If n > 0 Then _out.Write(mp3, 0, n)
         End Sub
 
