@@ -49,7 +49,6 @@ Public Class Helpers
         Using pfx As New System.IO.MemoryStream()
             store.Save(pfx, pfxPassword.ToCharArray, New Org.BouncyCastle.Security.SecureRandom())
             Dim certificate = New X509Certificate2(pfx.ToArray, pfxPassword, X509KeyStorageFlags.Exportable)
-            certificate.FriendlyName = "RemotePlay Self-Signed Certificate"
             Return certificate
         End Using
     End Function
