@@ -32,10 +32,10 @@ Public Class Helpers
         Dim certificateRequest As New Org.BouncyCastle.X509.X509V3CertificateGenerator()
         Dim subject As New Org.BouncyCastle.Asn1.X509.X509Name("CN=" & host)
 
-            Dim startDate As DateTimeOffset = DateTimeOffset.Now
-            Dim endDate As DateTimeOffset = startDate.AddYears(1)
+        Dim startDate As DateTimeOffset = DateTimeOffset.Now
+        Dim endDate As DateTimeOffset = startDate.AddYears(1)
 
-            Dim serialNumber As Byte() = BitConverter.GetBytes(DateTime.Now.Ticks)
+        Dim serialNumber As Byte() = BitConverter.GetBytes(DateTime.Now.Ticks)
         certificateRequest.SetSerialNumber(New Org.BouncyCastle.Math.BigInteger(1, serialNumber))
         certificateRequest.SetIssuerDN(subject)
         certificateRequest.SetSubjectDN(subject)
@@ -163,7 +163,7 @@ Public Class Helpers
     ''' result.
     ''' </summary>
     Friend Shared Function createNewDirectory() As String
-        Dim newDirectory = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "deviceBackups", DateTime.Now.ToString(RpServer.settings.timeformat))
+        Dim newDirectory = My.Application.Info.DirectoryPath & "\deviceBackups\" & DateTime.Now.ToString(RpServer.settings.timeformat)
         Dim di As New System.IO.DirectoryInfo(newDirectory)
         Try
             If Not di.Exists Then
@@ -185,7 +185,7 @@ Public Class Helpers
         RpServer.logger.Info("[DeviceBackup] - Loading Backup Urls from backurls.xml")
         ' A missing or malformed file throws to the caller. URLs are appended without removing
         ' duplicates.
-        xmlDoc.Load(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "backupurls.xml"))
+        xmlDoc.Load(My.Application.Info.DirectoryPath & "\backupurls.xml")
 
         Dim nodes As XmlNodeList = xmlDoc.SelectNodes("/urls/url")
 
@@ -208,7 +208,7 @@ Public Class Helpers
                 }
             ' The name has a month without a leading zero and a minute-level time. A second backup
             ' of the same device and IP in the same minute gets the same path.
-            Dim xmlWriter As XmlWriter = XmlWriter.Create(System.IO.Path.Combine(newDirectory, $"{DateTime.Now.ToString("yyyy-M-dd_HH-mm")} [{devn}] {ip}.xml"), settings)
+            Dim xmlWriter As XmlWriter = XmlWriter.Create($"{newDirectory}\{DateTime.Now.ToString("yyyy-M-dd_HH-mm")} [{devn}] {ip}.xml", settings)
             xmlDoc.Save(xmlWriter)
             xmlWriter.Close()
             xmlDoc = Nothing
