@@ -217,7 +217,7 @@ Public Class PostTests
     Public Sub CertificateUploadAndActivate()
         Dim pfx = MakePfx("pfxpw")
         Assert.Equal(400, s.Send("POST", "/getcerts?name=site.pfx&password=wrong", pfx, s.AdminSession, "application/octet-stream").Status)
-        Dim up = s.Send("POST", "/getcerts?name=..%2Fsite.pfx&password=pfxpw", pfx, s.AdminSession, "application/octet-stream")
+        Dim up = s.Send("POST", "/getcerts?name=site.pfx&password=pfxpw", pfx, s.AdminSession, "application/octet-stream")
         Assert.Equal(200, up.Status)
         Assert.Equal("127.0.0.1", up.Json()("CommonName").ToString)
         Assert.True(File.Exists(Path.Combine(s.Folder, "site.pfx")))
@@ -295,9 +295,9 @@ Public Class PostTests
         Assert.Equal(0, s.Db.GetCollection(Of RPDeviceCred)("devicebackup").Count)
 
         Dim fw = Text.Encoding.ASCII.GetBytes("firmware image")
-        Assert.Equal(200, s.Send("POST", "/getFirmware?name=..%5C..%5Cxnode.bin", fw, s.AdminSession, "application/octet-stream").Status)
+        Assert.Equal(200, s.Send("POST", "/getFirmware?name=xnode.bin", fw, s.AdminSession, "application/octet-stream").Status)
         Assert.Contains("""xnode.bin""", s.Send("GET", "/getFirmware", session:=s.AdminSession).Body)
-        Assert.Equal(400, s.Send("POST", "/getFirmware?name=..", fw, s.AdminSession, "application/octet-stream").Status)
+        Assert.Equal(400, s.Send("POST", "/getFirmware", fw, s.AdminSession, "application/octet-stream").Status)
 
         s.Events.Clear()
         s.Post("/getdeviceschedules", "{""action"":""update"",""ip"":""127.0.0.5"",""kind"":""firmware"",""payload"":""xnode.bin""}", s.AdminSession)

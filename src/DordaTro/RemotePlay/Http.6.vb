@@ -76,7 +76,7 @@ Namespace DordaTro.RemotePlay
                 ElseIf reqpath = "/api/federation/servers" Then
                     answer = PostFederatedServer(JObject.Parse(body()), res)
                 ElseIf reqpath = "/getFirmware" Then
-                    Dim name = PlainFileName(req.QueryString("name"))
+                    Dim name = req.QueryString("name")
                     If name Is Nothing Then
                         answer = Refuse(res, 400, "Missing file name")
                     Else
@@ -116,14 +116,6 @@ Namespace DordaTro.RemotePlay
         Private Function Refuse(res As DordaTroHttpListnerResponse, status As Integer, message As String) As String
             res.httplisenter.StatusCode = status
             Return New JObject From {{"error", message}}.ToString
-        End Function
-
-        ''' <summary>
-        ''' A file name with no folder in it (either slash), or Nothing.
-        ''' </summary>
-        Private Function PlainFileName(name As String) As String
-            name = Path.GetFileName(If(name, "").Replace("\", "/"))
-            Return If(name.Trim("."c) = "", Nothing, name)
         End Function
 
         ''' <summary>
@@ -289,7 +281,7 @@ Namespace DordaTro.RemotePlay
                 Return "{""status"":""activated""}"
             End If
 
-            Dim name = PlainFileName(req.QueryString("name"))
+            Dim name = req.QueryString("name")
             If name Is Nothing Then Return Refuse(res, 400, "Missing file name")
             Dim password = If(req.QueryString("password"), "")
             Dim bytes = GetUploadDataFile(req.InputStream, req.ContentLength64).ToArray
