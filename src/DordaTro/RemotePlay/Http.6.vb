@@ -252,7 +252,6 @@ Namespace DordaTro.RemotePlay
                 File.WriteAllText(Path.Combine(My.Application.Info.DirectoryPath, "EmailSettings.json"), JsonConvert.SerializeObject(mailsettings, Formatting.Indented))
             End If
             SaveSettings()
-            If Not settings.allowGuestLogin Then expireSessionfromUser("guest")
             reload = settings.webservport <> oldPort OrElse settings.usessl <> oldSsl
             restart = settings.axiabind <> oldBind OrElse settings.ctlport <> oldCtl
             Return "{""status"":""saved""}"
