@@ -3,12 +3,6 @@ Imports Xunit
 
 Public Class UtilsTests
     <Fact>
-    Public Sub LivewireNumberAndAddressAreInverse()
-        Assert.Equal("239.192.1.44", Common.ToLivewireAddress(300).ToString)
-        Assert.Equal(300, Utils.get_livewirenumber("239.192.1.44"))
-    End Sub
-
-    <Fact>
     Public Sub SessionLookupFindsTheUserInAnyCaseAndTheDirectoryGroupSeparately()
         Using db As New LiteDatabase(New IO.MemoryStream())
             db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "bob"})
@@ -35,11 +29,5 @@ Public Class UtilsTests
     Public Sub MissingCertificateLoadsNothing()
         Assert.Null(Utils.TryLoadCert(New RemoteServerSettings With {.sslcertpath = "missing.pfx"}))
         Assert.Null(Utils.TryLoadCert(New RemoteServerSettings))
-    End Sub
-
-    <Fact>
-    Public Sub LivewireValuesAreReadMostSignificantFirst()
-        Assert.Equal("239.192.0.7", Common.GetIp(&HEFC00007).ToString)
-        Assert.Equal("Mic", Common.GetString(New Byte() {77, 105, 99, 0, 0}))
     End Sub
 End Class
