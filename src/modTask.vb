@@ -46,9 +46,7 @@ Public Class TaskManager
 
         ' Original loop for tasks waiting to be started
         SyncLock _tasks
-            ' _currentRunning keeps finished tasks until they are a week old, so this count
-            ' includes finished entries, not only running ones.
-            If _tasks.Count > 0 AndAlso _currentRunning.Count < _maxConcurrency Then
+            If _tasks.Count > 0 AndAlso _semaphore.CurrentCount > 0 Then
                 Dim taskPair As (ITask, CancellationTokenSource) = Nothing
                 If _tasks.TryDequeue(taskPair) Then
                     Dim task As ITask = taskPair.Item1
