@@ -18,14 +18,6 @@ Public NotInheritable Class DeviceManagement
     Public Shared patterns As New JArray
     Public Shared terminals As New Dictionary(Of String, AxiaDeviceManagementPattern)
 
-    ''' <summary>The device passwords stay out of "deviceSchedule" (and /getdeviceschedules).</summary>
-    Shared Sub New()
-        LiteDB.BsonMapper.Global.Entity(Of XMLTask).Ignore(Function(t) t.Password)
-        LiteDB.BsonMapper.Global.Entity(Of XMLRestoreTask).Ignore(Function(t) t.Password)
-        LiteDB.BsonMapper.Global.Entity(Of XMLBackupTask).Ignore(Function(t) t.Password)
-        LiteDB.BsonMapper.Global.Entity(Of FirmwareTask).Ignore(Function(t) t.Password)
-    End Sub
-
     ''' <summary>
     ''' Reads devicepatterns.json beside the program and matches the terminals known now and those
     ''' the Livewire client reports later. The start hands the result to Http.
@@ -83,6 +75,10 @@ Public NotInheritable Class DeviceManagement
 
     ''' <summary>Http's requestDeviceUpdate: kind "firmware", "xml" or "restore" (payload is a backup file name).</summary>
     Public Shared Sub OnRequestDeviceUpdate(ip As String, kind As String, payload As String, startTime As Date)
+        If Not EPLicence.DeviceMgmt Then
+            RpServer.logger.Info("[TaskManager] - No Valid Licence found for Device Management")
+            Return
+        End If
         Dim device As AxiaDeviceManagementPattern = Nothing
         terminals.TryGetValue(ip, device)
         Dim c = Credentials(ip)
@@ -136,7 +132,7 @@ Public NotInheritable Class DeviceManagement
 
     ''' <summary>
     ''' E-mails mailTo when a task completes or fails and mailsettings.Server asks for that notice
-    ''' (backup: XMLBackupTask, firmware: FirmwareTask, restore: the XML tasks). Also Http's SendEmail.
+    ''' (backup: XMLBackupTask, firmware: FirmwareTask, restore: the XML tasks).
     ''' </summary>
     Public Shared Sub SendNotice(sender As Object, e As TaskStatusChangedEventArgs)
         Dim s = mailsettings?.Server
