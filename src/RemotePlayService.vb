@@ -112,7 +112,6 @@ Public Class RemotePlayService
         logger?.Info("[RemotePlay] - Stopped")
     End Sub
 
-    ''' <summary>Starts Http again with the current settings (a new port or certificate).</summary>
     ''' <summary>
     ''' Http with the current settings (port, certificate), its event handlers and device management's.
     ''' </summary>
@@ -130,7 +129,6 @@ Public Class RemotePlayService
         http.federationManager = federationManager
         AddHandler http.RestartServices, Sub() Http.RestartService(ServiceName, 30000)
         AddHandler http.ReloadWebService, AddressOf ReloadWebService
-        AddHandler http.SendEmail, AddressOf DeviceManagement.SendNotice
         DeviceManagement.server = http
         AddHandler http.requestDeviceUpdate, AddressOf DeviceManagement.OnRequestDeviceUpdate
         AddHandler http.requestDeviceDownload, AddressOf DeviceManagement.OnRequestDeviceDownload
