@@ -127,6 +127,7 @@ Namespace DordaTro.RemotePlay
 
             If reqpath.Contains("/deletefirmware") Then
                 If checkIsLoggedIn(cookie) Then
+                    If checkIsLoggedInandAdmin(cookie) Then File.Delete(Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "firmware", req.QueryString("name")))
                     Dim content = sendIndexPageLoggedIn(cookie.user.Username, Nothing)
                     data = System.Text.Encoding.UTF8.GetBytes(content)
                 End If
