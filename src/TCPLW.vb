@@ -131,7 +131,7 @@ Public Class TcpLW
                     ' The name looks like "<date>_HH-mm [devn] ip.xml". The month has no leading
                     ' zero, and the time stops at minutes. Two backups of one device within the
                     ' same minute get the same name, and the later one replaces the file.
-                    Dim writer As XmlWriter = XmlWriter.Create(IO.Path.Combine(directory, datetime1.ToString(format) + " [" + devn + "] " + ip + ".xml"), settings)
+                    Dim writer As XmlWriter = XmlWriter.Create(directory + "\" + datetime1.ToString(format) + " [" + devn + "] " + ip + ".xml", settings)
                     xml.Save(writer)
                     writer.Close()
                     ' Only the file name is passed, not the directory. The event is Shared, so

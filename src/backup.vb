@@ -63,7 +63,7 @@ Imports RemotePlayServer.RPDevices
     End Function
 
     Public Sub createNewDirectory()
-        di = New IO.DirectoryInfo(IO.Path.Combine(My.Application.Info.DirectoryPath, "deviceBackups", DateTime.Now.ToString(timeformat)))
+        di = New IO.DirectoryInfo(My.Application.Info.DirectoryPath & "\deviceBackups\" & DateTime.Now.ToString(timeformat))
         Try
             If Not di.Exists Then
                 logger.Info($"[DeviceBackup] - Create new backup directory - {di.FullName}")
@@ -228,7 +228,7 @@ Public Class deviceHttp
         Dim urllist As List(Of String) = New List(Of String)
         Dim xdoc As New XmlDocument()
         logger.Info("[DeviceBackup] - Loading Backup Urls from backurls.xml")
-        xdoc.Load(IO.Path.Combine(My.Application.Info.DirectoryPath, "backupurls.xml"))
+        xdoc.Load(My.Application.Info.DirectoryPath & "\backupurls.xml")
         Dim nodes = xdoc.SelectNodes("/urls/url")
         If nodes IsNot Nothing Then
             For n = 0 To nodes.Count - 1
@@ -278,7 +278,7 @@ Public Class deviceHttp
             Dim dt As DateTime = DateTime.Now
             Dim format As String = "yyyy-M-dd_HH-mm"
             Dim fileName As String = ToFileNamePart(dt.ToString(format) + " [" + devn + "] " + ip + ".xml")
-            Dim writer As XmlWriter = XmlWriter.Create(IO.Path.Combine(Directory, fileName), settings)
+            Dim writer As XmlWriter = XmlWriter.Create(Directory + "\" + fileName, settings)
 
             xmlDocument.Save(writer)
             writer.Close()
