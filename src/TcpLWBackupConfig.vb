@@ -10,11 +10,11 @@ Public Class TcpLWBackupConfig
     Private _saved As Boolean = False
 
     ''' <summary>
-    ''' The terminal name goes into the file name; a fresh id tells this backup's FileUpdate apart
+    ''' The device type goes into the file name; a fresh id tells this backup's FileUpdate apart
     ''' from those of other TcpLW instances.
     ''' </summary>
     Public Sub New(ip As String, directory As String, deviceType As String, terminalName As String)
-        MyBase.New(ip, directory, terminalName, deviceType, System.Guid.NewGuid.ToString)
+        MyBase.New(ip, directory, deviceType, terminalName, System.Guid.NewGuid.ToString)
         AddHandler TcpLW.FileUpdate, AddressOf OnFileUpdate
         AddHandler Disconnected, AddressOf OnDisconnected
     End Sub
