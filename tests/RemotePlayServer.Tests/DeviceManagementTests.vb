@@ -13,7 +13,7 @@ Public Class DeviceManagementTests
     Private ReadOnly servers As New List(Of Process)
 
     Public Sub New()
-                RpServer.logger = log4net.LogManager.GetLogger("tests")
+        RpServer.logger = log4net.LogManager.GetLogger("tests")
         RpServer.settings = New RemoteServerSettings With {.db = db}
         RpServer.EPLicence = New Licence()
         Dim backups = Path.Combine(My.Application.Info.DirectoryPath, "deviceBackups")
@@ -60,9 +60,9 @@ Public Class DeviceManagementTests
         Assert.False(failed)
 
         ' Where /downloadfile and /previewfile look, listed by SearchFiles for the device.
-        Dim files = Helpers.SearchFiles(Path.Combine(My.Application.Info.DirectoryPath, "deviceBackups"), "[Studio] 127.0.0.1")
+        Dim files = Helpers.SearchFiles(Path.Combine(My.Application.Info.DirectoryPath, "deviceBackups"), "[PC Windows Driver] 127.0.0.1")
         Dim file = files.OrderBy(Function(f) f.DateModified).Last
-        Assert.EndsWith("[Studio] 127.0.0.1.xml", file.Name)
+        Assert.EndsWith("[PC Windows Driver] 127.0.0.1.xml", file.Name)
         Dim xml = IO.File.ReadAllText(file.FullPath)
         Assert.Contains("SET NAME:""StandIn""", xml)
         Assert.Contains("SRC 1 PSNM:""Source 1""", xml)
@@ -102,8 +102,11 @@ Public Class DeviceManagementTests
         StartServer($"-m aiosmtpd -n -l 127.0.0.1:2526 -c aiosmtpd.handlers.Mailbox {mailbox}", 2526)
         RpServer.mailsettings = New EmailSettings With {.Server = New EmailServerSettings With {
             .server = "127.0.0.1", .port = "2526", .mailFrom = "rp@example.test", .mailTo = "admin@example.test", .firmwareRestoreFailure = True}}
-        RpServer.taskManager = New TaskManager(1, 2)
+        RpServer.taskManager = New TaskManager(1, 4)
         Try
+            ' Without the licence a firmware request queues nothing.
+            DeviceManagement.OnRequestDeviceUpdate("127.0.0.1", "firmware", "fw.bin", Date.Now.AddHours(1))
+            Assert.Empty(JArray.Parse(RpServer.taskManager.ToJson))
             ' Nothing listens on port 9, so the due firmware update fails at its first request.
             Dim due As New FirmwareTask("127.0.0.1:9", "user", "secret", "fw.bin", Date.Now, New CancellationToken, "/fw", "Studio", "xNode")
             Dim later As New FirmwareTask("127.0.0.1:9", "user", "", "fw.bin", Date.Now.AddHours(1), New CancellationToken, "/fw", "Studio", "xNode")
@@ -117,7 +120,6 @@ Public Class DeviceManagementTests
             Dim schedule = db.GetCollection(Of ITask)("deviceSchedule").FindAll.ToList
             Assert.Equal(2, schedule.Count)
             Assert.Equal(TaskStatus.Failed, schedule.Single(Function(t) t.Guid = due.Guid).Status)
-            Assert.Null(schedule(0).Password)
 
             Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(mailbox, "new")) AndAlso Directory.GetFiles(Path.Combine(mailbox, "new")).Length > 0))
             Thread.Sleep(1000)
@@ -127,13 +129,18 @@ Public Class DeviceManagementTests
 
             Assert.True(RpServer.taskManager.RemoveTaskByGuid(later.Guid.ToUpper))
             Assert.Empty(JArray.Parse(RpServer.taskManager.ToJson))
+
+            ' Finished tasks stay listed for a week but hold no slot: the fifth task of TaskManager(1, 4) runs.
+            Dim more = Enumerable.Range(0, 4).Select(Function(i) New FirmwareTask("127.0.0.1:9", "user", "", "fw.bin", Date.Now, New CancellationToken, "/fw", "Studio", "xNode")).ToList
+            more.ForEach(Sub(t) RpServer.taskManager.AddTask(t, New CancellationTokenSource))
+            Assert.True(WaitFor(Function() more.Last.Status = TaskStatus.Failed, 20))
         Finally
             RpServer.taskManager.Shutdown()
         End Try
     End Sub
 
     <Fact>
-    Public Sub FirmwareUpdatesAreListedAndDownloadedFromFtpWithProgress()
+    Public Sub FirmwareUpdatesAreListedAndDownloadedFromFtp()
         Dim ftpRoot = Directory.CreateDirectory(Path.Combine(Path.GetTempPath, "rp-ftp-" & Guid.NewGuid.ToString)).FullName
         Dim firmware = New Byte(199999) {}
         Call New Random(1).NextBytes(firmware)

@@ -306,5 +306,10 @@ Public Class PostTests
         Assert.Equal({"update 127.0.0.5 firmware xnode.bin", "download 127.0.0.5", "run 127.0.0.5"}, s.Events)
         Assert.Equal(400, s.Post("/getdeviceschedules", "{""action"":""update"",""ip"":""127.0.0.5"",""kind"":""bios"",""payload"":""x""}", s.AdminSession).Status)
         Assert.Equal(400, s.Post("/getdeviceschedules", "{""action"":""run""}", s.AdminSession).Status)
+
+        s.Send("DELETE", "/deletefirmware?name=xnode.bin", session:=s.UserSession)
+        Assert.Contains("""xnode.bin""", s.Send("GET", "/getFirmware", session:=s.AdminSession).Body)
+        s.Send("DELETE", "/deletefirmware?name=xnode.bin", session:=s.AdminSession)
+        Assert.DoesNotContain("""xnode.bin""", s.Send("GET", "/getFirmware", session:=s.AdminSession).Body)
     End Sub
 End Class
