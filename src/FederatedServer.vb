@@ -148,7 +148,8 @@ Public Class FederationClient
     ''' </summary>
     Private Async Function AuthenticatedGetAsync(endpoint As String) As Task(Of String)
         ' Nothing means the server could not be reached or rejected the call. Exceptions from
-        ' SendAsync, such as a timeout, are not caught here and reach the caller.
+        ' SendAsync, such as a timeout, are not caught here; GetSourcesAsync and
+        ' GetCustomListsAsync catch them.
         If Not Await EnsureAuthenticatedAsync().ConfigureAwait(False) Then
             Return Nothing
         End If
@@ -225,9 +226,17 @@ Public Class FederationClient
     ''' Fetch sources from the remote server
     ''' </summary>
     Public Async Function GetSourcesAsync() As Task(Of String)
-        ' The cache, IsOnline and LastError change only on success. On failure the previous
-        ' cached sources stay as they were.
-        Dim result = Await AuthenticatedGetAsync("/sources").ConfigureAwait(False)
+        ' The cache changes only on success. A request that throws (connection refused,
+        ' timeout) sets IsOnline False and LastError and gives Nothing; the previous cached
+        ' sources stay as they were.
+        Dim result As String = Nothing
+        Try
+            result = Await AuthenticatedGetAsync("/sources").ConfigureAwait(False)
+        Catch ex As Exception
+            _state.LastError = ex.Message
+            _state.IsOnline = False
+            _logger.Error($"[Federation] GetSources failed for {_state.Server.Name}: {ex.Message}")
+        End Try
         If result IsNot Nothing Then
             _state.CachedSources = result
             _state.IsOnline = True
@@ -240,7 +249,14 @@ Public Class FederationClient
     ''' Fetch custom lists from the remote server
     ''' </summary>
     Public Async Function GetCustomListsAsync() As Task(Of String)
-        Dim result = Await AuthenticatedGetAsync("/GetCustomLists").ConfigureAwait(False)
+        Dim result As String = Nothing
+        Try
+            result = Await AuthenticatedGetAsync("/GetCustomLists").ConfigureAwait(False)
+        Catch ex As Exception
+            _state.LastError = ex.Message
+            _state.IsOnline = False
+            _logger.Error($"[Federation] GetCustomLists failed for {_state.Server.Name}: {ex.Message}")
+        End Try
         If result IsNot Nothing Then
             _state.CachedCustomLists = result
             _state.IsOnline = True
@@ -469,6 +485,7 @@ Public Class FederationManager
         ' The same state object is placed in the settings list and handed to the client, so
         ' the client's updates show up in GetServerStatuses. Adding a guid that already exists
         ' replaces its client, but leaves two list entries; Find returns the first of them.
+        server.Url = server.Url.TrimEnd("/"c)
         Dim state As New FederatedServerState With {.Server = server}
         _settings.federatedServers.Add(state)
 
@@ -505,8 +522,8 @@ Public Class FederationManager
         If serverState IsNot Nothing Then
             ' Preserve client_id/secret if not provided in update (to match existing pattern)
             If Not String.IsNullOrEmpty(updated.Name) Then serverState.Server.Name = updated.Name
-            ' A trailing "/" is trimmed because endpoints are appended with a leading "/".
-            ' AddServer stores Url exactly as given.
+            ' A trailing "/" is trimmed because endpoints are appended with a leading "/", as
+            ' in AddServer.
             If Not String.IsNullOrEmpty(updated.Url) Then serverState.Server.Url = updated.Url.TrimEnd("/"c)
             If Not String.IsNullOrEmpty(updated.ClientId) Then serverState.Server.ClientId = updated.ClientId
             If Not String.IsNullOrEmpty(updated.Secret) Then serverState.Server.Secret = updated.Secret
@@ -742,9 +759,8 @@ Public Class FederationManager
 
             ' The fetches run concurrently, and each is bounded by the shared 5 second
             ' timeout. Results come back in the order the clients were enumerated, so remote
-            ' devices are appended after the local ones, server by server. If any fetch
-            ' throws, WhenAll rethrows, and the outer Catch returns the original local JSON
-            ' without the added fields.
+            ' devices are appended after the local ones, server by server. A fetch that fails
+            ' gives Nothing, and only that server is left out.
             Dim results = Await Task.WhenAll(tasks).ConfigureAwait(False)
 
             ' Merge remote sources into local devices

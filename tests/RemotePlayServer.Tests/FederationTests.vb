@@ -91,12 +91,21 @@ Public Class FederationTests
     <Fact>
     Public Sub GetsourcesAndCustomlistsCarryPeerEntriesMarkedRemote()
         Dim server = F.AddPeer("peer-secret")
+        ' A second peer, added with a trailing "/", answers once and then stops.
+        Dim port = FederationFixture.FreePort()
+        Dim stopping = FederationPeer.Peer.Start(port, F.PeerDir)
+        Dim stopped As New FederatedServer With {.Name = "Stopped", .Url = "http://127.0.0.1:" & port & "/", .ClientId = "peer-client", .Secret = "peer-secret"}
+        F.Manager.AddServer(stopped)
+        Assert.Equal(4, JObject.Parse(F.Send("GET", "/getsources").Item2)("devices").Count(Function(d) CBool(d("isRemote"))))
+        stopping.Stop()
         Dim devices = JObject.Parse(F.Send("GET", "/getsources").Item2)("devices")
         Dim remote = devices.Where(Function(d) CBool(d("isRemote"))).ToList()
         Assert.Equal({"Peer Studio A", "Peer Playout"}, remote.Select(Function(d) CStr(d("name"))))
         Assert.All(remote, Sub(d) Assert.Equal(server._guid, CStr(d("serverGuid"))))
         Dim lists = JArray.Parse(F.Send("GET", "/customlists").Item2)
         Assert.Equal({"Peer News", "Peer Sport"}, lists.Where(Function(l) CBool(l("isRemote"))).Select(Function(l) CStr(l("ListName"))))
+        Dim status = JArray.Parse(F.Send("GET", "/api/federation/servers").Item2).Single(Function(s) CStr(s("guid")) = stopped._guid)
+        Assert.False(CBool(status("isOnline")))
     End Sub
 
     <Fact>
