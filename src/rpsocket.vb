@@ -422,8 +422,8 @@ Public Class rpsocket
             dbuser = Utils.getAdGroupFromSessionID(settings.db, rpcookie.SessionID)
         End If
 
-        Context.WebSocket.Send("Authentication Successful for " & rpcookie.Username)
         SetupSession(dbuser, rpcookie)
+        Context.WebSocket.Send("Authentication Successful for " & rpcookie.Username)
         Return True
     End Function
 

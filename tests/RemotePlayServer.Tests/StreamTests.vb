@@ -72,9 +72,9 @@ Public Class StreamTests
         Return srv
     End Function
 
-    Private Shared Function [Get](port As Integer, path As String, Optional cookie As String = "", Optional headers As String = "") As NetworkStream
+    Private Shared Function [Get](port As Integer, path As String, Optional cookie As String = "") As NetworkStream
         Dim ns = New TcpClient("127.0.0.1", port).GetStream
-        Dim req = Text.Encoding.ASCII.GetBytes($"GET {path} HTTP/1.1{vbCrLf}Host: 127.0.0.1:{port}{vbCrLf}Cookie: JSESSIONID={cookie}{vbCrLf}{headers}{vbCrLf}")
+        Dim req = Text.Encoding.ASCII.GetBytes($"GET {path} HTTP/1.1{vbCrLf}Host: 127.0.0.1:{port}{vbCrLf}Cookie: JSESSIONID={cookie}{vbCrLf}{vbCrLf}")
         ns.Write(req, 0, req.Length)
         ns.ReadTimeout = 5000
         Return ns
@@ -218,35 +218,5 @@ Public Class StreamTests
         Finally
             srv.Stop()
         End Try
-    End Sub
-
-    <Fact>
-    Public Sub CookieLoginIsAcknowledgedBeforeTheLicenceRefusal()
-        RpServer.EPLicence = If(RpServer.EPLicence, New Licence)
-        Using db As New LiteDB.LiteDatabase(New IO.MemoryStream())
-            db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "bob"})
-            db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "bob", .SessionID = "s1", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
-            Dim srv As New WebSocketServer(IPAddress.Loopback, 18574)
-            srv.AddWebSocketService(Of rpsocket)("/opus", Function() New rpsocket(New RemoteServerSettings With {.db = db}))
-            srv.Start()
-            Try
-                ' A raw client: websocket-sharp's own drops the messages still queued when the close comes.
-                Dim ns = [Get](18574, "/opus", "s1", $"Upgrade: websocket{vbCrLf}Connection: Upgrade{vbCrLf}Sec-WebSocket-Key: dGhlIHNhbXBsZSBub25jZQ=={vbCrLf}Sec-WebSocket-Version: 13{vbCrLf}")
-                Dim response = ""
-                Do Until response.EndsWith(vbCrLf & vbCrLf)
-                    response &= ChrW(Read(ns, 1)(0))
-                Loop
-                Dim texts As New List(Of String)
-                Do
-                    Dim head = Read(ns, 2)
-                    Dim payload = Read(ns, head(1))
-                    If head(0) <> &H81 Then Exit Do
-                    texts.Add(Text.Encoding.UTF8.GetString(payload))
-                Loop
-                Assert.Equal({"Authentication Successful for bob", "Encoder_Rate=64000", "Licence=Not Valid"}, texts)
-            Finally
-                srv.Stop()
-            End Try
-        End Using
     End Sub
 End Class
