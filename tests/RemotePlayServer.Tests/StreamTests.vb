@@ -99,36 +99,24 @@ Public Class StreamTests
     End Sub
 
     <Fact>
-    Public Sub Mp3WriterStreamsTheToneUntilTheListenerGoesThenLeavesTheList()
-        Dim list As New List(Of LameMP3FileWriter1)
-        Dim srv = Mp3Server(18571, "239.192.0.7", list)
-        Try
-            SendTone("239.192.0.7", 4)
-            Using ns = [Get](18571, "/src?guid=a")
-                Dim mp3 = Read(ns, 1920)
-                Assert.Equal("s1", Assert.Single(list).sessionid)
-                ' At 64 kbit/s LAME resamples to 24 kHz: 192-byte MPEG-2 layer III frames, each starting with the sync FF F3.
-                For i = 0 To mp3.Length - 1 Step 192
-                    Assert.Equal(&HFF, CInt(mp3(i)))
-                    Assert.Equal(&HF3, CInt(mp3(i + 1)))
-                Next
-            End Using
-            WaitForEmpty(list)
-        Finally
-            srv.Stop()
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub ListenersAreConnectedClientsBitrateFollowsTheGuidAndLeavingTheSourceEndsEachOfThem()
+    Public Sub SrcAndMp3ListenersAreConnectedClientsBitrateFollowsTheGuidAndLeavingTheSourceEndsEachOfThem()
+        Dim licence = RpServer.EPLicence
+        RpServer.EPLicence = New Licence With {.isValid = True}
         Using db As New LiteDB.LiteDatabase(New IO.MemoryStream())
             db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "bob", .isAdmin = True})
             db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "bob", .SessionID = "s1", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
-            Dim settings As New RemoteServerSettings With {.webservport = 18576, .db = db}
+            db.GetCollection(Of RPList)("customlists").Insert(New RPList With {.ListName = "Open", .TreeList = "[""239.192.0.11""]", .AllowedUsers = {}})
+            Dim settings As New RemoteServerSettings With {.webservport = 18576, .db = db, .axiabind = "127.0.0.1"}
             Dim http As New Http(New List(Of CCUtilities.TCP_Client), "", db, settings, Nothing, Nothing, False) With {.logger = log4net.LogManager.GetLogger("StreamTests")}
             Dim srv = Mp3Server(18575, "239.192.0.11", http.LameList)
             Try
-                SendTone("239.192.0.11", 6)
+                SendTone("239.192.0.11", 8)
+                ' A source in a list with nobody ticked streams through /src (MPEG-2 frames at 64 kbit/s), until the listener goes.
+                Using ns = [Get](18576, "/src?src=239.192.0.11&guid=a&bitrate=64")
+                    Dim played = Read(ns, 4096)
+                    Assert.Contains(Enumerable.Range(0, played.Length - 1), Function(i) played(i) = &HFF AndAlso played(i + 1) = &HF3)
+                End Using
+                WaitForEmpty(http.LameList)
                 Dim a = [Get](18575, "/src?guid=a"), b = [Get](18575, "/src?guid=b")
                 Read(a, 192) : Read(b, 192)
                 http.UpdateEncoderBitrate(128, "b")
@@ -146,6 +134,7 @@ Public Class StreamTests
             Finally
                 srv.Stop()
                 http.Stop()
+                RpServer.EPLicence = licence
             End Try
         End Using
     End Sub

@@ -1082,7 +1082,8 @@ Partial Public Class Http
                         str.EnsureIndex(Function(x) x._guid)
 
 
-                        Dim Cb As IEnumerable(Of RPList) = str.Find(Function(x) x.TreeList.Contains(fxx(0).Replace("src=", "")))
+                        Dim srcid As String = fxx(0).Replace("src=", "")
+                        Dim Cb As IEnumerable(Of RPList) = str.Find(Function(x) x.TreeList.Contains(srcid))
                         For g = 0 To Cb.Count - 1
 
 
