@@ -186,6 +186,13 @@ Public Class PostTests
         Dim id = added.Json()("Id").Value(Of Integer)
         Dim lists = s.Send("GET", "/customlists", session:=s.UserSession).Json()
         Assert.Equal(bob._guid, lists.Single(Function(x) x("Id").Value(Of Integer) = id)("AllowedUsers")(0).ToString)
+        Dim url = "/customlists?list=" & s.Db.GetCollection(Of RPList)("customlists").FindById(id)._guid
+        Assert.Contains("Bob only", s.Send("GET", url, session:=s.UserSession).Body)
+        ' A user not in AllowedUsers, and a request with no session, get the login page instead.
+        s.AddUser("eve", "evepw", False)
+        For Each other In {s.Session("eve"), Nothing}
+            Assert.Contains("frmLogin", s.Send("GET", url, session:=other).Body)
+        Next
         s.Post("/customlists", "{""action"":""update"",""Id"":" & id & ",""ListName"":""Renamed""}", s.AdminSession)
         Assert.Equal("Renamed", s.Db.GetCollection(Of RPList)("customlists").FindById(id).ListName)
         s.Post("/customlists", "{""action"":""delete"",""Id"":" & id & "}", s.AdminSession)

@@ -838,7 +838,7 @@ Partial Public Class Http
 
                             ' Check user permissions for the custom list
                             If customList.AllowedUsers.Count > 0 Then
-                                If Not customList.AllowedUsers.Contains(listUser._guid) And listUser.isAdmin = False Then
+                                If listUser Is Nothing OrElse Not customList.AllowedUsers.Contains(listUser._guid) And listUser.isAdmin = False Then
                                     rawurl = "login.html"
                                 End If
                             End If
@@ -851,7 +851,7 @@ Partial Public Class Http
                                                                            End Sub})
 
 
-                            buffer = System.Text.Encoding.UTF8.GetBytes(jstring.ToString())
+                            If rawurl <> "login.html" Then buffer = System.Text.Encoding.UTF8.GetBytes(jstring.ToString())
 
                         End If
 
