@@ -99,16 +99,18 @@ Public Class StreamTests
     End Sub
 
     <Fact>
-    Public Sub SrcAndMp3ListenersAreConnectedClientsBitrateFollowsTheGuidAndLeavingTheSourceEndsEachOfThem()
+    Public Sub SrcAndApiListenersAreConnectedClientsBitrateFollowsTheGuidAndLeavingTheSourceEndsEachOfThem()
         Dim licence = RpServer.EPLicence
         RpServer.EPLicence = New Licence With {.isValid = True}
         Using db As New LiteDB.LiteDatabase(New IO.MemoryStream())
             db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "bob", .isAdmin = True})
             db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "bob", .SessionID = "s1", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
+            db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "client1", .SessionID = "t1", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
             db.GetCollection(Of RPList)("customlists").Insert(New RPList With {.ListName = "Open", .TreeList = "[""239.192.0.11""]", .AllowedUsers = {}})
             Dim settings As New RemoteServerSettings With {.webservport = 18576, .db = db, .axiabind = "127.0.0.1"}
             Dim http As New Http(New List(Of CCUtilities.TCP_Client), "", db, settings, Nothing, Nothing, False) With {.logger = log4net.LogManager.GetLogger("StreamTests")}
             Dim srv = Mp3Server(18575, "239.192.0.11", http.LameList)
+            Dim received As New BlockingCollection(Of WebSocketSharp.MessageEventArgs)
             Try
                 SendTone("239.192.0.11", 8)
                 ' A source in a list with nobody ticked streams through /src (MPEG-2 frames at 64 kbit/s), until the listener goes.
@@ -117,6 +119,8 @@ Public Class StreamTests
                     Assert.Contains(Enumerable.Range(0, played.Length - 1), Function(i) played(i) = &HFF AndAlso played(i + 1) = &HF3)
                 End Using
                 WaitForEmpty(http.LameList)
+                Dim api = Connect("ws://127.0.0.1:18576/api/stream?token=t1&source=239.192.0.1&encoderrate=32000", received)
+                Assert.Equal("Authentication Successful for client1", NextText(received))
                 Dim a = [Get](18575, "/src?guid=a"), b = [Get](18575, "/src?guid=b")
                 Read(a, 192) : Read(b, 192)
                 http.UpdateEncoderBitrate(128, "b")
@@ -127,7 +131,9 @@ Public Class StreamTests
                 Dim wc As New Net.WebClient
                 wc.Headers.Add("Cookie", "JSESSIONID=s1")
                 Dim clients = Newtonsoft.Json.Linq.JObject.Parse(wc.DownloadString("http://127.0.0.1:18576/connectedclients"))("settings")(0)("clients")
-                Assert.Equal({"a mp3 239.192.0.11", "b mp3 239.192.0.11"}, clients.Select(Function(c) $"{c("guid")} {c("type")} {c("source")}").OrderBy(Function(x) x))
+                Assert.Equal({"a mp3 239.192.0.11", "b mp3 239.192.0.11", "client1 opus 239.192.0.1"},
+                             clients.Select(Function(c) $"{If(c("type").ToString = "opus", c("user"), c("guid"))} {c("type")} {c("source")}").OrderBy(Function(x) x))
+                api.Close()
                 Read([Get](18576, "/leavesrc?src=239.192.0.11", "s1"), 1)
                 WaitForEmpty(http.LameList)
                 Read(a, 1 << 20) : Read(b, 1 << 20)

@@ -225,7 +225,7 @@ Partial Public Class Http
 
 
             Dim clientsList As New JArray()
-            Dim sessions As IEnumerable(Of WebSocketSharp.Server.IWebSocketSession) = GetWebsocketSessions()
+            Dim sessions As IEnumerable(Of WebSocketSharp.Server.IWebSocketSession) = GetWebsocketSessions().Concat(httpsv.WebSocketServices("/api/stream").Sessions.Sessions)
             ' Every session must be an rpsocket. Any other session leaves rp as Nothing, the
             ' resulting exception is caught below, and the whole call returns an empty string.
             For idx As Integer = 0 To sessions.Count() - 1
@@ -233,7 +233,7 @@ Partial Public Class Http
                 clientsList.Add(New JObject(
                  New JProperty("", currentsourcenamefrommulticast(rp.currentsource)),
                 New JProperty("source", rp.currentsource),
-                New JProperty("user", rp.user.Username),
+                New JProperty("user", If(rp.user Is Nothing, rp.cuser.cookie.Username, rp.user.Username)),
                     New JProperty("guid", rp._guid),
                     New JProperty("sessionid", rp.sessionid),
                     New JProperty("ip", rp.EndPoint),
