@@ -1,6 +1,7 @@
 ' Stand-in for the NF multicast/RTP library, which can't be had here. A real UDP receiver: it binds to
-' IPAddress.Any on the port (a socket bound to 127.0.0.1 gets no multicast on Linux), joins the group on
-' the given interface and raises DataReceived2 for every datagram. Only the members RemotePlayServer calls.
+' the group address on the port (on Linux a socket bound to IPAddress.Any gets every group the host has
+' joined, one bound to 127.0.0.1 gets none), joins the group on the given interface and raises
+' DataReceived2 for every datagram. Only the members RemotePlayServer calls.
 Imports System.Net
 Imports System.Net.Sockets
 
@@ -21,7 +22,7 @@ Namespace NF
             _interface = interfaceAddress
             _socket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
             _socket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, reuse)
-            _socket.Bind(New IPEndPoint(IPAddress.Any, port))
+            _socket.Bind(New IPEndPoint(IPAddress.Parse(group.Trim()), port))
             Join(group)
             Dim t As New Threading.Thread(AddressOf ReceiveLoop) With {.IsBackground = True}
             t.Start(_socket)
@@ -32,10 +33,11 @@ Namespace NF
             _socket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, New MulticastOption(_group, _interface))
         End Sub
 
-        ''' <summary>Leaves the current group and joins another on the same socket.</summary>
+        ''' <summary>Leaves the current group and joins another on a new socket bound to it.</summary>
         Public Sub UpdateMcast(group As String)
-            DropMcast()
-            Join(group)
+            Dim port = CType(_socket.LocalEndPoint, IPEndPoint).Port
+            Disconnect()
+            Connect(group, port, True, _interface)
         End Sub
 
         Public Sub DropMcast()
