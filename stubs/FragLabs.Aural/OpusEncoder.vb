@@ -2,9 +2,7 @@
 ' It hands the real encoding on to the managed Opus codec Concentus. Only the members RemotePlayServer calls.
 Namespace FragLabs.Aural.Encoding.Opus
     Public Enum Application
-        Voip = 2048
         Audio = 2049
-        Restricted_LowLatency = 2051
     End Enum
 End Namespace
 

@@ -71,8 +71,8 @@ Namespace NF
         End Sub
 
         ''' <summary>
-        ''' Turns a Livewire RTP payload (24-bit big-endian stereo PCM) into 16-bit little-endian PCM of the
-        ''' given channels (1 mixes left and right). Only 16 bits per sample are written.
+        ''' Turns a Livewire RTP payload (24-bit big-endian stereo PCM) into 16-bit little-endian stereo PCM.
+        ''' Only 16 bits per sample are written.
         ''' </summary>
         Public Shared Function RepackStream(data As Byte(), bitsPerSample As Integer, channels As Integer) As Byte()
             Dim frames = data.Length \ 6
@@ -80,7 +80,7 @@ Namespace NF
             Dim o = 0
             For f = 0 To frames - 1
                 Dim l = Sample24(data, f * 6), r = Sample24(data, f * 6 + 3)
-                For Each v In If(channels = 1, {(l + r) \ 2}, {l, r})
+                For Each v In {l, r}
                     result(o) = CByte((v >> 8) And &HFF)
                     result(o + 1) = CByte((v >> 16) And &HFF)
                     o += 2
