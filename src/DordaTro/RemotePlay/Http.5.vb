@@ -58,11 +58,11 @@ Partial Public Class Http
     Function AuthenticateUser(path As String, user As String, pass As String) As String
         logger.Info("Attempting user " & user & " authentication...")
         Try
-        Dim fqdn As String = GetFQDN(path)
+            Dim fqdn As String = GetFQDN(path)
 
-        ' Creating the entry does not contact the server; the bind, and any bad-credential error,
-        ' happens at FindOne inside the Try.
-        Dim entry As New DirectoryEntry("LDAP://" & fqdn, user, pass, AuthenticationTypes.Secure)
+            ' Creating the entry does not contact the server; the bind, and any bad-credential error,
+            ' happens at FindOne inside the Try.
+            Dim entry As New DirectoryEntry("LDAP://" & fqdn, user, pass, AuthenticationTypes.Secure)
 
             Dim search As New DirectorySearcher(entry)
             Dim result As SearchResult = search.FindOne()
@@ -341,8 +341,7 @@ Partial Public Class Http
 
     Public Sub WriteIcy(guid As String, web As WebSocketSharp.Net.HttpListenerResponse)
         ' Headers are written to the underlying base stream, outside the response object's own
-        ' header handling. This requires OutputStream to be a ResponseStream; otherwise TryCast
-        ' yields Nothing and the call throws.
+        ' header handling.
         Dim sw As Stream = Utils.GetBaseStream(web)
         Writeline(sw, "HTTP/1.1 200 OK")
         Writeline(sw, "Access-Control-Allow-Origin: *")
