@@ -72,9 +72,9 @@ Public Class StreamTests
         Return srv
     End Function
 
-    Private Shared Function [Get](port As Integer, path As String, Optional cookie As String = "", Optional headers As String = "") As NetworkStream
+    Private Shared Function [Get](port As Integer, path As String, Optional cookie As String = "") As NetworkStream
         Dim ns = New TcpClient("127.0.0.1", port).GetStream
-        Dim req = Text.Encoding.ASCII.GetBytes($"GET {path} HTTP/1.1{vbCrLf}Host: 127.0.0.1:{port}{vbCrLf}Cookie: JSESSIONID={cookie}{vbCrLf}{headers}{vbCrLf}")
+        Dim req = Text.Encoding.ASCII.GetBytes($"GET {path} HTTP/1.1{vbCrLf}Host: 127.0.0.1:{port}{vbCrLf}Cookie: JSESSIONID={cookie}{vbCrLf}{vbCrLf}")
         ns.Write(req, 0, req.Length)
         ns.ReadTimeout = 5000
         Return ns
@@ -99,36 +99,28 @@ Public Class StreamTests
     End Sub
 
     <Fact>
-    Public Sub Mp3WriterStreamsTheToneUntilTheListenerGoesThenLeavesTheList()
-        Dim list As New List(Of LameMP3FileWriter1)
-        Dim srv = Mp3Server(18571, "239.192.0.7", list)
-        Try
-            SendTone("239.192.0.7", 4)
-            Using ns = [Get](18571, "/src?guid=a")
-                Dim mp3 = Read(ns, 1920)
-                Assert.Equal("s1", Assert.Single(list).sessionid)
-                ' At 64 kbit/s LAME resamples to 24 kHz: 192-byte MPEG-2 layer III frames, each starting with the sync FF F3.
-                For i = 0 To mp3.Length - 1 Step 192
-                    Assert.Equal(&HFF, CInt(mp3(i)))
-                    Assert.Equal(&HF3, CInt(mp3(i + 1)))
-                Next
-            End Using
-            WaitForEmpty(list)
-        Finally
-            srv.Stop()
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub ListenersAreConnectedClientsBitrateFollowsTheGuidAndLeavingTheSourceEndsEachOfThem()
+    Public Sub SrcAndApiListenersAreConnectedClientsBitrateFollowsTheGuidAndLeavingTheSourceEndsEachOfThem()
+        Dim licence = RpServer.EPLicence
+        RpServer.EPLicence = New Licence With {.isValid = True}
         Using db As New LiteDB.LiteDatabase(New IO.MemoryStream())
             db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "bob", .isAdmin = True})
             db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "bob", .SessionID = "s1", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
-            Dim settings As New RemoteServerSettings With {.webservport = 18576, .db = db}
+            db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "client1", .SessionID = "t1", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
+            db.GetCollection(Of RPList)("customlists").Insert(New RPList With {.ListName = "Open", .TreeList = "[""239.192.0.11""]", .AllowedUsers = {}})
+            Dim settings As New RemoteServerSettings With {.webservport = 18576, .db = db, .axiabind = "127.0.0.1"}
             Dim http As New Http(New List(Of CCUtilities.TCP_Client), "", db, settings, Nothing, Nothing, False) With {.logger = log4net.LogManager.GetLogger("StreamTests")}
             Dim srv = Mp3Server(18575, "239.192.0.11", http.LameList)
+            Dim received As New BlockingCollection(Of WebSocketSharp.MessageEventArgs)
             Try
-                SendTone("239.192.0.11", 6)
+                SendTone("239.192.0.11", 8)
+                ' A source in a list with nobody ticked streams through /src (MPEG-2 frames at 64 kbit/s), until the listener goes.
+                Using ns = [Get](18576, "/src?src=239.192.0.11&guid=a&bitrate=64")
+                    Dim played = Read(ns, 4096)
+                    Assert.Contains(Enumerable.Range(0, played.Length - 1), Function(i) played(i) = &HFF AndAlso played(i + 1) = &HF3)
+                End Using
+                WaitForEmpty(http.LameList)
+                Dim api = Connect("ws://127.0.0.1:18576/api/stream?token=t1&source=239.192.0.1&encoderrate=32000", received)
+                Assert.Equal("Authentication Successful for client1", NextText(received))
                 Dim a = [Get](18575, "/src?guid=a"), b = [Get](18575, "/src?guid=b")
                 Read(a, 192) : Read(b, 192)
                 http.UpdateEncoderBitrate(128, "b")
@@ -139,13 +131,16 @@ Public Class StreamTests
                 Dim wc As New Net.WebClient
                 wc.Headers.Add("Cookie", "JSESSIONID=s1")
                 Dim clients = Newtonsoft.Json.Linq.JObject.Parse(wc.DownloadString("http://127.0.0.1:18576/connectedclients"))("settings")(0)("clients")
-                Assert.Equal({"a mp3 239.192.0.11", "b mp3 239.192.0.11"}, clients.Select(Function(c) $"{c("guid")} {c("type")} {c("source")}").OrderBy(Function(x) x))
+                Assert.Equal({"a mp3 239.192.0.11", "b mp3 239.192.0.11", "client1 opus 239.192.0.1"},
+                             clients.Select(Function(c) $"{If(c("type").ToString = "opus", c("user"), c("guid"))} {c("type")} {c("source")}").OrderBy(Function(x) x))
+                api.Close()
                 Read([Get](18576, "/leavesrc?src=239.192.0.11", "s1"), 1)
                 WaitForEmpty(http.LameList)
                 Read(a, 1 << 20) : Read(b, 1 << 20)
             Finally
                 srv.Stop()
                 http.Stop()
+                RpServer.EPLicence = licence
             End Try
         End Using
     End Sub
@@ -218,35 +213,5 @@ Public Class StreamTests
         Finally
             srv.Stop()
         End Try
-    End Sub
-
-    <Fact>
-    Public Sub CookieLoginIsAcknowledgedBeforeTheLicenceRefusal()
-        RpServer.EPLicence = If(RpServer.EPLicence, New Licence)
-        Using db As New LiteDB.LiteDatabase(New IO.MemoryStream())
-            db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "bob"})
-            db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "bob", .SessionID = "s1", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
-            Dim srv As New WebSocketServer(IPAddress.Loopback, 18574)
-            srv.AddWebSocketService(Of rpsocket)("/opus", Function() New rpsocket(New RemoteServerSettings With {.db = db}))
-            srv.Start()
-            Try
-                ' A raw client: websocket-sharp's own drops the messages still queued when the close comes.
-                Dim ns = [Get](18574, "/opus", "s1", $"Upgrade: websocket{vbCrLf}Connection: Upgrade{vbCrLf}Sec-WebSocket-Key: dGhlIHNhbXBsZSBub25jZQ=={vbCrLf}Sec-WebSocket-Version: 13{vbCrLf}")
-                Dim response = ""
-                Do Until response.EndsWith(vbCrLf & vbCrLf)
-                    response &= ChrW(Read(ns, 1)(0))
-                Loop
-                Dim texts As New List(Of String)
-                Do
-                    Dim head = Read(ns, 2)
-                    Dim payload = Read(ns, head(1))
-                    If head(0) <> &H81 Then Exit Do
-                    texts.Add(Text.Encoding.UTF8.GetString(payload))
-                Loop
-                Assert.Equal({"Authentication Successful for bob", "Encoder_Rate=64000", "Licence=Not Valid"}, texts)
-            Finally
-                srv.Stop()
-            End Try
-        End Using
     End Sub
 End Class

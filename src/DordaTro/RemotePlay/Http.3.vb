@@ -838,7 +838,7 @@ Partial Public Class Http
 
                             ' Check user permissions for the custom list
                             If customList.AllowedUsers.Count > 0 Then
-                                If Not customList.AllowedUsers.Contains(listUser._guid) And listUser.isAdmin = False Then
+                                If listUser Is Nothing OrElse Not customList.AllowedUsers.Contains(listUser._guid) And listUser.isAdmin = False Then
                                     rawurl = "login.html"
                                 End If
                             End If
@@ -851,7 +851,7 @@ Partial Public Class Http
                                                                            End Sub})
 
 
-                            buffer = System.Text.Encoding.UTF8.GetBytes(jstring.ToString())
+                            If rawurl <> "login.html" Then buffer = System.Text.Encoding.UTF8.GetBytes(jstring.ToString())
 
                         End If
 
@@ -1082,7 +1082,8 @@ Partial Public Class Http
                         str.EnsureIndex(Function(x) x._guid)
 
 
-                        Dim Cb As IEnumerable(Of RPList) = str.Find(Function(x) x.TreeList.Contains(fxx(0).Replace("src=", "")))
+                        Dim srcid As String = fxx(0).Replace("src=", "")
+                        Dim Cb As IEnumerable(Of RPList) = str.Find(Function(x) x.TreeList.Contains(srcid))
                         For g = 0 To Cb.Count - 1
 
 
