@@ -148,8 +148,7 @@ Public Class FederationClient
     ''' </summary>
     Private Async Function AuthenticatedGetAsync(endpoint As String) As Task(Of String)
         ' Nothing means the server could not be reached or rejected the call. Exceptions from
-        ' SendAsync, such as a timeout, are not caught here; GetSourcesAsync and
-        ' GetCustomListsAsync catch them.
+        ' SendAsync, such as a timeout, are not caught here; CaughtGetAsync catches them.
         If Not Await EnsureAuthenticatedAsync().ConfigureAwait(False) Then
             Return Nothing
         End If
@@ -223,20 +222,27 @@ Public Class FederationClient
     End Function
 
     ''' <summary>
-    ''' Fetch sources from the remote server
+    ''' AuthenticatedGetAsync; a request that throws (connection refused, timeout) sets IsOnline
+    ''' False and LastError and gives Nothing.
     ''' </summary>
-    Public Async Function GetSourcesAsync() As Task(Of String)
-        ' The cache changes only on success. A request that throws (connection refused,
-        ' timeout) sets IsOnline False and LastError and gives Nothing; the previous cached
-        ' sources stay as they were.
-        Dim result As String = Nothing
+    Private Async Function CaughtGetAsync(endpoint As String) As Task(Of String)
         Try
-            result = Await AuthenticatedGetAsync("/sources").ConfigureAwait(False)
+            Return Await AuthenticatedGetAsync(endpoint).ConfigureAwait(False)
         Catch ex As Exception
             _state.LastError = ex.Message
             _state.IsOnline = False
-            _logger.Error($"[Federation] GetSources failed for {_state.Server.Name}: {ex.Message}")
+            _logger.Error($"[Federation] {endpoint} failed for {_state.Server.Name}: {ex.Message}")
+            Return Nothing
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Fetch sources from the remote server
+    ''' </summary>
+    Public Async Function GetSourcesAsync() As Task(Of String)
+        ' The cache changes only on success. On failure the previous cached sources stay as
+        ' they were.
+        Dim result = Await CaughtGetAsync("/sources").ConfigureAwait(False)
         If result IsNot Nothing Then
             _state.CachedSources = result
             _state.IsOnline = True
@@ -249,14 +255,7 @@ Public Class FederationClient
     ''' Fetch custom lists from the remote server
     ''' </summary>
     Public Async Function GetCustomListsAsync() As Task(Of String)
-        Dim result As String = Nothing
-        Try
-            result = Await AuthenticatedGetAsync("/GetCustomLists").ConfigureAwait(False)
-        Catch ex As Exception
-            _state.LastError = ex.Message
-            _state.IsOnline = False
-            _logger.Error($"[Federation] GetCustomLists failed for {_state.Server.Name}: {ex.Message}")
-        End Try
+        Dim result = Await CaughtGetAsync("/GetCustomLists").ConfigureAwait(False)
         If result IsNot Nothing Then
             _state.CachedCustomLists = result
             _state.IsOnline = True
