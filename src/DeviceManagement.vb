@@ -2,7 +2,6 @@ Option Compare Text
 
 Imports System.Net
 Imports System.Threading
-Imports MailKit.Security
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
@@ -107,11 +106,6 @@ Public NotInheritable Class DeviceManagement
         Schedule(New XMLBackupTask(ip, c.user, c.password, startTime, cts.Token, device?.AmcConfigurationManager, device?.Terminal?.TerminalName, device?.DeviceType), cts)
     End Sub
 
-    ''' <summary>Http's runDeviceUpdate: a backup of one device (or all when ip is "") now.</summary>
-    Public Shared Sub OnRunDeviceUpdate(ip As String)
-        server.backupserver.runManualUpdate(ip)
-    End Sub
-
     Public Shared Sub Schedule(task As ITask, cts As CancellationTokenSource)
         AddHandler task.StatusChanged, AddressOf OnStatusChanged
         RpServer.settings.db.GetCollection(Of ITask)("deviceSchedule").Insert(task)
@@ -148,17 +142,6 @@ Public NotInheritable Class DeviceManagement
         End If
         Dim subject = $"Remote Play - {task.TaskType} {e.NewStatus} for {task.TerminalName} ({task.IP})"
         Dim body = $"<p>{WebUtility.HtmlEncode(subject)}</p><p>Start time: {task.StartTime}</p><p>{WebUtility.HtmlEncode(task.ErrorMessage)}</p>"
-        Try
-            Dim email As New EmailMessage(s.server, s.port, s.mailTo.Split({","c, ";"c, " "c}, StringSplitOptions.RemoveEmptyEntries).ToList, s.mailFrom, body, subject)
-            Using smtp As New MailKit.Net.Smtp.SmtpClient()
-                smtp.Connect(email.server, CInt(email.port), SecureSocketOptions.Auto)
-                If s.auth Then smtp.Authenticate(s.user, s.pass)
-                smtp.Send(email.msg)
-                smtp.Disconnect(True)
-            End Using
-            RpServer.logger.Info("[RemotePlay] - Email Sent Successfully: " & subject)
-        Catch ex As Exception
-            RpServer.logger.Error("[RemotePlay] - SMTP Error: " & ex.ToString)
-        End Try
+        Helpers.TestEmail(subject, body)
     End Sub
 End Class

@@ -219,7 +219,7 @@ Public Class Helpers
         End Try
     End Function
 
-    Public Shared Function TestEmail() As String
+    Public Shared Function TestEmail(Optional subject As String = "Test Email from Remote Play", Optional body As String = "Test Email from Remote Play") As String
 
         Dim addresses As New List(Of String)
         Dim delimiters = {","c, ";"c, " "c}
@@ -234,7 +234,7 @@ Public Class Helpers
             End If
         Next
 
-        Dim email As New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, addresses, mailsettings.Server.mailFrom, "Test Email from Remote Play", "Test Email from Remote Play")
+        Dim email As New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, addresses, mailsettings.Server.mailFrom, body, subject)
 
 
         Dim smtp As New MailKit.Net.Smtp.SmtpClient(New Log4NetProtocolLogger(RemotePlayServer.logger))

@@ -1,4 +1,3 @@
-Imports NAudio.Lame
 Imports NAudio.Wave
 
 Namespace DordaTro.RemotePlay

@@ -26,7 +26,6 @@ Public Class RemotePlayService
 
     Public Sub New()
         ServiceName = "RemotePlayServer"
-        CanStop = True
     End Sub
 
     Protected Overrides Sub OnStart(args As String())
@@ -66,10 +65,8 @@ Public Class RemotePlayService
                                               EPLicence.CheckLicenceFeatures()
                                               EPLicence.isValid = EPLicence.tlli.MyLicense IsNot Nothing
                                           End Sub
-        settings.licence = New TreeksLicensingLibrary2.EasyIntegration.TLLInterface(license.bytInitChunk)
-        EPLicence.tlli = settings.licence
-        EPLicence.isValid = settings.licence.MyLicense IsNot Nothing
-        settings.eplicence = EPLicence
+        EPLicence.tlli = New TreeksLicensingLibrary2.EasyIntegration.TLLInterface(license.bytInitChunk)
+        EPLicence.isValid = EPLicence.tlli.MyLicense IsNot Nothing
         logger.Info("[RemotePlay] - Licence valid: " & EPLicence.isValid)
 
         Dim mailFile = IO.Path.Combine(folder, "EmailSettings.json")
@@ -85,7 +82,6 @@ Public Class RemotePlayService
 
         ws = New websocket(5000, settings)
         ws.listen()
-        settings.ws = ws
 
         terminals = DeviceManagement.LoadTerminals(advd)
         StartHttp(New deviceBackup(settings.devicebackup, advd, settings.devicebackupfrequency, db), New FederationManager(settings, logger))
@@ -120,7 +116,6 @@ Public Class RemotePlayService
         If settings.usessl Then
             cert = Utils.TryLoadCert(settings)
             If cert Is Nothing Then cert = Helpers.GenerateCertificate("localhost")
-            settings.sslcert = cert
         End If
         http = New Http(clients, settings.site, db, settings, ws, terminals, settings.usessl, cert)
         http.advd = advd
@@ -132,7 +127,7 @@ Public Class RemotePlayService
         DeviceManagement.server = http
         AddHandler http.requestDeviceUpdate, AddressOf DeviceManagement.OnRequestDeviceUpdate
         AddHandler http.requestDeviceDownload, AddressOf DeviceManagement.OnRequestDeviceDownload
-        AddHandler http.runDeviceUpdate, AddressOf DeviceManagement.OnRunDeviceUpdate
+        AddHandler http.runDeviceUpdate, AddressOf backupserver.runManualUpdate
     End Sub
 
     ''' <summary>Starts Http again with the current settings (a new port or certificate).</summary>

@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
@@ -13,29 +12,20 @@ Public Class rpsocketdevicemgmt
     Private allowed As Boolean = False
 
     ''' <summary>
-    ''' Signs the client in the ways rpsocket accepts (JSESSIONID cookie, username and password,
-    ''' Bearer header or Authorization cookie, token in the query); only an admin with the device
-    ''' management licence gets through, anyone else is told why and closed.
+    ''' Signs the client in with a username and password in the query, or else with the page's
+    ''' session cookie (JSESSIONID, read as Http reads it); only an admin with the device management
+    ''' licence gets through, anyone else is told why and closed.
     ''' </summary>
     Friend Shared Function Admit(ctx As WebSocketSharp.Net.WebSockets.WebSocketContext) As Boolean
-        Dim db = RpServer.settings.db
         Dim user As rpuser = Nothing
         Dim name = ctx.QueryString("username")
         If Not String.IsNullOrWhiteSpace(name) Then
-            user = db.GetCollection(Of rpuser)("users").FindOne(Function(x) x.Username.Equals(name))
+            user = RpServer.settings.db.GetCollection(Of rpuser)("users").FindOne(Function(x) x.Username.Equals(name))
             If user IsNot Nothing AndAlso Not String.Equals(PasswordHash.Decode(user.Password), ctx.QueryString("password"), StringComparison.Ordinal) Then user = Nothing
+        Else
+            Dim cookie As New DordaTro.RemotePlay.ExtendedCookie With {.cookie = ctx.CookieCollection}
+            If DeviceManagement.server.readCookies(cookie) Then user = cookie.user
         End If
-        Dim header = If(ctx.Headers("Authorization"), "")
-        Dim cookie = Uri.UnescapeDataString(If(ctx.CookieCollection("Authorization")?.Value, ""))
-        For Each sessionId In {ctx.CookieCollection("JSESSIONID")?.Value, If(header.StartsWith("Bearer "), header.Substring(7).Trim, Nothing),
-                               If(cookie.StartsWith("Bearer "), cookie.Substring(7).Trim, Nothing), ctx.QueryString("token")}
-            If user IsNot Nothing OrElse String.IsNullOrWhiteSpace(sessionId) Then Continue For
-            Dim rpcookie = Utils.getTokenBySessionID(db, sessionId)
-            Dim expiry As DateTime
-            If rpcookie Is Nothing OrElse rpcookie.IsExpired OrElse Not DateTime.TryParseExact(rpcookie.Expirey, "yyyy-MM-ddTHH:mm:ssZ", CultureInfo.InvariantCulture,
-                    DateTimeStyles.AdjustToUniversal Or DateTimeStyles.AssumeUniversal, expiry) OrElse expiry <= DateTime.UtcNow Then Continue For
-            user = If(Utils.getUserFromSessionID(db, sessionId), Utils.getAdGroupFromSessionID(db, sessionId))
-        Next
         If user Is Nothing OrElse Not user.isAdmin Then
             ctx.WebSocket.Send("Authentication failed.")
         ElseIf Not EPLicence.DeviceMgmt Then

@@ -1,7 +1,6 @@
 ' Stands in for an Axia Livewire device (a node): its LWRP control port (TCP 93: LOGIN, VER, SET, SRC,
 ' DST, CFG GPO, IP) and its web server (HTTP 80), which serves the configuration as XML of lwrpCommand
 ' lines at /cgi-bin/cgi_amcconf and applies XML posted there. Both change and show one configuration.
-' Run: AxiaDevice.exe [address] [password]   (ports 80 and 93 need root; use 127.0.0.1 in a namespace)
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -158,12 +157,5 @@ Public Class AxiaDevice
             res.OutputStream.Write(bytes, 0, bytes.Length)
             res.Close()
         End While
-    End Sub
-
-    Public Shared Sub Main(args As String())
-        Dim device As New AxiaDevice(If(args.Length > 0, args(0), "127.0.0.1"), If(args.Length > 1, args(1), ""))
-        device.Start()
-        Console.WriteLine($"Axia device stand-in on {device.Address} (LWRP 93, HTTP 80)")
-        Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 End Class

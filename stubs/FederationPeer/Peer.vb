@@ -8,7 +8,6 @@
 Imports System.Collections.Concurrent
 Imports System.IO
 Imports System.Net
-Imports System.Security.Cryptography
 Imports System.Text
 Imports Newtonsoft.Json.Linq
 
@@ -52,12 +51,7 @@ Namespace FederationPeer
                 Catch ex As Exception
                     Return
                 End Try
-                Try
-                    Handle(ctx)
-                Catch ex As Exception
-                    Console.Error.WriteLine(ex.ToString)
-                    ctx.Response.Abort()
-                End Try
+                Handle(ctx)
             End While
         End Sub
 
@@ -66,18 +60,12 @@ Namespace FederationPeer
             Dim route = req.HttpMethod & " " & req.Url.AbsolutePath
             Select Case route
                 Case "POST /oauth/token"
-                    Dim form = ParseForm(New StreamReader(req.InputStream).ReadToEnd())
-                    If Not "client_credentials".Equals(Field(form, "grant_type")) Then
-                        Reply(ctx, 400, "{""error"":""unsupported_grant_type""}")
-                    ElseIf Not CStr(_config("clientId")).Equals(Field(form, "client_id")) OrElse
-                           Not CStr(_config("clientSecret")).Equals(Field(form, "client_secret")) Then
+                    Dim form = Web.HttpUtility.ParseQueryString(New StreamReader(req.InputStream).ReadToEnd())
+                    If Not CStr(_config("clientId")).Equals(form("client_id")) OrElse
+                       Not CStr(_config("clientSecret")).Equals(form("client_secret")) Then
                         Reply(ctx, 401, "{""error"":""invalid_client""}")
                     Else
-                        Dim bytes(31) As Byte
-                        Using rng As New RNGCryptoServiceProvider()
-                            rng.GetBytes(bytes)
-                        End Using
-                        Dim token = BitConverter.ToString(bytes).Replace("-", "").ToLower()
+                        Dim token = Guid.NewGuid.ToString("N")
                         Dim lifetime = CInt(_config("tokenLifetime"))
                         _tokens(token) = DateTime.UtcNow.AddSeconds(lifetime)
                         Reply(ctx, 200, New JObject From {{"access_token", token}, {"token_type", "Bearer"}, {"expires_in", lifetime}}.ToString())
@@ -98,21 +86,6 @@ Namespace FederationPeer
             If header Is Nothing OrElse Not header.StartsWith("Bearer ") Then Return False
             Dim expiry As DateTime
             Return _tokens.TryGetValue(header.Substring(7).Trim(), expiry) AndAlso expiry > DateTime.UtcNow
-        End Function
-
-        Private Shared Function ParseForm(body As String) As Dictionary(Of String, String)
-            Dim form As New Dictionary(Of String, String)
-            For Each pair In body.Split("&"c)
-                Dim kv = pair.Split({"="c}, 2)
-                If kv.Length = 2 Then form(Uri.UnescapeDataString(kv(0).Replace("+", " "))) = Uri.UnescapeDataString(kv(1).Replace("+", " "))
-            Next
-            Return form
-        End Function
-
-        Private Shared Function Field(form As Dictionary(Of String, String), name As String) As String
-            Dim value As String = Nothing
-            form.TryGetValue(name, value)
-            Return value
         End Function
 
         Private Shared Sub Reply(ctx As HttpListenerContext, status As Integer, json As String)

@@ -34,15 +34,13 @@ Namespace FragLabs.Aural.Encoding
             Return frameCount * 2 * _channels
         End Function
 
-        ''' <summary>Encodes one frame of 16-bit little-endian PCM; the result holds exactly encodedLength bytes.</summary>
+        ''' <summary>Encodes one frame of 16-bit little-endian PCM; the packet is the first encodedLength bytes of the result.</summary>
         Public Function Encode(inputPcmSamples As Byte(), sampleLength As Integer, ByRef encodedLength As Integer) As Byte()
             Dim pcm(sampleLength \ 2 - 1) As Short
             Buffer.BlockCopy(inputPcmSamples, 0, pcm, 0, sampleLength)
             Dim outBuf(3999) As Byte
             encodedLength = _enc.Encode(pcm, sampleLength \ (2 * _channels), outBuf, outBuf.Length)
-            Dim result(encodedLength - 1) As Byte
-            Buffer.BlockCopy(outBuf, 0, result, 0, encodedLength)
-            Return result
+            Return outBuf
         End Function
     End Class
 End Namespace

@@ -71,9 +71,8 @@ Public Class Node
 
     ''' <summary>The full advertisement: the terminal and every source (multicast address 239.192.hi.lo of its channel).</summary>
     Public Function FullAdvertisement() As CMsgPacket
-        Dim nest As New CMsgPacket("NEST")
-        nest.Values.Add("ADVT", CByte(1))
-        nest.Values.Add("TERM", Terminal())
+        Dim nest = ShortAdvertisement()
+        nest.Values("ADVT") = CByte(1)
         For Each s In Sources
             Dim key = "S" & (nest.Values.Count - 1).ToString("000")
             Dim src As New CMsgPacket(key)

@@ -9,14 +9,6 @@ Namespace NAudio.Lame
     ''' <summary>lame.h's preset_mode values of the V presets.</summary>
     Public Enum LAMEPreset As Integer
         V9 = 410
-        V8 = 420
-        V7 = 430
-        V6 = 440
-        V5 = 450
-        V4 = 460
-        V3 = 470
-        V2 = 480
-        V1 = 490
         V0 = 500
     End Enum
 
@@ -63,7 +55,6 @@ Namespace NAudio.Lame
         End Sub
 
         Private Sub New(outStream As Stream, format As WaveFormat, configure As Action(Of IntPtr))
-            If format.Encoding <> WaveFormatEncoding.Pcm OrElse format.BitsPerSample <> 16 OrElse format.Channels <> 2 Then Throw New ArgumentException("Only 16-bit stereo PCM input is supported", NameOf(format))
             _out = outStream
             _channels = format.Channels
             _gfp = lame_init()

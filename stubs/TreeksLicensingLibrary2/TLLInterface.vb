@@ -11,10 +11,7 @@ Namespace TreeksLicensingLibrary2.EasyIntegration
     End Class
 
     Public Class TLLInterface
-        Private ReadOnly _initChunk As Byte()
-
         Public Sub New(initChunk As Byte())
-            _initChunk = initChunk
         End Sub
 
         ''' <summary>Always Nothing: the stand-in has no licence server to validate a licence against.</summary>

@@ -28,26 +28,18 @@ Public Class DeviceManagementTests
         Next
     End Sub
 
-    Private Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 10) As Boolean
-        Dim until = Date.Now.AddSeconds(seconds)
-        While Not condition() AndAlso Date.Now < until
-            Thread.Sleep(100)
-        End While
-        Return condition()
-    End Function
-
     ''' <summary>Starts a Debian python3 server module on a loopback port and waits until it listens.</summary>
     Private Sub StartServer(args As String, port As Integer)
         servers.Add(Process.Start(New ProcessStartInfo("/usr/bin/python3", args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}))
-        Assert.True(WaitFor(Function()
-                                Try
-                                    Using c As New Net.Sockets.TcpClient("127.0.0.1", port)
-                                        Return True
-                                    End Using
-                                Catch ex As Net.Sockets.SocketException
-                                    Return False
-                                End Try
-                            End Function))
+        Assert.True(SpinWait.SpinUntil(Function()
+                                           Try
+                                               Using c As New Net.Sockets.TcpClient("127.0.0.1", port)
+                                                   Return True
+                                               End Using
+                                           Catch ex As Net.Sockets.SocketException
+                                               Return False
+                                           End Try
+                                       End Function, 10000))
     End Sub
 
     <Fact>
@@ -73,7 +65,7 @@ Public Class DeviceManagementTests
         device.Execute("CFG GPO 1 FUNC:""OFF""")
         Dim status = TaskStatus.Waiting
         Dim restore As New TcpLWSendConfig("127.0.0.1", xml, status)
-        Assert.True(WaitFor(Function() restore.Status = TaskStatus.Completed AndAlso device.Execute("CFG GPO 1").Contains("ON-AIR")))
+        Assert.True(SpinWait.SpinUntil(Function() restore.Status = TaskStatus.Completed AndAlso device.Execute("CFG GPO 1").Contains("ON-AIR"), 10000))
         Assert.Contains("PSNM:""Source 1""", device.Execute("SRC 1"))
     End Sub
 
@@ -87,7 +79,7 @@ Public Class DeviceManagementTests
             Dim backup As New deviceBackup(False, Nothing, 3, db)
             backup.createNewDirectory()
             backup.ClientBegin(New ClientServerObject("127.0.0.1"))
-            Assert.True(WaitFor(Function() written IsNot Nothing))
+            Assert.True(SpinWait.SpinUntil(Function() written IsNot Nothing, 10000))
         Finally
             RemoveHandler deviceHttp.FileUpdate, onFile
         End Try
@@ -112,16 +104,16 @@ Public Class DeviceManagementTests
             Dim later As New FirmwareTask("127.0.0.1:9", "user", "", "fw.bin", Date.Now.AddHours(1), New CancellationToken, "/fw", "Studio", "xNode")
             DeviceManagement.Schedule(due, New CancellationTokenSource)
             DeviceManagement.Schedule(later, New CancellationTokenSource)
-            Assert.True(WaitFor(Function() due.Status = TaskStatus.Failed))
+            ' The stored entry follows the task: it is updated once the status has changed.
+            Assert.True(SpinWait.SpinUntil(Function() db.GetCollection(Of ITask)("deviceSchedule").FindAll.Any(Function(t) t.Guid = due.Guid AndAlso t.Status = TaskStatus.Failed), 10000))
             Assert.False(later.HasStarted)
             Dim queued = JArray.Parse(RpServer.taskManager.ToJson)
             Assert.Equal(later.Guid, queued.Single.Value(Of String)("Guid"))
 
             Dim schedule = db.GetCollection(Of ITask)("deviceSchedule").FindAll.ToList
             Assert.Equal(2, schedule.Count)
-            Assert.Equal(TaskStatus.Failed, schedule.Single(Function(t) t.Guid = due.Guid).Status)
 
-            Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(mailbox, "new")) AndAlso Directory.GetFiles(Path.Combine(mailbox, "new")).Length > 0))
+            Assert.True(SpinWait.SpinUntil(Function() Directory.Exists(Path.Combine(mailbox, "new")) AndAlso Directory.GetFiles(Path.Combine(mailbox, "new")).Length > 0, 10000))
             Thread.Sleep(1000)
             Dim mail = IO.File.ReadAllText(Directory.GetFiles(Path.Combine(mailbox, "new")).Single)
             Assert.Contains("FirmwareTask Failed for Studio (127.0.0.1:9)", mail)
@@ -133,7 +125,7 @@ Public Class DeviceManagementTests
             ' Finished tasks stay listed for a week but hold no slot: the fifth task of TaskManager(1, 4) runs.
             Dim more = Enumerable.Range(0, 4).Select(Function(i) New FirmwareTask("127.0.0.1:9", "user", "", "fw.bin", Date.Now, New CancellationToken, "/fw", "Studio", "xNode")).ToList
             more.ForEach(Sub(t) RpServer.taskManager.AddTask(t, New CancellationTokenSource))
-            Assert.True(WaitFor(Function() more.Last.Status = TaskStatus.Failed, 20))
+            Assert.True(SpinWait.SpinUntil(Function() more.Last.Status = TaskStatus.Failed, 20000))
         Finally
             RpServer.taskManager.Shutdown()
         End Try

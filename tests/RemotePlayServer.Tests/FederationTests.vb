@@ -1,39 +1,19 @@
 Imports System.IO
 Imports System.Net
 Imports Newtonsoft.Json.Linq
-Imports RemotePlayServer.DordaTro.RemotePlay
 Imports Xunit
 
 ' Federation through the real FederationManager and Http against the FederationPeer stand-in.
 Public Class FederationFixture
-    Implements IDisposable
+    Inherits PostServer
     Public ReadOnly PeerPort As Integer = FreePort()
-    Public ReadOnly WebPort As Integer = FreePort()
-    Public ReadOnly Sid As String = Guid.NewGuid.ToString
     Public ReadOnly PeerDir As String = Path.Combine(Path.GetDirectoryName(GetType(FederationPeer.Peer).Assembly.Location), "data")
-    Public ReadOnly SettingsXml As String = Path.Combine(RemotePlayServer.My.MyProject.Application.Info.DirectoryPath, "Settings.xml")
     Public Peer As FederationPeer.Peer = FederationPeer.Peer.Start(PeerPort, PeerDir)
-    Public Settings As New RemoteServerSettings
-    Public Manager As FederationManager
-    Public Web As Http
-    Private ReadOnly _dbPath As String = Path.GetTempFileName()
-    Private ReadOnly _advd As LivewireAdvertismentClient
+    Public ReadOnly Manager As FederationManager = Http.federationManager
+    Private ReadOnly _advd As New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Loopback, New List(Of CCUtilities.TCP_Client))
 
     Public Sub New()
-        Dim logger = log4net.LogManager.GetLogger("federation-tests")
-        File.Delete(_dbPath)
-        Settings.logger = logger
-        Settings.webservport = WebPort
-        Settings.db = New LiteDB.LiteDatabase(_dbPath)
-        Settings.db.GetCollection(Of rpuser)("users").Insert(New rpuser With {.Username = "fedadmin", .isAdmin = True})
-        Settings.db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "fedadmin", .SessionID = Sid,
-            .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
-        _advd = New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Loopback, New List(Of CCUtilities.TCP_Client))
-        Manager = New FederationManager(Settings, logger)
-        Web = New Http(New List(Of CCUtilities.TCP_Client), "test", Settings.db, Settings, Nothing, New Dictionary(Of String, AxiaDeviceManagementPattern), False)
-        Web.logger = logger
-        Web.advd = _advd
-        Web.federationManager = Manager
+        Http.advd = _advd
     End Sub
 
     Public Function AddPeer(secret As String) As FederatedServer
@@ -42,20 +22,10 @@ Public Class FederationFixture
         Return server
     End Function
 
-    Public Function Send(method As String, path As String, Optional withCookie As Boolean = True) As Tuple(Of Integer, String)
-        Dim req = DirectCast(WebRequest.Create("http://127.0.0.1:" & WebPort & path), HttpWebRequest)
-        req.Method = method
-        req.KeepAlive = False
-        If withCookie Then req.Headers.Add("Cookie", "JSESSIONID=" & Sid)
-        Dim res As HttpWebResponse
-        Try
-            res = DirectCast(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            res = DirectCast(ex.Response, HttpWebResponse)
-        End Try
-        Using reader As New StreamReader(res.GetResponseStream())
-            Return Tuple.Create(CInt(res.StatusCode), reader.ReadToEnd())
-        End Using
+    ''' <summary>A request with the admin's session: the status and the body.</summary>
+    Public Overloads Function Send(method As String, path As String) As Tuple(Of Integer, String)
+        Dim answer = Send(method, path, session:=AdminSession)
+        Return Tuple.Create(answer.Status, answer.Body)
     End Function
 
     Public Shared Function FreePort() As Integer
@@ -65,12 +35,10 @@ Public Class FederationFixture
         l.Stop()
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         Peer.Stop()
-        Web.Stop()
         _advd.Dispose()
-        Settings.db.Dispose()
-        File.Delete(_dbPath)
+        MyBase.Dispose()
     End Sub
 End Class
 
@@ -155,10 +123,10 @@ Public Class FederationTests
     <Fact>
     Public Sub DeleteRemovesServerFromStatusesAndSettingsXml()
         Dim server = F.AddPeer("peer-secret")
-        Dim loaded = RemotePlayService.ReadSettings(F.SettingsXml).federatedServers.Single(Function(s) s.Server._guid = server._guid).Server
+        Dim loaded = RemotePlayService.ReadSettings(F.SettingsFile).federatedServers.Single(Function(s) s.Server._guid = server._guid).Server
         Assert.Equal({server.Url, server.ClientId, server.Secret}, {loaded.Url, loaded.ClientId, loaded.Secret})
         Assert.Equal(200, F.Send("DELETE", "/api/federation/servers?guid=" & server._guid).Item1)
-        Assert.DoesNotContain(server._guid, File.ReadAllText(F.SettingsXml))
+        Assert.DoesNotContain(server._guid, File.ReadAllText(F.SettingsFile))
         Assert.Equal("[]", F.Send("GET", "/api/federation/servers").Item2)
         Assert.DoesNotContain("Peer Studio A", F.Send("GET", "/getsources").Item2)
     End Sub

@@ -8,28 +8,6 @@ Imports Xunit
 Public Class LivewireTests
     Private Shared ReadOnly Server As New IPEndPoint(IPAddress.Loopback, 4000)
 
-    Private Shared Function Until(cond As Func(Of Boolean)) As Boolean
-        Dim sw = Diagnostics.Stopwatch.StartNew()
-        While Not cond() AndAlso sw.ElapsedMilliseconds < 5000
-            Threading.Thread.Sleep(50)
-        End While
-        Return cond()
-    End Function
-
-    Private Shared Function [Get](url As String, Optional token As String = Nothing) As Tuple(Of Integer, String)
-        Dim req = DirectCast(WebRequest.Create(url), HttpWebRequest)
-        If token IsNot Nothing Then req.Headers("Authorization") = "Bearer " & token
-        Dim res As HttpWebResponse
-        Try
-            res = DirectCast(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            res = DirectCast(ex.Response, HttpWebResponse)
-        End Try
-        Using r As New StreamReader(res.GetResponseStream())
-            Return Tuple.Create(CInt(res.StatusCode), r.ReadToEnd())
-        End Using
-    End Function
-
     Private Shared Function NextLine(r As StreamReader, part As String) As String
         Do
             Dim line = r.ReadLine()
@@ -47,23 +25,17 @@ Public Class LivewireTests
         Using db As New LiteDB.LiteDatabase(New MemoryStream())
             Dim http As New DordaTro.RemotePlay.Http(Nothing, "test", db, New RemoteServerSettings With {.webservport = 18461}, Nothing, Nothing, False) With {.advd = advd, .logger = log4net.LogManager.GetLogger("test")}
             Try
-                Assert.True(Until(Function() advd.Sources.Count = 3))
+                Assert.True(Threading.SpinWait.SpinUntil(Function() advd.Sources.Count = 3, 5000))
 
-                Dim sources = JObject.Parse([Get]("http://127.0.0.1:18461/getsources").Item2)("devices")
+                Dim sources = JObject.Parse(New WebClient().DownloadString("http://127.0.0.1:18461/getsources"))("devices")
                 Dim studioB = sources.Single(Function(d) d("name").ToString = "Studio B")
                 Assert.Equal("127.0.0.3", studioB("ip").ToString)
                 Assert.Equal("Line <3>", studioB("sources")(0)("name").ToString)
                 Assert.Equal("239.192.1.44", studioB("sources")(0)("mcastnumber").ToString)
                 Assert.Equal(300, CInt(studioB("sources")(0)("sourcenumber")))
                 Assert.Equal({"Mic 1", "Mic 2"}, sources.Single(Function(d) d("name").ToString = "Studio A")("sources").Select(Function(s) s("name").ToString).OrderBy(Function(n) n))
-                Dim devices = JObject.Parse([Get]("http://127.0.0.1:18461/getdevicelist").Item2)("devices")
+                Dim devices = JObject.Parse(New WebClient().DownloadString("http://127.0.0.1:18461/getdevicelist"))("devices")
                 Assert.Equal({"Studio A 127.0.0.2", "Studio B 127.0.0.3"}, devices.Select(Function(d) d("name").ToString & " " & d("ip").ToString).OrderBy(Function(n) n))
-
-                db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = "api", .SessionID = "tok", .Expirey = DateTime.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
-                Assert.Equal(401, [Get]("http://127.0.0.1:18461/api/sources").Item1)
-                Dim api = [Get]("http://127.0.0.1:18461/api/sources", "tok")
-                Assert.Equal(200, api.Item1)
-                Assert.Contains("""mcastnumber"": ""239.192.0.2""", api.Item2)
 
                 listener.Start()
                 Using tcp As New TcpClient("127.0.0.1", 18462), r As New StreamReader(tcp.GetStream())

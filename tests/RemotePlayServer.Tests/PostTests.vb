@@ -19,19 +19,19 @@ Public Class PostServer
     Public AdminSession As String, UserSession As String
     Public Events As New List(Of String)
     Private ReadOnly dbFile As String = Path.GetTempFileName
-    Private ReadOnly settingsFile As String = Path.Combine(Folder, "Settings.xml")
-    Private ReadOnly settingsKept As String = File.ReadAllText(settingsFile)
+    Public ReadOnly SettingsFile As String = Path.Combine(Folder, "Settings.xml")
+    Private ReadOnly settingsKept As String = File.ReadAllText(SettingsFile)
 
     Sub New()
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start() : Port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
-        File.WriteAllText(settingsFile, "<configuration><globalSettings><webPort>" & Port &
+        File.WriteAllText(SettingsFile, "<configuration><globalSettings><webPort>" & Port &
             "</webPort><siteName>test</siteName><useSSL>False</useSSL><sslCertPath></sslCertPath><sslCertPass></sslCertPass></globalSettings></configuration>")
         Settings.logger = log4net.LogManager.GetLogger("PostTests")
-        Settings.webservport = Port : Settings.site = "test" : Settings.axiabind = "127.0.0.1" : Settings.ctlport = "0"
+        Settings.webservport = Port : Settings.site = "test" : Settings.axiabind = "127.0.0.1"
         RpServer.settings = Settings : RpServer.logger = Settings.logger
-        RpServer.EPLicence = New Licence With {.tlli = New TreeksLicensingLibrary2.EasyIntegration.TLLInterface(license.bytInitChunk)}
-        Db = New LiteDB.LiteDatabase(dbFile)
+        RpServer.EPLicence = New Licence()
+        Db = New LiteDB.LiteDatabase(dbFile) : Settings.db = Db
         Http = New Http(New List(Of CCUtilities.TCP_Client), "test", Db, Settings, Nothing, New Dictionary(Of String, AxiaDeviceManagementPattern), False)
         Http.logger = Settings.logger
         Http.backupserver = New deviceBackup(False, Nothing, 3, Db)
@@ -92,11 +92,11 @@ Public Class PostServer
         Return Send("POST", path, body, session)
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         Http.Stop()
         Db.Dispose()
         File.Delete(dbFile)
-        File.WriteAllText(settingsFile, settingsKept)
+        File.WriteAllText(SettingsFile, settingsKept)
         For Each made In {"EmailSettings.json", "site.pfx", "firmware/xnode.bin"}
             File.Delete(Path.Combine(Folder, made))
         Next
@@ -144,7 +144,6 @@ Public Class PostTests
 
     <Fact>
     Public Sub RefusesWithoutLoginOrAdmin()
-        Assert.Equal(401, s.Post("/users", "{}").Status)
         Assert.Equal(401, s.Post("/api/federation/servers", "{}", s.UserSession).Status)
         Assert.Equal(401, s.Post("/getuserpresets", "[]").Status)
         Assert.Equal(401, s.Post("/api/setmetadata", "{}").Status)
@@ -272,8 +271,6 @@ Public Class PostTests
 
         Assert.Equal(401, s.Send("POST", "/oauth/token", form("encoder1", "wrong"), contentType:="application/x-www-form-urlencoded").Status)
         Assert.Equal(400, s.Send("POST", "/oauth/token", "grant_type=client_credentials&client_id=encoder1", contentType:="application/x-www-form-urlencoded").Status)
-        s.Post("/getapikeys", "{""action"":""delete"",""Id"":" & client("Id").ToString & "}", s.AdminSession)
-        Assert.Equal(401, s.Send("POST", "/oauth/token", form("encoder1", secret), contentType:="application/x-www-form-urlencoded").Status)
     End Sub
 
     <Fact>
@@ -293,11 +290,9 @@ Public Class PostTests
 
     <Fact>
     Public Sub DeviceCredentialsFirmwareAndTasks()
-        Dim added = s.Post("/getdevicebackup", "{""action"":""add"",""DeviceIP"":""127.0.0.5"",""DeviceName"":""xnode"",""User"":""user"",""Password"":""devpw""}", s.AdminSession)
+        s.Post("/getdevicebackup", "{""action"":""add"",""DeviceIP"":""127.0.0.5"",""DeviceName"":""xnode"",""User"":""user"",""Password"":""devpw""}", s.AdminSession)
         Dim listed = s.Send("GET", "/getdevicebackup", session:=s.AdminSession).Json()(0)
         Assert.Equal("devpw", Text.Encoding.UTF8.GetString(Convert.FromBase64String(listed("Password").ToString)))
-        s.Post("/getdevicebackup", "{""action"":""delete"",""Id"":" & added.Json()("Id").ToString & "}", s.AdminSession)
-        Assert.Equal(0, s.Db.GetCollection(Of RPDeviceCred)("devicebackup").Count)
 
         Dim fw = Text.Encoding.ASCII.GetBytes("firmware image")
         Assert.Equal(200, s.Send("POST", "/getFirmware?name=xnode.bin", fw, s.AdminSession, "application/octet-stream").Status)

@@ -1,48 +1,39 @@
 Imports System.Net
-Imports System.Net.Sockets
-Imports LiteDB
-Imports RemotePlayServer.DordaTro.RemotePlay
 Imports Xunit
+
+''' <summary>PostServer's users, bob with local sources, and two lists: one bob is ticked in, one he is not.</summary>
+Public Class WebPagesServer
+    Inherits PostServer
+
+    Sub New()
+        Dim bob = Db.GetCollection(Of rpuser)("users").FindOne(Function(x) x.Username.Equals("bob"))
+        bob.localSources = True
+        Db.GetCollection(Of rpuser)("users").Update(bob)
+        Dim lists = Db.GetCollection(Of RPList)("customlists")
+        lists.Insert(New RPList With {.ListName = "Studio A", .TreeList = "[]", .AllowedUsers = {bob._guid}})
+        lists.Insert(New RPList With {.ListName = "Newsroom", .TreeList = "[]", .AllowedUsers = {"someone-else"}})
+    End Sub
+End Class
 
 ''' <summary>
 ''' The pages of the WebserverResources assembly as the real Http serves them on loopback.
 ''' </summary>
 Public Class WebPagesTests
-    Shared ReadOnly db As New LiteDatabase(New IO.MemoryStream())
-    Shared ReadOnly settings As New RemoteServerSettings With {.db = db}
-    Shared http As Http
-    Shared port As Integer
-    Shared bob As rpuser
+    Implements IClassFixture(Of WebPagesServer)
+    Private ReadOnly s As WebPagesServer
 
-    Shared Sub New()
-        Dim l As New TcpListener(IPAddress.Loopback, 0) : l.Start()
-        port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
-        settings.webservport = port
-        RpServer.settings = settings
-        RpServer.EPLicence = New Licence()
-        http = New Http(New List(Of CCUtilities.TCP_Client), "test", db, settings, Nothing, New Dictionary(Of String, AxiaDeviceManagementPattern), False)
-        http.logger = log4net.LogManager.GetLogger("web")
-        Dim users = db.GetCollection(Of rpuser)("users")
-        users.Insert(New rpuser With {.Username = "admin", .isAdmin = True})
-        bob = New rpuser With {.Username = "bob", .localSources = True, .presets = "[]"}
-        users.Insert(bob)
-        Dim lists = db.GetCollection(Of RPList)("customlists")
-        lists.Insert(New RPList With {.ListName = "Studio A", .TreeList = "[]", .AllowedUsers = {bob._guid}})
-        lists.Insert(New RPList With {.ListName = "Newsroom", .TreeList = "[]", .AllowedUsers = {"someone-else"}})
-        For Each name In {"admin", "bob"}
-            db.GetCollection(Of RPCookie)("cookies").Insert(New RPCookie With {.Username = name, .SessionID = name & "-sid",
-                .Expirey = Date.UtcNow.AddHours(1).ToString("yyyy-MM-ddTHH:mm:ssZ")})
-        Next
+    Sub New(server As WebPagesServer)
+        s = server
     End Sub
 
-    Private Shared Function [Get](path As String, Optional session As String = Nothing) As String
+    Private Function [Get](path As String, Optional session As String = Nothing) As String
         Using c As New WebClient()
-            If session IsNot Nothing Then c.Headers.Add("Cookie", "JSESSIONID=" & session & "-sid")
-            Return System.Text.Encoding.UTF8.GetString(c.DownloadData("http://127.0.0.1:" & port & path))
+            If session IsNot Nothing Then c.Headers.Add("Cookie", "JSESSIONID=" & session)
+            Return System.Text.Encoding.UTF8.GetString(c.DownloadData("http://127.0.0.1:" & s.Port & path))
         End Using
     End Function
 
-    Private Shared Function Page(path As String, Optional session As String = Nothing) As HtmlAgilityPack.HtmlDocument
+    Private Function Page(path As String, Optional session As String = Nothing) As HtmlAgilityPack.HtmlDocument
         Dim doc As New HtmlAgilityPack.HtmlDocument()
         doc.LoadHtml([Get](path, session))
         Return doc
@@ -57,17 +48,17 @@ Public Class WebPagesTests
         Next
         Assert.NotNull(doc.DocumentNode.SelectSingleNode("//div[@id='error-message']"))
         Assert.Null(doc.DocumentNode.SelectSingleNode("//button[@id='guestlogin']").GetAttributeValue("style", CStr(Nothing)))
-        settings.allowGuestLogin = False
+        s.Settings.allowGuestLogin = False
         Try
             Assert.Equal("display:none;", Page("/login.html").DocumentNode.SelectSingleNode("//button[@id='guestlogin']").GetAttributeValue("style", ""))
         Finally
-            settings.allowGuestLogin = True
+            s.Settings.allowGuestLogin = True
         End Try
     End Sub
 
     <Fact>
     Public Sub AdminIndexHasMenusAllListsAndAllSourcesButNoDevicePanelsWithoutLicence()
-        Dim doc = Page("/", "admin")
+        Dim doc = Page("/", s.AdminSession)
         For Each id In {"menu_settings", "menu_listeditor", "menu_usereditor"}
             Assert.NotNull(doc.DocumentNode.SelectSingleNode("//a[@id='" & id & "']"))
         Next
@@ -79,12 +70,12 @@ Public Class WebPagesTests
         Dim lists = doc.DocumentNode.SelectNodes("//div[@class='src dropdown-container']/a").Select(Function(a) a.InnerText.Trim).ToList
         Assert.Equal({"All Sources", "Newsroom", "Studio A"}, lists)
         ' The page then reads the presets, which a user that never saved any has none of.
-        Assert.Equal("[]", [Get]("/getuserpresets", "admin"))
+        Assert.Equal("[]", [Get]("/getuserpresets", s.AdminSession))
     End Sub
 
     <Fact>
     Public Sub NonAdminIndexLosesAdminMenusAndSeesOnlyItsLists()
-        Dim doc = Page("/", "bob")
+        Dim doc = Page("/", s.UserSession)
         For Each id In {"menu_settings", "menu_listeditor", "menu_usereditor", "menu_deviceeditor"}
             Assert.Null(doc.DocumentNode.SelectSingleNode("//a[@id='" & id & "']"))
         Next
@@ -99,7 +90,7 @@ Public Class WebPagesTests
     Public Sub ScreensLanguageAndSmallResourcesAnswer()
         ' Each route rewrites its name to a resource (views/settings.html sits in a folder).
         For Each route In {"/settings", "/editor", "/loadusermodal", "/loaddevicebackupmodal", "/listeditor.html?id=1", "/remoteplaymini?src=239.192.0.1"}
-            Assert.Contains("<script src=""/app.js"">", [Get](route, "admin"))
+            Assert.Contains("<script src=""/app.js"">", [Get](route, s.AdminSession))
         Next
         Assert.Contains("function get(", [Get]("/app.js"))
         Assert.Equal("Logout", Newtonsoft.Json.Linq.JObject.Parse([Get]("/loadLanguage"))("logout").ToString)
@@ -110,14 +101,12 @@ Public Class WebPagesTests
 
     <Fact>
     Public Sub AdminRoutesRedirectOthersToTheLoginPage()
-        For Each session In {"bob-sid", ""}
-            Dim request = DirectCast(WebRequest.Create("http://127.0.0.1:" & port & "/settings"), HttpWebRequest)
-            request.AllowAutoRedirect = False
-            request.Headers.Add("Cookie", "JSESSIONID=" & session)
-            Using response = DirectCast(request.GetResponse(), HttpWebResponse)
-                Assert.Equal(HttpStatusCode.Redirect, response.StatusCode)
-                Assert.Equal("http://127.0.0.1:" & port & "/login.html", response.Headers("Location"))
-            End Using
-        Next
+        Dim request = DirectCast(WebRequest.Create("http://127.0.0.1:" & s.Port & "/settings"), HttpWebRequest)
+        request.AllowAutoRedirect = False
+        request.Headers.Add("Cookie", "JSESSIONID=" & s.UserSession)
+        Using response = DirectCast(request.GetResponse(), HttpWebResponse)
+            Assert.Equal(HttpStatusCode.Redirect, response.StatusCode)
+            Assert.Equal("http://127.0.0.1:" & s.Port & "/login.html", response.Headers("Location"))
+        End Using
     End Sub
 End Class

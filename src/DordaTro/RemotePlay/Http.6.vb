@@ -59,13 +59,13 @@ Namespace DordaTro.RemotePlay
                 ElseIf adminRoutes.Contains(reqpath) AndAlso Not checkIsLoggedInandAdmin(cookie) Then
                     answer = Refuse(res, 401, "Unauthorized")
                 ElseIf reqpath = "/users" Then
-                    answer = PostRecord(Of rpuser)(JObject.Parse(body()), res, "users", "Username", "Username", "Password", "isAdmin", "adUser", "adGroup", "localSources")
+                    answer = PostRecord(Of rpuser)(JObject.Parse(body()), res, "users", "Username", "Password", "isAdmin", "adUser", "adGroup", "localSources")
                 ElseIf reqpath = "/customlists" Then
-                    answer = PostRecord(Of RPList)(JObject.Parse(body()), res, "customlists", "ListName", "ListName", "TreeList", "AllowedUsers")
+                    answer = PostRecord(Of RPList)(JObject.Parse(body()), res, "customlists", "ListName", "TreeList", "AllowedUsers")
                 ElseIf reqpath = "/getdevicebackup" Then
-                    answer = PostRecord(Of RPDeviceCred)(JObject.Parse(body()), res, "devicebackup", "DeviceIP", "DeviceIP", "DeviceName", "User", "Password")
+                    answer = PostRecord(Of RPDeviceCred)(JObject.Parse(body()), res, "devicebackup", "DeviceIP", "DeviceName", "User", "Password")
                 ElseIf reqpath = "/getapikeys" Then
-                    answer = PostRecord(Of apiuser)(JObject.Parse(body()), res, "apiusers", "ClientID", "ClientID", "Read", "Write")
+                    answer = PostRecord(Of apiuser)(JObject.Parse(body()), res, "apiusers", "ClientID", "Read", "Write")
                 ElseIf reqpath = "/serversettings" Then
                     answer = SaveServerSettings(JObject.Parse(body()), reload, restart)
                 ElseIf reqpath = "/testemail" Then
@@ -120,15 +120,16 @@ Namespace DordaTro.RemotePlay
 
         ''' <summary>
         ''' Adds ("action":"add"), changes ("update", by Id) or deletes ("delete", by Id) a record of the
-        ''' collection, copying the named fields given in the body; Password is stored encoded, and a new
-        ''' API client gets its secret here. A user's sessions end when the user is changed or deleted.
+        ''' collection, copying the named fields given in the body (an add needs the first); Password is
+        ''' stored encoded, and a new API client gets its secret here. A user's sessions end when the user
+        ''' is changed or deleted.
         ''' </summary>
-        Private Function PostRecord(Of T As New)(j As JObject, res As DordaTroHttpListnerResponse, collection As String, required As String, ParamArray fields As String()) As String
+        Private Function PostRecord(Of T As New)(j As JObject, res As DordaTroHttpListnerResponse, collection As String, ParamArray fields As String()) As String
             Dim col = db.GetCollection(Of T)(collection)
             Dim action = j.Value(Of String)("action")
             Dim rec As Object
             If action = "add" Then
-                If String.IsNullOrEmpty(j.Value(Of String)(required)) Then Return Refuse(res, 400, "Missing " & required)
+                If String.IsNullOrEmpty(j.Value(Of String)(fields(0))) Then Return Refuse(res, 400, "Missing " & fields(0))
                 rec = New T
             ElseIf action = "update" Or action = "delete" Then
                 rec = col.FindById(j.Value(Of Integer)("Id"))
@@ -274,7 +275,6 @@ Namespace DordaTro.RemotePlay
                 settings.sslcertpath = active.Filename
                 settings.sslpassword = PasswordHash.Decode(active.Password)
                 settings.usessl = True
-                settings.sslcert = Utils.TryLoadCert(settings)
                 SaveSettings()
                 reload = True
                 Return "{""status"":""activated""}"
