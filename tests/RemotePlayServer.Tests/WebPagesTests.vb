@@ -97,6 +97,19 @@ Public Class WebPagesTests
         Assert.Contains("font-family", [Get]("/css?family=Lato:400"))
         Assert.Contains(".fa", [Get]("/fonts/fontello"))
         Assert.NotEmpty([Get]("/favicon.ico"))
+        ' The program's own files beside it are no resources.
+        Assert.Equal(404, s.Send("GET", "/Settings.xml").Status)
+    End Sub
+
+    <Fact>
+    Public Sub OnlyTheServersOwnOriginIsAllowedCredentials()
+        For Each origin In {"http://127.0.0.1:" & s.Port, "http://other.example"}
+            Dim request = WebRequest.Create("http://127.0.0.1:" & s.Port & "/loadLanguage")
+            request.Headers.Add("Origin", origin)
+            Using response = request.GetResponse()
+                Assert.Equal(If(origin.EndsWith(".example"), Nothing, origin), response.Headers("Access-Control-Allow-Origin"))
+            End Using
+        Next
     End Sub
 
     <Fact>

@@ -35,7 +35,8 @@ Partial Public Class Http
         Dim User As New rpuser
 
         Dim origin As String = request.Headers("Origin")
-        If String.IsNullOrWhiteSpace(origin) = False Then
+        ' The pages are served from this server, so only its own origin is allowed credentials.
+        If String.IsNullOrWhiteSpace(origin) = False AndAlso origin = request.Url.GetLeftPart(UriPartial.Authority) Then
             response.httplisenter.AddHeader("Access-Control-Allow-Origin", origin)
             response.httplisenter.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
             response.httplisenter.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
@@ -70,7 +71,7 @@ Partial Public Class Http
 
         ElseIf rawurl.Contains("/deviceIcons") Then
 
-            Dim imagepath As String = My.Application.Info.DirectoryPath & rawurl.Replace("/", "\")
+            Dim imagepath As String = My.Application.Info.DirectoryPath & "\deviceIcons\" & Path.GetFileName(rawurl)
 
 
             Try
@@ -92,7 +93,7 @@ Partial Public Class Http
 
             Dim fileName = System.Net.WebUtility.UrlDecode(request.QueryString("name"))
 
-            Dim filePath As String = Path.Combine(Path.Combine(My.Application.Info.DirectoryPath, "firmware"), fileName)
+            Dim filePath As String = Path.Combine(Path.Combine(My.Application.Info.DirectoryPath, "firmware"), Path.GetFileName(fileName))
 
             If filePath IsNot Nothing Then
                 Try
@@ -273,7 +274,7 @@ Partial Public Class Http
             response.httplisenter.ContentType = "application/json"
         ElseIf rawurl.Contains("/defaultIcons") Then
 
-            Dim imagepath As String = My.Application.Info.DirectoryPath & rawurl.Replace("/", "\")
+            Dim imagepath As String = My.Application.Info.DirectoryPath & "\defaultIcons\" & Path.GetFileName(rawurl)
 
 
             Try
@@ -1022,7 +1023,7 @@ Partial Public Class Http
 
                 If RemotePlayServer.EPLicence.isValid Then
 
-                    rawurl = rawurl.Replace("/soundcard?", "")
+                    rawurl = rawurl.Replace("/wavesoundcard?", "")
 
 
                     Dim fxx As String() = Split(rawurl, "&")
@@ -1292,6 +1293,8 @@ Partial Public Class Http
 
                     Else
 
+                        ' The stale session cookie is cleared, so the login page it is sent to shows the form.
+                        response.httplisenter.AppendCookie(New WebSocketSharp.Net.Cookie("JSESSIONID", ""))
                         response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                     End If
@@ -1322,7 +1325,8 @@ Partial Public Class Http
             Else
 
                 Dim namea() As String = rawurl.Split("/")
-                Dim files = Helpers.SearchForFiles(AppDomain.CurrentDomain.BaseDirectory, New String() {namea(namea.Count - 1)})
+                ' Only the www folder beside the program is searched, not the folder with the database and settings.
+                Dim files = Helpers.SearchForFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "www"), New String() {namea(namea.Count - 1)})
 
 
                 If files.Count <> 0 Then

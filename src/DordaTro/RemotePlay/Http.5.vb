@@ -416,9 +416,10 @@ Partial Public Class Http
                 line = r.ReadLine()
                 sw.WriteLine(line)
             End While
-            r.Close()
             sw.Flush()
         Catch e As Exception
+        Finally
+            r?.Close()
         End Try
     End Sub
 
@@ -436,10 +437,11 @@ Partial Public Class Http
                 sw.WriteLine(line)
             End While
 
-            ' Close the file after reading
-            r.Close()
             sw.Flush()
         Catch e As Exception
+        Finally
+            ' Close the file after reading, also when writing to the client failed
+            r?.Close()
         End Try
     End Sub
 
