@@ -24,7 +24,7 @@ Namespace DordaTro.RemotePlay
             Dim res As New DordaTroHttpListnerResponse(e.Response)
             Dim reqpath = req.RawUrl.Split("?"c)(0)
             Dim origin = req.Headers("Origin")
-            If Not String.IsNullOrWhiteSpace(origin) Then
+            If Not String.IsNullOrWhiteSpace(origin) AndAlso origin = req.Url.GetLeftPart(UriPartial.Authority) Then
                 res.httplisenter.AddHeader("Access-Control-Allow-Origin", origin)
                 res.httplisenter.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
                 res.httplisenter.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
@@ -76,7 +76,7 @@ Namespace DordaTro.RemotePlay
                 ElseIf reqpath = "/api/federation/servers" Then
                     answer = PostFederatedServer(JObject.Parse(body()), res)
                 ElseIf reqpath = "/getFirmware" Then
-                    Dim name = req.QueryString("name")
+                    Dim name = Path.GetFileName(req.QueryString("name"))
                     If name Is Nothing Then
                         answer = Refuse(res, 400, "Missing file name")
                     Else
@@ -280,7 +280,7 @@ Namespace DordaTro.RemotePlay
                 Return "{""status"":""activated""}"
             End If
 
-            Dim name = req.QueryString("name")
+            Dim name = Path.GetFileName(req.QueryString("name"))
             If name Is Nothing Then Return Refuse(res, 400, "Missing file name")
             Dim password = If(req.QueryString("password"), "")
             Dim bytes = GetUploadDataFile(req.InputStream, req.ContentLength64).ToArray
