@@ -165,7 +165,7 @@ Public Class rpsocket
 
         If lock = "true" Then 'Only Administrators can take over locked
 
-            If user.isAdmin Then
+            If user IsNot Nothing AndAlso user.isAdmin Then
 
 
                 GetAddress(Source)
@@ -201,7 +201,7 @@ Public Class rpsocket
 
     Function GetAddress(source As String) As List(Of String)
         Dim l As New List(Of String)
-        Dim sources() As String = source.Split(",")
+        Dim sources() As String = If(source, "").Split(",")
 
         For i = 0 To sources.Count - 1
             If Utils.IsValidIPAddress(sources(i)) Then
@@ -559,7 +559,7 @@ Public Class rpsocket
         End If
 
         Dim lock As String = Context.QueryString("sourcelocked")
-        If lock = "true" AndAlso Not user.isAdmin Then
+        If lock = "true" AndAlso Not (user IsNot Nothing AndAlso user.isAdmin) Then
             Context.WebSocket.Send("Access denied: Source is locked.")
             Dispose()
             Exit Sub
@@ -573,7 +573,8 @@ Public Class rpsocket
         Else
             AddMcastReceiver(Context.QueryString("source"))
         End If
-        updateEncodingRate(Context.QueryString("encoderrate"))
+        Dim rate As Integer
+        If Integer.TryParse(Context.QueryString("encoderrate"), rate) AndAlso rate > 0 Then updateEncodingRate(rate) Else updateEncodingRate()
     End Sub
 
     Protected Overrides Sub OnMessage(e As WebSocketSharp.MessageEventArgs)

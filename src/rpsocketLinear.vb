@@ -145,7 +145,7 @@ Public Class rpsocketLinear
     ''' <remarks></remarks>
     Public Function GetAddress(ByVal source As String) As List(Of String)
         Dim l As New List(Of String)
-        Dim s As String() = source.Split(",")
+        Dim s As String() = If(source, "").Split(",")
         For i As Integer = 0 To s.Count - 1
             If IsValidIPAddress(s(i)) = True Then
                 l.Add(s(i))
@@ -315,7 +315,8 @@ Public Class rpsocketLinear
                         AddMcastReciever(Me.Context.QueryString("source"))
                     End If
 
-                    updateEncodingRate(CInt(Me.Context.QueryString("encoderrate")))
+                    Dim rate As Integer
+                    If Integer.TryParse(Me.Context.QueryString("encoderrate"), rate) AndAlso rate > 0 Then updateEncodingRate(rate) Else updateEncodingRate()
 
                 Else
                     ctoken.IsExpired = True

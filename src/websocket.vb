@@ -46,6 +46,7 @@ Public Class websocket
                                                              Return wsock
                                                          End Function)
         Catch ex As Exception
+            settings.logger?.Error("Websocket server on port " & port & " not made: " & ex.Message)
         End Try
 
 
@@ -53,14 +54,14 @@ Public Class websocket
 
 
     Sub listen()
-        ' The server stays Nothing if construction threw, so listen then does nothing.
+        ' The server stays Nothing if construction threw, so listen and the others then do nothing.
         If server IsNot Nothing Then
             server.Start()
         End If
     End Sub
 
     Sub StopListening()
-        server.Stop()
+        server?.Stop()
     End Sub
 
     ''' <summary>
@@ -68,19 +69,20 @@ Public Class websocket
     ''' </summary>
     Sub BroadcastMessage(message As Byte())
 
-        server.WebSocketServices.Item("/").Sessions.Broadcast(message)
+        server?.WebSocketServices.Item("/").Sessions.Broadcast(message)
 
 
     End Sub
 
     Function GetWebsocketSessions() As IEnumerable(Of IWebSocketSession)
 
-        Return server.WebSocketServices.Item("/").Sessions.Sessions
+        Return If(server?.WebSocketServices.Item("/").Sessions.Sessions, Enumerable.Empty(Of IWebSocketSession)())
     End Function
 
     Sub ExpireSession(guid As String)
-
-        For x = 0 To server.WebSocketServices.Item("/").Sessions.Sessions.Count - 1
+        If server Is Nothing Then Exit Sub
+        ' Closing a session takes it out of the list, so the loop runs from the end.
+        For x = server.WebSocketServices.Item("/").Sessions.Sessions.Count - 1 To 0 Step -1
             ' Option Compare Text makes this id match case-insensitive, and the loop closes
             ' every matching session, not just the first.
             If TryCast(server.WebSocketServices.Item("/").Sessions.Sessions(x), rpsocket)._guid = guid Then

@@ -102,6 +102,29 @@ Public Class StreamTests
             Next
             Assert.InRange(peak, 6000, 10000)
         End Using
+        ' With no rate in the query the encoder takes its default.
+        Using ws = Connect($"/opus?token={s.UserSession}&source=239.192.0.8")
+            NextMatch(Function(m) m.Data = "Encoder_Updated")
+            Assert.Equal("Encoder_Rate=64000", NextMatch(Function(m) m.IsText).Data)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WebsocketServerExpiresOneOfItsSessionsAndStopsEvenWhenItCouldNotBeMade()
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start() : Dim port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
+        Dim server As New websocket(port, s.Settings)
+        server.listen()
+        Dim clients = {0, 1}.Select(Function(i) New WebSocketSharp.WebSocket($"ws://127.0.0.1:{port}/?token={s.UserSession}&source=239.192.0.13&encoderrate=32000")).ToArray
+        For Each c In clients : c.Connect() : Next
+        Assert.True(Threading.SpinWait.SpinUntil(Function() server.GetWebsocketSessions.Count = 2, 3000))
+        server.ExpireSession(CType(server.GetWebsocketSessions(0), rpsocket)._guid)
+        Assert.Equal(1, clients.Count(Function(c) c.ReadyState = WebSocketSharp.WebSocketState.Open))
+        server.StopListening()
+        ' Port 0 can't be listened on: the server isn't made, and stopping it is no error.
+        Dim unmade As New websocket(0, s.Settings)
+        unmade.listen()
+        unmade.StopListening()
     End Sub
 
     <Fact>
