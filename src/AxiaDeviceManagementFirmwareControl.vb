@@ -168,8 +168,8 @@ Public Class AxiaDeviceManagementFirmwareControl
                 client.DefaultRequestHeaders.Add("Connection", "keep-alive")
                 Try
                     ' Send the request and get the response
-                    Dim response = client.PostAsync("/cgi-prg/proc_system.cgi", formData).Result
-                    Dim responseText As String = response.Content.ReadAsStringAsync().Result
+                    Dim response = client.PostAsync("/cgi-prg/proc_system.cgi", formData).GetAwaiter().GetResult()
+                    Dim responseText As String = response.Content.ReadAsStringAsync().GetAwaiter().GetResult()
                     If responseText.Contains("confirm0.cgi") Then
                         Return True
                     End If
@@ -197,8 +197,8 @@ Public Class AxiaDeviceManagementFirmwareControl
 
                 Try
                     ' Send the request and get the response
-                    Dim response = client.PostAsync("/cgi-prg/proc_command0.cgi", content).Result
-                    Dim responseText As String = response.Content.ReadAsStringAsync().Result
+                    Dim response = client.PostAsync("/cgi-prg/proc_command0.cgi", content).GetAwaiter().GetResult()
+                    Dim responseText As String = response.Content.ReadAsStringAsync().GetAwaiter().GetResult()
                     Return response.IsSuccessStatusCode
                 Catch ex As HttpRequestException
                     Console.WriteLine($"Error: {ex.Message}")
@@ -227,8 +227,8 @@ Public Class AxiaDeviceManagementFirmwareControl
                 client.DefaultRequestHeaders.Add("Connection", "keep-alive")
                 Try
                     ' Send the request and get the response
-                    Dim response = client.PostAsync("/cgi-prg/proc_system.cgi", formData).Result
-                    Dim responseText As String = response.Content.ReadAsStringAsync().Result
+                    Dim response = client.PostAsync("/cgi-prg/proc_system.cgi", formData).GetAwaiter().GetResult()
+                    Dim responseText As String = response.Content.ReadAsStringAsync().GetAwaiter().GetResult()
                     If responseText.Contains("confirm0.cgi") Then
                         Return True
                     End If

@@ -180,7 +180,7 @@ Public Class FirmwareTask
 
                         ' elapsedWatch started at the top of Execute, so the 300000 ms (5 min)
                         ' limit includes the time spent on commit attempts.
-                        While (Me.Status <> TaskStatus.Completed And elapsedWatch.ElapsedMilliseconds < 300000) Or Me.Status = TaskStatus.Failed
+                        While Me.Status <> TaskStatus.Completed And Me.Status <> TaskStatus.Failed And elapsedWatch.ElapsedMilliseconds < 300000
                             Threading.Thread.Sleep(1000)
                         End While
 
@@ -190,6 +190,8 @@ Public Class FirmwareTask
 
                         If Me.Status <> TaskStatus.Completed And elapsedWatch.ElapsedMilliseconds >= 300000 Then
                             RpServer.logger.Info($"[TaskManager] - Failed to Verify Firmware Commit after 5 mins on Device {TerminalName} on IP {IP.ToString()}, type FirmwareTask, deviceType {DeviceType}")
+                            ErrorMessage = "Failed to Verify Firmware Commit after 5 mins"
+                            Me.Status = TaskStatus.Failed
                         ElseIf Me.Status = TaskStatus.Completed Then
                             RpServer.logger.Info($"[TaskManager] - Succesfully Updated Firmware on Device {TerminalName} on IP {IP.ToString()}, type FirmwareTask, deviceType {DeviceType}")
                         ElseIf Me.Status <> TaskStatus.Failed Then
@@ -268,7 +270,7 @@ Public Class FirmwareTask
         htmlDoc.LoadHtml(htmlContent)
 
         Dim checkedRadio As HtmlAgilityPack.HtmlNodeCollection = htmlDoc.DocumentNode.SelectNodes("//input[@name='FIRMWARE_BANK' and @checked]")
-        If checkedRadio IsNot Nothing And checkedRadio.Count > 0 Then
+        If checkedRadio IsNot Nothing AndAlso checkedRadio.Count > 0 Then
             Me.Status = TaskStatus.Completed
             Exit Sub
         End If

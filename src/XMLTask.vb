@@ -27,6 +27,7 @@ Public Class XMLTask
     Public Property HasStarted As Boolean Implements ITask.HasStarted
     Public Property URL As String Implements ITask.URL
     Private _cancellationToken As System.Threading.CancellationToken
+    Private _sendConfig As TcpLWSendConfig
 
 
     Public Event StatusChanged As EventHandler(Of TaskStatusChangedEventArgs) Implements ITask.StatusChanged
@@ -79,8 +80,14 @@ Public Class XMLTask
 
 
                 RpServer.logger.Info(String.Format("[TaskManager] - Running XML Task for device {0} on IP {1}, type XMLTask, Port 93 {2}", TerminalName, IP.ToString, IP))
-                Dim xmlTaskConfig As New TcpLWSendConfig(IP, Payload, Status)
-                ' On this path, status comes back only through AFC via the shared sender event.
+                Try
+                    _sendConfig = New TcpLWSendConfig(IP, Payload, Status)
+                Catch ex As Xml.XmlException
+                    Status = TaskStatus.Failed
+                    Exit Sub
+                End Try
+                ' On this path, status comes back only through AFC via the shared sender event; AFC
+                ' takes only this task's sender and removes itself once the send has ended.
                 AddHandler TcpLWSendConfig.StatusChanged, AddressOf AFC
             Else
                 Dim client As New Net.Http.HttpClient
@@ -96,11 +103,11 @@ Public Class XMLTask
                 Status = TaskStatus.InProgress
 
                 Try
-                    ' .Result blocks this worker thread until the response arrives or the token
+                    ' GetResult blocks this worker thread until the response arrives or the token
                     ' cancels it.
                     Dim postResult As Net.Http.HttpResponseMessage = client.PostAsync($"http://{IP}/{URL}",
                                                   New Net.Http.StringContent(Payload, Text.Encoding.UTF8, "text/xml"),
-                                        _cancellationToken).Result
+                                        _cancellationToken).GetAwaiter().GetResult()
 
                     ' Only 204 No Content counts as success; any other code, including 200 OK,
                     ' marks the task Failed.
@@ -131,7 +138,9 @@ Public Class XMLTask
     End Sub
 
     Private Sub AFC(s As Object, e As TaskStatusChangedEventArgs)
+        If s IsNot _sendConfig Then Exit Sub
         Status = e.NewStatus
+        If e.NewStatus = TaskStatus.Completed OrElse e.NewStatus = TaskStatus.Failed Then RemoveHandler TcpLWSendConfig.StatusChanged, AddressOf AFC
     End Sub
 
 End Class

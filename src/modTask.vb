@@ -38,7 +38,9 @@ Public Class TaskManager
     End Sub
 
     Public Sub AddTask(task As ITask, cancellationTokenSource As CancellationTokenSource)
-        _tasks.Enqueue((task, cancellationTokenSource))
+        SyncLock _tasks
+            _tasks.Enqueue((task, cancellationTokenSource))
+        End SyncLock
     End Sub
 
     Private Sub ManageTasks()
@@ -114,9 +116,11 @@ Public Class TaskManager
                 End If
             Next
 
-            ' Convert the modified list back to ConcurrentQueue
+            ' Refill the same ConcurrentQueue from the modified list
             If found Then
-                _tasks = New ConcurrentQueue(Of (ITask, CancellationTokenSource))(tasksList)
+                While _tasks.TryDequeue(Nothing)
+                End While
+                tasksList.ForEach(AddressOf _tasks.Enqueue)
             End If
         End SyncLock
 
@@ -290,13 +294,24 @@ Public Class XMLRestoreTask : Implements ITask
             If DeviceType = "PC Windows Driver" Then
 
                 RpServer.logger.Info($"[TaskManager] - Running XML Restore Task for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, Port 93 {IP}")
-                Dim sendConfig As New TcpLWSendConfig(IP, Payload, Status)
+                Dim sendConfig As TcpLWSendConfig
+                Try
+                    sendConfig = New TcpLWSendConfig(IP, Payload, Status)
+                Catch ex As Xml.XmlException
+                    ErrorMessage = $"Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode {ex.Message}"
+                    Status = TaskStatus.Failed
+                    Exit Sub
+                End Try
 
                 ' The handler is attached to the type-level event, not to sendConfig. Status then
-                ' follows whatever that event reports.
-                AddHandler TcpLWSendConfig.StatusChanged, Sub(s, e)
-                                                              Status = e.NewStatus
-                                                          End Sub
+                ' follows what that event reports for sendConfig, until the send has ended.
+                Dim onStatus As EventHandler(Of TaskStatusChangedEventArgs) = Nothing
+                onStatus = Sub(s, e)
+                               If s IsNot sendConfig Then Exit Sub
+                               Status = e.NewStatus
+                               If e.NewStatus = TaskStatus.Completed OrElse e.NewStatus = TaskStatus.Failed Then RemoveHandler TcpLWSendConfig.StatusChanged, onStatus
+                           End Sub
+                AddHandler TcpLWSendConfig.StatusChanged, onStatus
 
                 ' Returning here skips the HTTP path, so the semaphore slot is released once this
                 ' method ends.
@@ -323,7 +338,7 @@ Public Class XMLRestoreTask : Implements ITask
                 Dim content = New StringContent(Payload, Encoding.UTF8, "text/xml")
 
                 ' Wait for the response to get a completion status
-                Dim responsek = httpClient.PostAsync($"http://{IP}/{URL}", content, _cancellationToken).Result
+                Dim responsek = httpClient.PostAsync($"http://{IP}/{URL}", content, _cancellationToken).GetAwaiter().GetResult()
 
                 ' Only 200 and 204 count as success. Every other code, including other 2xx codes,
                 ' marks the task Failed.

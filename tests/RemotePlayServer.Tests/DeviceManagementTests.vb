@@ -126,9 +126,51 @@ Public Class DeviceManagementTests
             Dim more = Enumerable.Range(0, 4).Select(Function(i) New FirmwareTask("127.0.0.1:9", "user", "", "fw.bin", Date.Now, New CancellationToken, "/fw", "Studio", "xNode")).ToList
             more.ForEach(Sub(t) RpServer.taskManager.AddTask(t, New CancellationTokenSource))
             Assert.True(SpinWait.SpinUntil(Function() more.Last.Status = TaskStatus.Failed, 20000))
+
+            ' Tasks added while another is removed by its identifier all stay queued.
+            Dim added = Enumerable.Range(0, 500).Select(Function(i) New FirmwareTask("127.0.0.1:9", "user", "", "fw.bin", Date.Now.AddHours(1), New CancellationToken, "/fw", "Studio", "xNode")).ToList
+            Dim adder As New Thread(Sub() added.ForEach(Sub(t) RpServer.taskManager.AddTask(t, New CancellationTokenSource)))
+            adder.Start()
+            While adder.IsAlive
+                RpServer.taskManager.AddTask(later, New CancellationTokenSource)
+                RpServer.taskManager.RemoveTaskByGuid(later.Guid)
+            End While
+            Assert.Equal(500, JArray.Parse(RpServer.taskManager.ToJson).Count)
         Finally
             RpServer.taskManager.Shutdown()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub FirmwareTaskFailsWhenDeviceShowsNoActiveBankAfterUpload()
+        Dim page As New Net.HttpListener
+        page.Prefixes.Add("http://127.0.0.1:8095/")
+        page.Start()
+        Call New Thread(Sub()
+                            Try
+                                While True
+                                    Dim res = page.GetContext().Response
+                                    Dim body = Text.Encoding.UTF8.GetBytes("<form><input type=""radio"" name=""FIRMWARE_BANK"" value=""0""></form>")
+                                    res.OutputStream.Write(body, 0, body.Length)
+                                    res.Close()
+                                End While
+                            Catch ex As Exception
+                            End Try
+                        End Sub) With {.IsBackground = True}.Start()
+        IO.File.WriteAllText(Path.Combine(Directory.CreateDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "firmware")).FullName, "fw.bin"), "image")
+        Dim task As New FirmwareTask("127.0.0.1:8095", "user", "pw", "fw.bin", Date.Now, New CancellationToken, "/fw", "Studio", "xNode")
+        Dim run As New Thread(Sub() task.Execute(Nothing)) With {.IsBackground = True}
+        run.Start()
+        Try
+            ' The upload is taken, then the polled page shows no checked bank: the update failed.
+            Assert.True(run.Join(20000))
+            Assert.Equal(TaskStatus.Failed, task.Status)
+        Finally
+            page.Stop()
+        End Try
+        ' An unreachable device answers False to the engine's bank requests.
+        Assert.False(AxiaDeviceManagementFirmwareControl.SwitchFirmwareBankEngine_SelectBank("127.0.0.1:9", "1", "user", "pw"))
+        Assert.False(AxiaDeviceManagementFirmwareControl.CommitFirmwareBankEngine_SelectBank("127.0.0.1:9", "1", "user", "pw"))
     End Sub
 
     <Fact>
