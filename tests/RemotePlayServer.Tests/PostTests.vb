@@ -114,11 +114,19 @@ Public Class PostTests
     <Fact>
     Public Sub LoginGuestLoginAndLogout()
         Dim form = Function(body As String) s.Send("POST", "/login.html", body, contentType:="application/x-www-form-urlencoded")
+        Dim log As New log4net.Appender.MemoryAppender
+        log4net.Config.BasicConfigurator.Configure(log)
+        ' The login ends the user's live sessions, here two.
+        Dim older = s.Session("admin")
         Dim ok = form("member_name=admin&member_password=pw&remember=on")
         Assert.Equal(200, ok.Status)
         Assert.Contains("id=""logout""", ok.Body)
         Dim sid = ok.SetCookie.Split(";"c)(0).Replace("JSESSIONID=", "")
         Assert.Equal("admin", Utils.getTokenBySessionID(s.Db, sid).Username)
+        Assert.True(Utils.getTokenBySessionID(s.Db, older).IsExpired)
+        ' The browser encodes a password's "&" and "=" as %26 and %3D, and a space as "+".
+        s.AddUser("eve", "p&q= r", False)
+        Assert.Contains("id=""logout""", form("member_name=eve&member_password=p%26q%3D+r").Body)
         Assert.Contains("Error Wrong Password", form("member_name=admin&member_password=nope").Body)
         Assert.Contains("Error in Form", form("member_name=admin").Body)
         Assert.Contains("Error in Username or Password", form("member_name=nobody&member_password=x").Body)
@@ -140,6 +148,9 @@ Public Class PostTests
         Dim out = s.Post("/logout", "", sid)
         Assert.Contains("frmLogin", out.Body)
         Assert.Null(Utils.getTokenBySessionID(s.Db, sid))
+        ' No session id reaches the log.
+        log4net.LogManager.ResetConfiguration()
+        Assert.DoesNotContain(log.GetEvents, Function(e) e.RenderedMessage.Contains(sid) OrElse e.RenderedMessage.Contains(older))
     End Sub
 
     <Fact>
@@ -148,6 +159,7 @@ Public Class PostTests
         Assert.Equal(401, s.Post("/getuserpresets", "[]").Status)
         Assert.Equal(401, s.Post("/api/setmetadata", "{}").Status)
         Assert.Equal(401, s.Send("POST", "/api/setmetadata", "{}", auth:="Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("bob:wrong"))).Status)
+        Assert.Equal(401, s.Send("POST", "/api/setmetadata", "{}", auth:="Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("bob:BOBPW"))).Status)
         Assert.Equal(200, s.Send("POST", "/api/setmetadata", "{}", auth:="Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("bob:bobpw"))).Status)
         Assert.Equal(404, s.Post("/nosuchroute", "{}", s.AdminSession).Status)
     End Sub

@@ -76,6 +76,7 @@ Public Class StreamTests
         Dim clients = s.Send("GET", "/connectedclients", session:=s.AdminSession).Json()("settings")(0)("clients")
         Assert.Equal({"a mp3 239.192.0.11", "b mp3 239.192.0.12", "client1 opus 239.192.0.1"},
                      clients.Select(Function(c) $"{If(c("type").ToString = "opus", c("user"), c("guid"))} {c("type")} {c("source")}").OrderBy(Function(x) x))
+        Assert.All(clients, Sub(c) Assert.Equal("Unknown", c.Value(Of String)("sourcename")))
         api.Close()
         ' A listener that goes, and one whose source is left, are ended.
         a.Close()
@@ -101,6 +102,13 @@ Public Class StreamTests
                 peak = Math.Max(peak, pcm.Max(Function(x) Math.Abs(CInt(x))))
             Next
             Assert.InRange(peak, 6000, 10000)
+            ' Ending the first of two sessions by its guid closes it alone.
+            Using ws2 = Connect($"/opus?token={s.UserSession}&source=239.192.0.9&encoderrate=32000")
+                Assert.True(Threading.SpinWait.SpinUntil(Function() s.Http.GetWebsocketSessions().Count = 2, 3000))
+                s.Http.ExpireSession(CType(s.Http.GetWebsocketSessions().First, rpsocket)._guid)
+                Assert.True(Threading.SpinWait.SpinUntil(Function() ws.ReadyState = WebSocketSharp.WebSocketState.Closed, 3000))
+                Assert.Equal(WebSocketSharp.WebSocketState.Open, ws2.ReadyState)
+            End Using
         End Using
     End Sub
 

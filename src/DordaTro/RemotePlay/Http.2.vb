@@ -28,6 +28,7 @@ Namespace DordaTro.RemotePlay
                 Dim cred As String = Encoding.GetEncoding("iso-8859-1").GetString(Convert.FromBase64String(encoded))
 
                 Dim split = cred.IndexOf(":"c)
+                If split < 0 Then Return False
 
                 Dim username = cred.Substring(0, split)
                 Dim password = cred.Substring(split + 1)
@@ -39,7 +40,7 @@ Namespace DordaTro.RemotePlay
 
                 If user IsNot Nothing Then
                     Dim upass = PasswordHash.Decode(user.Password)
-                    If password = upass Then
+                    If String.Equals(password, upass, StringComparison.Ordinal) Then
                         Return True
                     Else
                         'invalid password
@@ -79,6 +80,7 @@ Namespace DordaTro.RemotePlay
                 Dim cred As String = Encoding.GetEncoding("iso-8859-1").GetString(Convert.FromBase64String(encoded))
 
                 Dim split = cred.IndexOf(":"c)
+                If split < 0 Then Return Nothing
 
                 Dim username = cred.Substring(0, split)
                 Dim password = cred.Substring(split + 1)
@@ -90,7 +92,7 @@ Namespace DordaTro.RemotePlay
 
                 If user IsNot Nothing Then
                     Dim upass = PasswordHash.Decode(user.Password)
-                    If password = upass Then
+                    If String.Equals(password, upass, StringComparison.Ordinal) Then
                         Return user
                     Else
                         'invalid password

@@ -61,18 +61,17 @@ Partial Public Class Http
             logger.Info("Login form contains member_name and member_password")
 
             ' Get username and password parameters
-            data = Uri.UnescapeDataString(data)
             Dim ardata As String() = data.Split("&")
-            username = ardata(0).Replace("member_name=", "")
+            username = UrlDecode(ardata(0).Replace("member_name=", ""))
 
             ' Detect DOMAIN\user
             If username.Contains("\") Then
                 domain = Left(username, username.IndexOf("\"))
-                username = username.Replace(domain, "").Replace("\", "")
+                username = username.Substring(username.IndexOf("\") + 1)
                 logger.Info($"Domain extracted: {domain}, username cleaned: {username}")
             End If
 
-            password = ardata(1).Replace("member_password=", "")
+            password = UrlDecode(ardata(1).Replace("member_password=", ""))
 
             ' Try to find a matching credential in the db
             Dim col = db.GetCollection(Of rpuser)("users")
@@ -186,14 +185,14 @@ Partial Public Class Http
             Dim col = db.GetCollection(Of RPCookie)("cookies")
             col.EnsureIndex(Function(x) x.Username)
 
-            Dim res = col.Find(Function(x) x.Username.Equals(username) AndAlso x.IsExpired = False, 0, Integer.MaxValue)
+            Dim res = col.Find(Function(x) x.Username.Equals(username) AndAlso x.IsExpired = False, 0, Integer.MaxValue).ToList
             logger.Info($"Found existing cookies: {res.Count}")
             If res IsNot Nothing AndAlso res.Count > 0 Then
                 For [cint] As Integer = 0 To res.Count() - 1
                     Dim rpcook As RPCookie = res([cint])
                     rpcook.IsExpired = True
                     col.Update(rpcook)
-                    logger.Info($"Expired old session: {rpcook.SessionID}")
+                    logger.Info($"Expired an old session of {rpcook.Username}")
                 Next
             End If
 
@@ -211,7 +210,7 @@ Partial Public Class Http
             Dim encr As New RPCookie With {.Username = username, .PasswordHash = encyptedSessionID, .SelectorHash = encyptedSelectorID, .Expirey = expiryDate.ToString("yyyy-MM-ddTHH:mm:ssZ"), .SessionID = sid, .adGroup = saveAdGroupName}
             col.Insert(encr)
             header.rpuser = New CookieUser With {.cookie = encr}
-            logger.Info($"User logged in: {username} with sessionID: {sid}")
+            logger.Info($"User logged in: {username}")
 
             Return sendIndexPageLoggedIn(username, rpuser)
         Else
@@ -333,13 +332,13 @@ Partial Public Class Http
 
             If dict.ContainsKey("JSESSIONID") Then
                 Dim sessionID As String = dict("JSESSIONID")
-                logger.Info($"Found JSESSIONID: {sessionID}")
+                logger.Info("Found JSESSIONID")
 
                 ' Attempt to get RPCookie from session ID
                 Dim cook As RPCookie = Utils.getTokenBySessionID(db, sessionID)
 
                 If cook IsNot Nothing Then
-                    logger.Info($"RPCookie found for sessionID: {sessionID}")
+                    logger.Info($"RPCookie found for user: {cook.Username}")
 
                     ' Set session ID in header
                     header.sessionid = cook.SessionID
@@ -398,7 +397,7 @@ Partial Public Class Http
                         Return True
                     Else
                         ' Expire session in DB
-                        logger.Warn($"Marking cookie as expired in database for sessionID: {sessionID}")
+                        logger.Warn($"Marking cookie as expired in database for user: {cook.Username}")
                         cook.IsExpired = True
                         db.GetCollection(Of RPCookie)("cookies").Update(cook)
                         Return False

@@ -167,9 +167,9 @@ Namespace DordaTro.RemotePlay
         End Function
 
         Public Sub ExpireSession(guid As String)
-            For i As Integer = 0 To httpsv.WebSocketServices("/opus").Sessions.Sessions.Count() - 1
-                If TryCast(httpsv.WebSocketServices("/opus").Sessions.Sessions(i), rpsocket)._guid = guid Then
-                    httpsv.WebSocketServices("/opus").Sessions.Sessions(i).Context.WebSocket.Close()
+            For Each session In httpsv.WebSocketServices("/opus").Sessions.Sessions.ToList()
+                If TryCast(session, rpsocket)._guid = guid Then
+                    session.Context.WebSocket.Close()
                 End If
             Next
         End Sub
@@ -235,7 +235,7 @@ Namespace DordaTro.RemotePlay
 
                 Dim output2 As Object = Nothing
                 res.StatusCode = 200
-                data = System.Text.Encoding.UTF8.GetBytes(output2)
+                data = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(output2))
             End If
 
 
@@ -306,12 +306,12 @@ Namespace DordaTro.RemotePlay
             If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/deviceBackup") Is Nothing Then
                 DvcDoc.SelectSingleNode("/configuration/globalSettings/deviceBackup").InnerText = backupserver.enabled
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("deviceBackup", "false", DvcDoc))
+                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("deviceBackup", backupserver.enabled, DvcDoc))
             End If
             If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/deviceBackupFrequency") Is Nothing Then
                 DvcDoc.SelectSingleNode("/configuration/globalSettings/deviceBackupFrequency").InnerText = CInt(backupserver.freq)
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("deviceBackupFrequency", 3, DvcDoc))
+                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("deviceBackupFrequency", CInt(backupserver.freq), DvcDoc))
             End If
 
             If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/defaultDeviceUsername") Is Nothing Then

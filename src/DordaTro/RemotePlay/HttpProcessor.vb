@@ -231,7 +231,7 @@ Partial Public Class Http
             For idx As Integer = 0 To sessions.Count() - 1
                 Dim rp As rpsocket = TryCast(sessions.ElementAtOrDefault(idx), rpsocket)
                 clientsList.Add(New JObject(
-                 New JProperty("", currentsourcenamefrommulticast(rp.currentsource)),
+                 New JProperty("sourcename", currentsourcenamefrommulticast(rp.currentsource)),
                 New JProperty("source", rp.currentsource),
                 New JProperty("user", If(rp.user Is Nothing, rp.cuser.cookie.Username, rp.user.Username)),
                     New JProperty("guid", rp._guid),
@@ -244,7 +244,7 @@ Partial Public Class Http
 
             For Each l As LameMP3FileWriter1 In LameList
                 clientsList.Add(New JObject(
-                 New JProperty("", currentsourcenamefrommulticast(l.currentsource)),
+                 New JProperty("sourcename", currentsourcenamefrommulticast(l.currentsource)),
                 New JProperty("source", l.currentsource),
                 New JProperty("user", JsonConvert.SerializeObject(l.rpuser).ToString()),
                     New JProperty("guid", l.guid),
