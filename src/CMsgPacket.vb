@@ -5,8 +5,8 @@ Public Class CMsgPacket
 
 #Region " Class-level declarations "
 
-        Private Shared ReadOnly SPECIALTAG1 As String = System.Text.Encoding.Default.GetString(New Byte() {255, 255, 255, 255})
-        Private Shared ReadOnly SPECIALTAG2 As String = System.Text.Encoding.Default.GetString(New Byte() {255, 255, 255, 254})
+        Private Shared ReadOnly SPECIALTAG1 As String = System.Text.Encoding.GetEncoding(28591).GetString(New Byte() {255, 255, 255, 255})
+        Private Shared ReadOnly SPECIALTAG2 As String = System.Text.Encoding.GetEncoding(28591).GetString(New Byte() {255, 255, 255, 254})
 
         Public ReadOnly Values As New Dictionary(Of String, Object)
     Public TypePrefix() As String = {"n", "d", "s", "bv", "wv", "dv", "m", "b", "w", "q"}
@@ -43,7 +43,7 @@ Public Class CMsgPacket
                 Dim l As UInt16 = Convert.ToUInt16(ReadValue(bin))
                 Dim msg As CMsgPacket = CMsgPacket.GetCMsg(bin.ReadBytes(l))
                 Values.Add(h, msg)
-            ElseIf type <> DataTypes.None Then
+            Else
                 Values.Add(h, ReadValue(bin))
         End If
             Next
@@ -69,7 +69,9 @@ Public Class CMsgPacket
 
 
     Protected Shared Function ReadHeader(ByVal bin As BinaryReader) As String
-            Return System.Text.Encoding.Default.GetString(bin.ReadBytes(4))
+            ' Latin-1 maps each byte to one character, so tags like FF FF FF FE are written back as the
+            ' same bytes (Encoding.Default is UTF-8 under Mono).
+            Return System.Text.Encoding.GetEncoding(28591).GetString(bin.ReadBytes(4))
         End Function
 
         Friend Shared Function ReadValue(ByVal bin As BinaryReader) As Object
@@ -83,7 +85,7 @@ Public Class CMsgPacket
                     Return ReadInt32(bin)
                 Case DataTypes.String
                     Dim l As UInt16 = ReadInt16(bin)
-                    Return System.Text.Encoding.Default.GetString(bin.ReadBytes(l))
+                    Return System.Text.Encoding.GetEncoding(28591).GetString(bin.ReadBytes(l))
 
                 Case DataTypes.ByteArray
                     Dim l As UInt16 = ReadInt16(bin)
@@ -109,9 +111,14 @@ Public Class CMsgPacket
             Return BitConverter.ToUInt16(bytes, 0)
         End Function
 
-        Protected Shared Function ReadInt16Array(ByVal bin As BinaryReader) As Int16
-            Dim bytes() As Byte = bin.ReadBytes(2) : Array.Reverse(bytes)
-            Return BitConverter.ToInt16(bytes, 0)
+        Protected Shared Function ReadInt16Array(ByVal bin As BinaryReader) As Int16()
+            ' Length prefixed with a WORD that stores the length in bytes, as for ByteArray.
+            Dim values(ReadInt16(bin) \ 2 - 1) As Int16
+            For i As Integer = 0 To values.Length - 1
+                Dim bytes() As Byte = bin.ReadBytes(2) : Array.Reverse(bytes)
+                values(i) = BitConverter.ToInt16(bytes, 0)
+            Next
+            Return values
         End Function
 
         Protected Shared Function ReadInt32(ByVal bin As BinaryReader) As Int32
@@ -160,12 +167,13 @@ Public Class CMsgPacket
         Public Function ToBytes() As Byte()
             Using stream As New MemoryStream
                 Using bin As New BinaryWriter(stream)
-                    bin.Write(System.Text.Encoding.Default.GetBytes(Me.Id))
+                    bin.Write(System.Text.Encoding.GetEncoding(28591).GetBytes(Me.Id))
                     ' Number of values contained in this message.
                     Dim c As Int16 = Me.Values.Count
                     WriteInt16(bin, c)
                     For Each KVP As KeyValuePair(Of String, Object) In Me.Values
-                        bin.Write(System.Text.Encoding.Default.GetBytes(KVP.Key))
+                        ' Parsed keys carry their type prefix; only the 4-character tag is written.
+                        bin.Write(System.Text.Encoding.GetEncoding(28591).GetBytes(KVP.Key.Substring(KVP.Key.Length - 4)))
                         WriteValue(bin, KVP.Value)
                     Next KVP
                     Return stream.ToArray
@@ -226,7 +234,7 @@ Public Class CMsgPacket
                 bin.Write(Convert.ToByte(value))
             ElseIf TypeOf (value) Is UInt16 Then ' 'w'
                 bin.Write(DataTypes.WordInt16)
-                WriteInt16(bin, Convert.ToInt16(value))
+                WriteInt16(bin, BitConverter.ToInt16(BitConverter.GetBytes(CType(value, UInt16)), 0))
             ElseIf TypeOf (value) Is Int16 Then  ' 'w'
                 bin.Write(DataTypes.WordInt16)
                 WriteInt16(bin, Convert.ToInt16(value))
@@ -247,13 +255,21 @@ Public Class CMsgPacket
                 Dim s As String = Convert.ToString(value)
                 Dim l As Int16 = s.Length
                 WriteInt16(bin, l)
-                bin.Write(System.Text.Encoding.Default.GetBytes(s))
+                bin.Write(System.Text.Encoding.GetEncoding(28591).GetBytes(s))
             ElseIf TypeOf (value) Is Byte() Then ' 'bv'
                 bin.Write(DataTypes.ByteArray)
                 Dim b As Byte() = CType(value, Byte())
                 Dim l As Int16 = b.Length
                 WriteInt16(bin, l)
                 bin.Write(b)
+            ElseIf TypeOf (value) Is Int16() Then ' 'wv'
+                bin.Write(DataTypes.WordArray)
+                Dim w As Int16() = CType(value, Int16())
+                Dim l As Int16 = w.Length * 2
+                WriteInt16(bin, l)
+                For Each v As Int16 In w
+                    WriteInt16(bin, v)
+                Next
             ElseIf TypeOf (value) Is CMsgPacket Then ' 'm'
                 bin.Write(DataTypes.NestMessage)
                 Dim b() As Byte = DirectCast(value, CMsgPacket).ToBytes

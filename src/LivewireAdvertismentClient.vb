@@ -138,12 +138,14 @@ Public Class LivewireAdvertismentClient
                 Return
             End If
 
-            ' --- Fetch the data ---
-            Dim epFromReceive As IPEndPoint = Nothing
-            Dim recData() As Byte = iConnection.EndReceive(ar, epFromReceive)
-
             ' --- Process the data! ---
             Try
+                ' --- Fetch the data ---
+                ' A receive error (e.g. the reply to a request sent to an unreachable port) also
+                ' passes through the Finally below, which re-arms BeginReceive.
+                Dim epFromReceive As IPEndPoint = Nothing
+                Dim recData() As Byte = iConnection.EndReceive(ar, epFromReceive)
+
                 ' Parse and dispatch failures are swallowed here so that the Finally below always
                 ' re-arms BeginReceive. Otherwise a single bad datagram would end reception on
                 ' port 4000.
@@ -362,21 +364,22 @@ Public Class LivewireAdvertismentClient
 
 
                     term.CachedSourceMessages.Clear()
+                    term.ProcessCount = 0
 
 
                 End If
 
                 ' Full advertisements can arrive split over several packets. Each "mS" entry is
                 ' cached under its dFSID address and counted, and the rest of this method runs
-                ' only once the count reaches the terminal's wNUMS. A repeated dFSID is not cached
-                ' again but still counts toward wNUMS.
+                ' only once the count reaches the terminal's wNUMS. A repeated dFSID is neither
+                ' cached nor counted again.
                 For Each entry In cMsg.Values
                     If entry.Key.StartsWith("mS") Then
                         Dim mSouce As CMsgPacket = DirectCast(entry.Value, CMsgPacket)
                         Dim wPSID As Integer = Convert.ToInt32(mSouce.Values("dPSID"))
                         Dim dfsid As System.Net.IPAddress = Common.GetIp(Convert.ToInt32(mSouce.Values("dFSID")))
-                        term.ProcessCount += 1
                         If Not term.CachedSourceMessages.ContainsKey(dfsid) Then
+                            term.ProcessCount += 1
                             term.CachedSourceMessages.Add(dfsid, mSouce)
                             term.CachedSourceMessagesChanged = DateTime.UtcNow
                         End If
@@ -545,6 +548,7 @@ Public Class LivewireAdvertismentClient
         mcastSocket.Close()
         ' After this, the timer handler no longer removes lapsed terminals.
         RemoveHandler _Timer_CheckTerminals.Elapsed, AddressOf _Timer_CheckTerminals_Elapsed
+        _Timer_CheckTerminals.Stop()
     End Sub
     Private disposedValue As Boolean = False
 
@@ -751,7 +755,7 @@ Public Class LivewireAdvertismentClient
         inner.Values.Add("BUSY", busyValue)
 
         NestMsg.Values.Add("S001", inner)
-        NestMsg.Values.Add(Encoding.Default.GetString(New Byte() {&HFF, &HFF, &HFF, &HFE}), subAddress)
+        NestMsg.Values.Add(Encoding.GetEncoding(28591).GetString(New Byte() {&HFF, &HFF, &HFF, &HFE}), subAddress)
 
 
         SendMsg(NestMsg, New System.Net.IPEndPoint(nodeAddress, 4000))

@@ -60,20 +60,43 @@ Public Class LivewireTests
     <Fact>
     Public Sub FullAdvertisementSplitOverPacketsAddsSourcesWhenComplete()
         ' Its own advertisements go to an address nobody listens on; this test hands the packets over.
-        Dim node As New Node("Split", 103, IPAddress.Parse("127.0.0.4"), New IPEndPoint(IPAddress.Parse("127.0.0.9"), 4000), New Dictionary(Of Integer, String) From {{5, "One"}, {6, "Two"}})
+        Dim node As New Node("Split", 40103, IPAddress.Parse("127.0.0.4"), New IPEndPoint(IPAddress.Parse("127.0.0.9"), 4000), New Dictionary(Of Integer, String) From {{5, "One"}, {6, "Two"}})
         Dim advd As New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Parse("127.0.0.5"), New List(Of CCUtilities.TCP_Client))
         Try
             Dim full = node.FullAdvertisement()
-            For Each key In {"S001", "S002"}
+            ' The first round loses S002 and is 11 s old when the next one comes, whose S001 is sent twice.
+            Dim keys = {"S001", "S001", "S001", "S002"}
+            For i = 0 To keys.Length - 1
+                Dim key = keys(i)
                 Assert.Empty(advd.Sources)
                 Dim part As New LivewireNode.CMsgPacket("NEST")
-                part.Values.Add("ADVT", CByte(1)) : part.Values.Add("TERM", full.Values("TERM")) : part.Values.Add(key, full.Values(key))
-                advd.ProcessFullAdvertisment(CMsgPacket.GetCMsg(New RUDPPacket(node.Datagram(part)).Data), "")
+                part.Values.Add("ADVT", CByte(1)) : part.Values.Add("NULL", Nothing) : part.Values.Add("WARR", New Short() {1, 2})
+                part.Values.Add("TERM", full.Values("TERM")) : part.Values.Add(key, full.Values(key))
+                Dim data = New RUDPPacket(node.Datagram(part)).Data
+                Assert.Equal(data, CMsgPacket.GetCMsg(data).ToBytes()) ' a HWID over 32767 too
+                advd.ProcessFullAdvertisment(CMsgPacket.GetCMsg(data), "")
+                If i = 0 Then advd.Terminals(40103).CachedSourceMessagesChanged = DateTime.UtcNow.AddSeconds(-11)
             Next
             Assert.Equal({"239.192.0.5 One", "239.192.0.6 Two"}, advd.Sources.Select(Function(s) s.sourceaddress.ToString & " " & s.name).OrderBy(Function(n) n))
-            Assert.Equal("Split", advd.Terminals(103).TerminalName)
+            Assert.Equal("Split", advd.Terminals(40103).TerminalName)
         Finally
             advd.Dispose() : node.Close()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub SourceReleasedSendsTheAddressUnderItsOwnTag()
+        Dim advd As New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Parse("127.0.0.5"), New List(Of CCUtilities.TCP_Client))
+        Using node As New UdpClient(New IPEndPoint(IPAddress.Parse("127.0.0.6"), 4000))
+            Try
+                node.Client.ReceiveTimeout = 5000
+                advd.SendSourceReleased(7, IPAddress.Parse("127.0.0.6"), New IPEndPoint(IPAddress.Parse("239.192.0.7"), 5004))
+                Dim data = New RUDPPacket(node.Receive(Nothing)).Data
+                ' The message ends with the tag FF FF FF FE and a 64-bit value.
+                Assert.Equal(New Byte() {255, 255, 255, 254, 9}, data.Skip(data.Length - 13).Take(5))
+            Finally
+                advd.Dispose()
+            End Try
+        End Using
     End Sub
 End Class
