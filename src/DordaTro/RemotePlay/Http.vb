@@ -114,7 +114,7 @@ Namespace DordaTro.RemotePlay
             Dim reqpath = req.RawUrl
             Dim headers = req.Headers
             Dim origin = headers("Origin")
-            If Not String.IsNullOrWhiteSpace(origin) Then
+            If Not String.IsNullOrWhiteSpace(origin) AndAlso origin = req.Url.GetLeftPart(UriPartial.Authority) Then
                 res.httplisenter.AddHeader("Access-Control-Allow-Origin", origin)
                 res.httplisenter.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
                 res.httplisenter.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
@@ -127,7 +127,7 @@ Namespace DordaTro.RemotePlay
 
             If reqpath.Contains("/deletefirmware") Then
                 If checkIsLoggedIn(cookie) Then
-                    If checkIsLoggedInandAdmin(cookie) Then File.Delete(Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "firmware", req.QueryString("name")))
+                    If checkIsLoggedInandAdmin(cookie) Then File.Delete(Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "firmware", Path.GetFileName(req.QueryString("name"))))
                     Dim content = sendIndexPageLoggedIn(cookie.user.Username, Nothing)
                     data = System.Text.Encoding.UTF8.GetBytes(content)
                 End If
