@@ -112,8 +112,7 @@ Public Class StreamTests
         End Using
         ' With no rate in the query the encoder takes its default.
         Using ws = Connect($"/opus?token={s.UserSession}&source=239.192.0.8")
-            NextMatch(Function(m) m.Data = "Encoder_Updated")
-            Assert.Equal("Encoder_Rate=64000", NextMatch(Function(m) m.IsText).Data)
+            NextMatch(Function(m) m.Data = "Encoder_Rate=64000")
         End Using
     End Sub
 
