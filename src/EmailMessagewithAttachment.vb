@@ -10,7 +10,8 @@ Public Class EmailMessagewithAttachment
     Public mailfrom As String = ""
 
     Public Sub New(server As String, port As String, sendto As List(Of String), sendfrom As String, body As String, subject As String)
-        ' Any exception ends construction early, leaving msg with only the parts set before it.
+        ' Any exception, such as a Nothing recipient list or an address that does not parse,
+        ' goes to the caller, so no half-built message is handed back.
         Try
             mailfrom = sendfrom
             Me.server = server
@@ -30,7 +31,7 @@ Public Class EmailMessagewithAttachment
                 Me.msg.To.Add(New MailboxAddress("", sendto(i)))
             Next
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 End Class

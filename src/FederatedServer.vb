@@ -337,10 +337,10 @@ Public Class FederationClient
 
         ' Use secret as key
         Dim key = System.Text.Encoding.ASCII.GetBytes(secret)
-        Dim myhmacsha1 As New System.Security.Cryptography.HMACSHA1(key)
-
-        Dim stream As New System.IO.MemoryStream(System.Text.Encoding.ASCII.GetBytes(src))
-        Dim hashValue As Byte() = myhmacsha1.ComputeHash(stream)
+        Dim hashValue As Byte()
+        Using myhmacsha1 As New System.Security.Cryptography.HMACSHA1(key), stream As New System.IO.MemoryStream(System.Text.Encoding.ASCII.GetBytes(src))
+            hashValue = myhmacsha1.ComputeHash(stream)
+        End Using
         Dim hashText As String = ConvertBytesToHex(hashValue)
 
         ' The token has the form "<hex ticks> <nonce> <hash>". HMAC-SHA1 gives 20 bytes, so

@@ -32,6 +32,7 @@ Public Class FederatedServerState
     Public CachedSources As String = Nothing
     Public CachedCustomLists As String = Nothing
     Public SourcesCacheExpiry As Date = Nothing
+    Public CustomListsCacheExpiry As Date = Nothing
     Public LastError As String = ""
     Public IsOnline As Boolean = False
 End Class

@@ -130,7 +130,7 @@ Public Class FederationClient
     ''' Fetch custom lists from the remote server. Caches for 2 minutes.
     ''' </summary>
     Public Async Function GetCustomListsAsync() As Task(Of String)
-        If _state.CachedCustomLists IsNot Nothing AndAlso _state.SourcesCacheExpiry > DateTime.UtcNow Then
+        If _state.CachedCustomLists IsNot Nothing AndAlso _state.CustomListsCacheExpiry > DateTime.UtcNow Then
             Return _state.CachedCustomLists
         End If
 
@@ -151,6 +151,7 @@ Public Class FederationClient
 
             Dim result As String = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
             _state.CachedCustomLists = result
+            _state.CustomListsCacheExpiry = DateTime.UtcNow.AddMinutes(2)
             _state.IsOnline = True
             _state.LastError = ""
             Return result
@@ -177,7 +178,8 @@ Public Class FederationClient
         ' On auth failure the result holds only the server fields and authSuccess.
         If Not authed Then Return diag
 
-        ' Step 2: Try GetSources
+        ' Step 2: Try GetSources, past the cache, so the server itself is asked
+        _state.SourcesCacheExpiry = Nothing
         Dim sources = Await GetSourcesAsync().ConfigureAwait(False)
         diag("sourcesReachable") = (sources IsNot Nothing)
         If sources IsNot Nothing Then

@@ -16,13 +16,8 @@ Public Class Log4NetProtocolLogger
         _logger.Info("[RemotePlay] - [SMTP Logger] Creating Logger")
     End Sub
 
+    ' Set by the SmtpClient; LogClient masks the credentials it finds in the AUTH exchange.
     Public Property AuthenticationSecretDetector As IAuthenticationSecretDetector Implements IProtocolLogger.AuthenticationSecretDetector
-        Get
-            Throw New NotImplementedException()
-        End Get
-        Set(value As IAuthenticationSecretDetector)
-        End Set
-    End Property
 
     Public Sub LogConnect(uri As Uri) Implements IProtocolLogger.LogConnect
         _logger.Info("[RemotePlay] - [SMTP Logger] Connecting to: " + uri.ToString())
@@ -35,6 +30,12 @@ Public Class Log4NetProtocolLogger
         End If
         ' The bytes are decoded as ASCII, so any byte above 127 in the transcript shows up as '?'.
         Dim value As String = System.Text.Encoding.ASCII.GetString(buffer, offset, count)
+        If AuthenticationSecretDetector IsNot Nothing Then
+            ' From the last secret back, so the earlier indexes stay valid.
+            For Each secret In AuthenticationSecretDetector.DetectSecrets(buffer, offset, count).Reverse()
+                value = value.Remove(secret.StartIndex - offset, secret.Length).Insert(secret.StartIndex - offset, "********")
+            Next
+        End If
         _logger.Info("[RemotePlay] - [SMTP Client] : " + value)
     End Sub
 

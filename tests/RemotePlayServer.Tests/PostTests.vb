@@ -214,6 +214,24 @@ Public Class PostTests
         Assert.Equal("not an address", RpServer.mailsettings.Server.mailTo)
         Assert.Contains("not an address", File.ReadAllText(Path.Combine(s.Folder, "EmailSettings.json")))
         Assert.Contains("Invalid email format", s.Post("/testemail", "", s.AdminSession).Body)
+        ' With auth on, the logged SMTP exchange shows the credentials masked.
+        Dim port = FederationFixture.FreePort()
+        Dim smtp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-c ""import time; from aiosmtpd.controller import Controller; from aiosmtpd.handlers import Sink; from aiosmtpd.smtp import AuthResult; " &
+            $"Controller(Sink(), '127.0.0.1', {port}, authenticator=lambda *a: AuthResult(success=True), auth_require_tls=False).start(); print(1, flush=True); time.sleep(60)""") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        Dim kept = RpServer.mailsettings, log As New log4net.Appender.MemoryAppender
+        log4net.Config.BasicConfigurator.Configure(log)
+        Try
+            smtp.StandardOutput.ReadLine()
+            RpServer.mailsettings = New EmailSettings With {.Server = New EmailServerSettings With {.server = "127.0.0.1", .port = CStr(port),
+                .auth = True, .user = "mailer", .pass = "mail-secret", .mailFrom = "rp@example.test", .mailTo = "admin@example.test"}}
+            Assert.Equal("Email Sent Successfully", s.Post("/testemail", "", s.AdminSession).Body)
+            Dim logged = String.Join(vbLf, log.GetEvents().Select(Function(e) e.RenderedMessage))
+            Assert.Contains("AUTH PLAIN ********", logged)
+        Finally
+            log4net.LogManager.ResetConfiguration()
+            RpServer.mailsettings = kept
+            smtp.Kill()
+        End Try
         s.Post("/serversettings", "{""allowGuestLogin"":true}", s.AdminSession)
     End Sub
 
