@@ -1293,8 +1293,6 @@ Partial Public Class Http
 
                     Else
 
-                        ' The stale session cookie is cleared, so the login page it is sent to shows the form.
-                        response.httplisenter.AppendCookie(New WebSocketSharp.Net.Cookie("JSESSIONID", ""))
                         response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                     End If
