@@ -14,6 +14,7 @@ Public Class TcpLW
     Public strName As String
     Public byteData(8096) As Byte
     Public bufferedData(6) As String
+    Dim partLine As String = ""
 
     Public _livewiresource As String
     Public _LWConnectMode As New LWConnectMode
@@ -111,18 +112,20 @@ Public Class TcpLW
         Try
             Dim nBytesRec As Integer = lwc.sock.EndReceive(ar)
             If nBytesRec > 0 Then
-                Dim sRecieved As String = Encoding.ASCII.GetString(byteData, 0, nBytesRec)
+                Dim sRecieved As String = partLine + Encoding.ASCII.GetString(byteData, 0, nBytesRec)
                 RpServer.logger.Info(String.Format("[DeviceBackup] - {0} - TCPLW RX - ", ip) + sRecieved)
                 ' One receive can hold several reply lines. Each CRLF-separated piece is filtered
-                ' and stored separately.
+                ' and stored separately. The last piece has no CRLF yet when a line is split across
+                ' receives, so it waits for the rest.
                 Dim msgs As String() = Split(sRecieved, vbCrLf, -1, CompareMethod.Text)
-                For i As Integer = 0 To msgs.Count - 1
+                For i As Integer = 0 To msgs.Count - 2
                     parseMessages(msgs(i))
                 Next
+                partLine = msgs(msgs.Count - 1)
                 ' IP is the last query sent in OnConnect, so its reply (IP address:... hostname:...)
                 ' is taken to mean every earlier reply has arrived. Only then is the XML built, saved
-                ' and the socket disconnected.
-                If sRecieved.Contains(" hostname:") Then
+                ' and the socket disconnected, once that line is whole.
+                If sRecieved.Contains(" hostname:") AndAlso Not partLine.Contains(" hostname:") Then
                     BuildXML()
                     Dim settings As XmlWriterSettings = New XmlWriterSettings()
                     settings.Indent = True

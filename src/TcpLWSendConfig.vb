@@ -124,7 +124,8 @@ Public Class TcpLWSendConfig
            End If
        Catch ex As ObjectDisposedException
        Catch ex As Exception
-           Me.Status = TaskStatus.Failed
+           ' Once every command is sent, the disconnect ends the receive; that is no failure.
+           If Me.Status <> TaskStatus.Completed Then Me.Status = TaskStatus.Failed
            RpServer.logger.Error("[TcpLWSendConfig] - " & ip & "- TCPLW OnDataReceived Error - " & ex.ToString)
        End Try
 
@@ -134,7 +135,7 @@ Public Class TcpLWSendConfig
        Try
            sock.sock.BeginReceive(byteData, 0, byteData.Length, SocketFlags.None, AddressOf OnRecievedData, _LWConnectMode)
        Catch ex As Exception
-           Me.Status = TaskStatus.Failed
+           If Me.Status <> TaskStatus.Completed Then Me.Status = TaskStatus.Failed
            RpServer.logger.Error("[TcpLWSendConfig] - " & ip & " - TCPLW Setup Recieve Callback failed!")
        End Try
    End Sub
@@ -150,6 +151,7 @@ Public Class TcpLWSendConfig
                RaiseEvent Connected(Me, New EventArgs)
            Else
                RaiseEvent FailedConnect(Me, New EventArgs)
+               lwcm.sock.Close()
                Me.Status = TaskStatus.Failed
                RpServer.logger.Error("[TcpLWSendConfig] - " & ip & " - Failed to Connect")
            End If
@@ -169,8 +171,9 @@ Public Class TcpLWSendConfig
            For Each m As XmlNode In xml.SelectNodes("//lwrpCommand")
                SendMessage(m.InnerText & vbCrLf)
            Next
-           ' Completed means every command has been sent; replies are not awaited.
-           Me.Status = TaskStatus.Completed
+           ' Completed means every command has been sent; replies are not awaited. A failed send
+           ' keeps Failed.
+           If Me.Status <> TaskStatus.Failed Then Me.Status = TaskStatus.Completed
            Me.disconnect()
 
        Catch ex As Exception
@@ -198,7 +201,7 @@ Public Class TcpLWSendConfig
        Dim _client As Socket = TryCast(ar.AsyncState, LWConnectMode).sock
        RpServer.logger.Info("[TcpLWSendConfig] - " & ip & " - TcpLW Disconnected")
        Try
-           Me.Status = TaskStatus.Completed
+           If Me.Status <> TaskStatus.Failed Then Me.Status = TaskStatus.Completed
            _client.EndDisconnect(ar)
            _client.Close()
            ' Raised only when EndDisconnect and Close both succeed.

@@ -135,6 +135,8 @@ Public Class XMLBackupTask
                         ' after every tried URL has answered or failed.
                         Dim response As HttpResponseMessage = client.GetAsync(requestUrl).GetAwaiter().GetResult()
                         Dim content As String = response.Content.ReadAsStringAsync().GetAwaiter().GetResult()
+                        response.Dispose()
+                        client.Dispose()
 
                         ' Only 200 is accepted. Any other status, including other 2xx codes, moves
                         ' on to the next URL.

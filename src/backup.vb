@@ -23,7 +23,6 @@ Imports RemotePlayServer.RPDevices
 
     Public Sub UpdateRunTime(dt As DateTime)
         nextruntime = dt
-        nextruntime = Me.getNextRunTime
     End Sub
 
     Sub New(enabled As Boolean, advd As LivewireAdvertismentClient, freq As Integer, db As LiteDB.LiteDatabase)
@@ -36,7 +35,7 @@ Imports RemotePlayServer.RPDevices
         Me.enabled = enabled
         updatetimer = New Timers.Timer()
         AddHandler updatetimer.Elapsed, Sub()
-                                            If deviceBackup.TrimMilliseconds(DateTime.Now) = deviceBackup.TrimMilliseconds(Me.nextruntime) Then
+                                            If deviceBackup.TrimMilliseconds(DateTime.Now) >= deviceBackup.TrimMilliseconds(Me.nextruntime) Then
                                                 If Me.enabled Then
                                                     logger.Info("[DeviceBackup] - Device Backup Running")
                                                     Me.updatetimer.Stop()
@@ -113,14 +112,14 @@ Imports RemotePlayServer.RPDevices
     End Sub
 
     Public Sub ClientBegin(ByVal client As ClientServerObject)
-        tcp_client = New DeviceTcp(client.ip, client.hwid)
+        Dim tcp_client As New DeviceTcp(client.ip, client.hwid)
         AddHandler tcp_client.HwidUpdate, AddressOf Me.UpdateVER
         tcp_client.connect(client.mode)
 
     End Sub
 
     Private Sub UpdateVER(ver As String, hwid As String, ip As String)
-        Dim serverobject = New httpServerObject(ip) With {.ver = ver}
+        Dim serverobject = New httpServerObject(ip) With {.ver = ver, .hwid = hwid}
         Dim t As Threading.Thread = New Threading.Thread(AddressOf Me.HttpBegin)
         threads.Add(t)
         t.Start(serverobject)
@@ -240,6 +239,9 @@ Public Class deviceHttp
     End Function
 
     Public Sub FileUpdate_(str As String, hwid As String)
+        ' TcpLW.FileUpdate is Shared: only this device's file is passed on, once.
+        If hwid <> Me.hwid Then Return
+        RemoveHandler TcpLW.FileUpdate, AddressOf FileUpdate_
         RaiseEvent FileUpdate(str, hwid)
     End Sub
 
@@ -253,7 +255,7 @@ Public Class deviceHttp
             If GetChar(msg, startpos + taglength + 1) = ":" Or GetChar(msg, startpos + taglength + 1) = "=" Then
                 Dim limitstrt As Integer = startpos + taglength + 3
                 Dim strtcntr As Integer = 0
-                Do While (strtcntr + limitstrt <= msg.Length) And (GetChar(msg, limitstrt + strtcntr) <> """"c) And (GetChar(msg, limitstrt + strtcntr) <> vbLf) And (GetChar(msg, limitstrt + strtcntr) <> vbCr)
+                Do While (strtcntr + limitstrt <= msg.Length) AndAlso (GetChar(msg, limitstrt + strtcntr) <> """"c) AndAlso (GetChar(msg, limitstrt + strtcntr) <> vbLf) AndAlso (GetChar(msg, limitstrt + strtcntr) <> vbCr)
                     strtcntr += 1
                 Loop
                 tagreturned = Mid(msg, startpos + taglength + 2, strtcntr + 2)

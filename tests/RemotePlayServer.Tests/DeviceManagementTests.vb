@@ -89,6 +89,41 @@ Public Class DeviceManagementTests
     End Sub
 
     <Fact>
+    Public Sub LwrpBackupOfAnIpDriverKeepsEveryLineAndIsReportedOnce()
+        ' A source list longer than one receive, so some reply line arrives in two parts.
+        For i = 2 To 300
+            device.Execute($"SRC {i} PSNM:""Source {i}"" RTPE:1")
+        Next
+        Dim written As New Concurrent.ConcurrentQueue(Of String)
+        Dim onFile As deviceHttp.FileUpdateEventHandler = Sub(f, hwid) written.Enqueue(f)
+        AddHandler deviceHttp.FileUpdate, onFile
+        Try
+            For i = 1 To 2
+                ' The DEVN value runs to the end of the version text.
+                Dim backup As New deviceHttp("127.0.0.1", "VER LWRP:1.4.4 DEVN:""lwwd", Nothing, Helpers.createNewDirectory(), "hw" & i)
+                Assert.True(SpinWait.SpinUntil(Function() written.Count >= i, 10000))
+            Next
+            Thread.Sleep(300)
+        Finally
+            RemoveHandler deviceHttp.FileUpdate, onFile
+        End Try
+        Assert.Equal(2, written.Count)
+        Dim xml = IO.File.ReadAllText(Helpers.SearchFiles(Path.Combine(My.Application.Info.DirectoryPath, "deviceBackups"), written.Last).Single.FullPath)
+        Assert.Equal(device.Execute("SRC").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries), XDocument.Parse(xml).Descendants("audioSources").Elements.Select(Function(e) e.Value))
+    End Sub
+
+    <Fact>
+    Public Sub ScheduledBackupRunsWhenItsSecondWasMissed()
+        Using advd As New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, Net.IPAddress.Loopback, New List(Of CCUtilities.TCP_Client))
+            Dim backup As New deviceBackup(True, advd, 3, db) With {.nextruntime = Date.Now.AddSeconds(-2)}
+            ' The licence stand-in refuses, so the timer is started here as a licensed start does.
+            backup.updatetimer.Start()
+            Assert.True(SpinWait.SpinUntil(Function() backup.nextruntime > Date.Now, 5000))
+            backup.updatetimer.Stop()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TaskManagerRunsDueTaskOnceAndNoticeIsMailedOnce()
         Dim mailbox = Path.Combine(Path.GetTempPath, "rp-mail-" & Guid.NewGuid.ToString)
         StartServer($"-m aiosmtpd -n -l 127.0.0.1:2526 -c aiosmtpd.handlers.Mailbox {mailbox}", 2526)
