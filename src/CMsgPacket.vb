@@ -5,8 +5,11 @@ Public Class CMsgPacket
 
 #Region " Class-level declarations "
 
-        Private Shared ReadOnly SPECIALTAG1 As String = System.Text.Encoding.GetEncoding(28591).GetString(New Byte() {255, 255, 255, 255})
-        Private Shared ReadOnly SPECIALTAG2 As String = System.Text.Encoding.GetEncoding(28591).GetString(New Byte() {255, 255, 255, 254})
+        ' Latin-1 maps each byte to one character, so tags like FF FF FF FE are written back as the
+        ' same bytes (Encoding.Default is UTF-8 under Mono).
+        Friend Shared ReadOnly Latin1 As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
+        Private Shared ReadOnly SPECIALTAG1 As String = Latin1.GetString(New Byte() {255, 255, 255, 255})
+        Private Shared ReadOnly SPECIALTAG2 As String = Latin1.GetString(New Byte() {255, 255, 255, 254})
 
         Public ReadOnly Values As New Dictionary(Of String, Object)
     Public TypePrefix() As String = {"n", "d", "s", "bv", "wv", "dv", "m", "b", "w", "q"}
@@ -69,9 +72,7 @@ Public Class CMsgPacket
 
 
     Protected Shared Function ReadHeader(ByVal bin As BinaryReader) As String
-            ' Latin-1 maps each byte to one character, so tags like FF FF FF FE are written back as the
-            ' same bytes (Encoding.Default is UTF-8 under Mono).
-            Return System.Text.Encoding.GetEncoding(28591).GetString(bin.ReadBytes(4))
+            Return Latin1.GetString(bin.ReadBytes(4))
         End Function
 
         Friend Shared Function ReadValue(ByVal bin As BinaryReader) As Object
@@ -85,7 +86,7 @@ Public Class CMsgPacket
                     Return ReadInt32(bin)
                 Case DataTypes.String
                     Dim l As UInt16 = ReadInt16(bin)
-                    Return System.Text.Encoding.GetEncoding(28591).GetString(bin.ReadBytes(l))
+                    Return Latin1.GetString(bin.ReadBytes(l))
 
                 Case DataTypes.ByteArray
                     Dim l As UInt16 = ReadInt16(bin)
@@ -167,13 +168,13 @@ Public Class CMsgPacket
         Public Function ToBytes() As Byte()
             Using stream As New MemoryStream
                 Using bin As New BinaryWriter(stream)
-                    bin.Write(System.Text.Encoding.GetEncoding(28591).GetBytes(Me.Id))
+                    bin.Write(Latin1.GetBytes(Me.Id))
                     ' Number of values contained in this message.
                     Dim c As Int16 = Me.Values.Count
                     WriteInt16(bin, c)
                     For Each KVP As KeyValuePair(Of String, Object) In Me.Values
                         ' Parsed keys carry their type prefix; only the 4-character tag is written.
-                        bin.Write(System.Text.Encoding.GetEncoding(28591).GetBytes(KVP.Key.Substring(KVP.Key.Length - 4)))
+                        bin.Write(Latin1.GetBytes(KVP.Key.Substring(KVP.Key.Length - 4)))
                         WriteValue(bin, KVP.Value)
                     Next KVP
                     Return stream.ToArray
@@ -255,7 +256,7 @@ Public Class CMsgPacket
                 Dim s As String = Convert.ToString(value)
                 Dim l As Int16 = s.Length
                 WriteInt16(bin, l)
-                bin.Write(System.Text.Encoding.GetEncoding(28591).GetBytes(s))
+                bin.Write(Latin1.GetBytes(s))
             ElseIf TypeOf (value) Is Byte() Then ' 'bv'
                 bin.Write(DataTypes.ByteArray)
                 Dim b As Byte() = CType(value, Byte())

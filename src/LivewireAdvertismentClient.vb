@@ -755,7 +755,7 @@ Public Class LivewireAdvertismentClient
         inner.Values.Add("BUSY", busyValue)
 
         NestMsg.Values.Add("S001", inner)
-        NestMsg.Values.Add(Encoding.GetEncoding(28591).GetString(New Byte() {&HFF, &HFF, &HFF, &HFE}), subAddress)
+        NestMsg.Values.Add(CMsgPacket.Latin1.GetString(New Byte() {&HFF, &HFF, &HFF, &HFE}), subAddress)
 
 
         SendMsg(NestMsg, New System.Net.IPEndPoint(nodeAddress, 4000))

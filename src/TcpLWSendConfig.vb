@@ -77,8 +77,11 @@ Public Class TcpLWSendConfig
            Return _status
        End Get
        Set(ByVal value As TaskStatus)
+           ' An ended send keeps its status: the receive error that the own disconnect causes, or a
+           ' Completed after a failed send, changes nothing.
+           If _status = TaskStatus.Completed OrElse _status = TaskStatus.Failed Then Return
            _status = value
-           ' Raised on every assignment, even when the value does not change.
+           ' Raised on every other assignment, even when the value does not change.
            RaiseEvent StatusChanged(Me, New TaskStatusChangedEventArgs(value))
        End Set
    End Property
@@ -124,8 +127,7 @@ Public Class TcpLWSendConfig
            End If
        Catch ex As ObjectDisposedException
        Catch ex As Exception
-           ' Once every command is sent, the disconnect ends the receive; that is no failure.
-           If Me.Status <> TaskStatus.Completed Then Me.Status = TaskStatus.Failed
+           Me.Status = TaskStatus.Failed
            RpServer.logger.Error("[TcpLWSendConfig] - " & ip & "- TCPLW OnDataReceived Error - " & ex.ToString)
        End Try
 
@@ -135,7 +137,7 @@ Public Class TcpLWSendConfig
        Try
            sock.sock.BeginReceive(byteData, 0, byteData.Length, SocketFlags.None, AddressOf OnRecievedData, _LWConnectMode)
        Catch ex As Exception
-           If Me.Status <> TaskStatus.Completed Then Me.Status = TaskStatus.Failed
+           Me.Status = TaskStatus.Failed
            RpServer.logger.Error("[TcpLWSendConfig] - " & ip & " - TCPLW Setup Recieve Callback failed!")
        End Try
    End Sub
@@ -171,9 +173,8 @@ Public Class TcpLWSendConfig
            For Each m As XmlNode In xml.SelectNodes("//lwrpCommand")
                SendMessage(m.InnerText & vbCrLf)
            Next
-           ' Completed means every command has been sent; replies are not awaited. A failed send
-           ' keeps Failed.
-           If Me.Status <> TaskStatus.Failed Then Me.Status = TaskStatus.Completed
+           ' Completed means every command has been sent; replies are not awaited.
+           Me.Status = TaskStatus.Completed
            Me.disconnect()
 
        Catch ex As Exception
@@ -201,7 +202,7 @@ Public Class TcpLWSendConfig
        Dim _client As Socket = TryCast(ar.AsyncState, LWConnectMode).sock
        RpServer.logger.Info("[TcpLWSendConfig] - " & ip & " - TcpLW Disconnected")
        Try
-           If Me.Status <> TaskStatus.Failed Then Me.Status = TaskStatus.Completed
+           Me.Status = TaskStatus.Completed
            _client.EndDisconnect(ar)
            _client.Close()
            ' Raised only when EndDisconnect and Close both succeed.
