@@ -310,9 +310,9 @@ Public Class FederationClient
 
 #End Region
 
-    ' Issue #174: Legacy streaming support - kept for future use if auth bypass is desired
+    ' Legacy streaming support - kept for future use if auth bypass is desired
     ' Currently streaming goes through proxy since frontend can't authenticate with Bearer tokens
-#Region "URL Generation [LEGACY - See Issue #174]"
+#Region "URL Generation [LEGACY]"
 
     ''' <summary>
     ''' Generate a frontendtoken for the remote server (used by browser for GET requests)

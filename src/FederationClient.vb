@@ -172,13 +172,13 @@ Public Class FederationClient
         diag("serverName") = _state.Server.Name
         diag("serverUrl") = _state.Server.Url
 
-        ' Step 1: Authenticate
+        ' Authenticate
         Dim authed = Await AuthenticateAsync().ConfigureAwait(False)
         diag("authSuccess") = authed
         ' On auth failure the result holds only the server fields and authSuccess.
         If Not authed Then Return diag
 
-        ' Step 2: Try GetSources, past the cache, so the server itself is asked
+        ' Try GetSources, past the cache, so the server itself is asked
         _state.SourcesCacheExpiry = Nothing
         Dim sources = Await GetSourcesAsync().ConfigureAwait(False)
         diag("sourcesReachable") = (sources IsNot Nothing)
