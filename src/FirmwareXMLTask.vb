@@ -49,17 +49,17 @@ Public Class FirmwareXMLTask
 
     Public Sub Execute(stateInfo As Object) Implements ITask.Execute
 
-        Dim CL As New HttpClient
-        CL.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.ASCII.GetBytes($"{Credentials.User}:{Credentials.Pass}")))
+        Dim client As New HttpClient
+        client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.ASCII.GetBytes($"{Credentials.User}:{Credentials.Pass}")))
 
         Dim stopwatch As Stopwatch = Stopwatch.StartNew()
 
         Try
 
 
-            Dim RESP As HttpResponseMessage = CL.PostAsync($"http://{IP}", New StringContent(Payload, Encoding.UTF8, "application/xml"), _cancellationToken).Result
+            Dim response As HttpResponseMessage = client.PostAsync($"http://{IP}", New StringContent(Payload, Encoding.UTF8, "application/xml"), _cancellationToken).Result
 
-            If RESP.StatusCode = HttpStatusCode.OK Then
+            If response.StatusCode = HttpStatusCode.OK Then
 
                 While stopwatch.Elapsed < TimeSpan.FromMinutes(5)
 
@@ -68,11 +68,11 @@ Public Class FirmwareXMLTask
                         Exit While
                     End If
 
-                    Dim STATUSRESP As HttpResponseMessage = CL.GetAsync($"http://{IP}/status", _cancellationToken).Result
+                    Dim statusResponse As HttpResponseMessage = client.GetAsync($"http://{IP}/status", _cancellationToken).Result
 
-                    If STATUSRESP.IsSuccessStatusCode Then
+                    If statusResponse.IsSuccessStatusCode Then
 
-                        Dim respStr = STATUSRESP.Content.ReadAsStringAsync().Result
+                        Dim respStr = statusResponse.Content.ReadAsStringAsync().Result
 
                         If respStr.Contains("Done") Then
                             Status = TaskStatus.Completed
@@ -99,7 +99,7 @@ Public Class FirmwareXMLTask
         Catch ex As Exception
             Status = TaskStatus.Failed
         Finally
-            CL.Dispose()
+            client.Dispose()
             stopwatch.Stop()
         End Try
 
