@@ -39,7 +39,7 @@ Public Class EmailMessage
         msg.Subject = subject
         msg.From.Add(New MailboxAddress("Remote Play", sendfrom))
         For i = 0 To sendto.Count - 1
-            msg.To.Add(New MailboxAddress("", sendto(i).ToString))
+            msg.To.Add(New MailboxAddress("", sendto(i)))
         Next
 
     End Sub
