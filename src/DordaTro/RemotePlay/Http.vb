@@ -112,8 +112,7 @@ Namespace DordaTro.RemotePlay
             Dim res As New DordaTroHttpListnerResponse(e.Response)
             Dim httplistenercookies = res.httplisenter.Cookies
             Dim reqpath = req.RawUrl
-            Dim headers = req.Headers
-            Dim origin = headers("Origin")
+            Dim origin = req.Headers("Origin")
             If Not String.IsNullOrWhiteSpace(origin) AndAlso origin = req.Url.GetLeftPart(UriPartial.Authority) Then
                 res.httplisenter.AddHeader("Access-Control-Allow-Origin", origin)
                 res.httplisenter.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
@@ -192,8 +191,8 @@ Namespace DordaTro.RemotePlay
             Return Convert.ToBase64String(token)
         End Function
 
-        Private Function GetClientKeys(ccextend As ExtendedCookie)
-            If checkIsLoggedInandAdmin(ccextend) Then
+        Private Function GetClientKeys(cookie As ExtendedCookie)
+            If checkIsLoggedInandAdmin(cookie) Then
                 Dim users = db.GetCollection(Of apiuser)("apiusers").Find(LiteDB.Query.All(-1), 0, 100).OrderBy(Function(x) x.ClientID)
                 Dim output As New JArray
                 For i As Integer = 0 To users.Count - 1
@@ -228,14 +227,14 @@ Namespace DordaTro.RemotePlay
             Dim data As Byte() = Nothing
 
             If req.RawUrl.Replace("/api", "").Equals("/encoders") Then
-                Dim data2 = GetRequestPostData(req)
-                If Not data2 Is Nothing Then
-                    Dim values As NameValueCollection = HttpUtility.ParseQueryString(data2)
+                Dim postData = GetRequestPostData(req)
+                If Not postData Is Nothing Then
+                    Dim values As NameValueCollection = HttpUtility.ParseQueryString(postData)
                 End If
 
-                Dim output2 As Object = Nothing
+                Dim output As Object = Nothing
                 res.StatusCode = 200
-                data = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(output2))
+                data = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(output))
             End If
 
 
@@ -258,9 +257,9 @@ Namespace DordaTro.RemotePlay
             If route.Equals("/packagercontrol") Then
 
             ElseIf route.Equals("/getpathfindercorepropertytree") Then
-                Dim data2 = GetRequestPostData(req)
-                If Not data2 Is Nothing Then
-                    Dim values As NameValueCollection = HttpUtility.ParseQueryString(data2)
+                Dim postData = GetRequestPostData(req)
+                If Not postData Is Nothing Then
+                    Dim values As NameValueCollection = HttpUtility.ParseQueryString(postData)
                 End If
 
             ElseIf route.Equals("/setmetadata") Then
