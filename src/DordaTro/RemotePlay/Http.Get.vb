@@ -186,9 +186,9 @@ Partial Public Class Http
         ElseIf rawurl.Equals("/userlists") Then
 
 
-            Dim getcudtomlists As IEnumerable(Of RPList) = db.GetCollection(Of RPList)("customlists").FindAll()
+            Dim customLists As IEnumerable(Of RPList) = db.GetCollection(Of RPList)("customlists").FindAll()
 
-            Dim jstring = JsonConvert.SerializeObject(getcudtomlists)
+            Dim jstring = JsonConvert.SerializeObject(customLists)
 
             buffer = Encoding.UTF8.GetBytes(jstring)
 
@@ -628,8 +628,8 @@ Partial Public Class Http
                         rowArray.Add("localSources", listUserssSorted(i).localSources)
                         rowArray.Add("adGroup", listUserssSorted(i).adGroup)
 
-                        Dim paw As String = PasswordHash.Decode(listUserssSorted(i).Password)
-                        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(paw)
+                        Dim password As String = PasswordHash.Decode(listUserssSorted(i).Password)
+                        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(password)
                         rowArray.Add("Password", Convert.ToBase64String(bytes))
 
                         ' Add rowArray to jsonArray
@@ -757,8 +757,8 @@ Partial Public Class Http
                         rowArray.Add("DeviceIP", listBackupSorted(i).DeviceIP)
                         rowArray.Add("DeviceName", listBackupSorted(i).DeviceName)
 
-                        Dim paw As String = PasswordHash.Decode(listBackupSorted(i).Password)
-                        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(paw)
+                        Dim password As String = PasswordHash.Decode(listBackupSorted(i).Password)
+                        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(password)
                         rowArray.Add("Password", Convert.ToBase64String(bytes))
 
                         ' Add rowArray to jsonArray
@@ -867,8 +867,8 @@ Partial Public Class Http
                         ' ======================================================================================================================
 
 
-                        Dim getcudtomlists As IEnumerable(Of RPList) = db.GetCollection(Of RPList)("customlists").Find(Query.All(Query.Descending))
-                        Dim jstring = JsonConvert.SerializeObject(getcudtomlists, Formatting.Indented, New JsonSerializerSettings With {.ContractResolver = New IgnoreGuidsResolver(),
+                        Dim customLists As IEnumerable(Of RPList) = db.GetCollection(Of RPList)("customlists").Find(Query.All(Query.Descending))
+                        Dim jstring = JsonConvert.SerializeObject(customLists, Formatting.Indented, New JsonSerializerSettings With {.ContractResolver = New IgnoreGuidsResolver(),
                                                                   .Error = Sub(serializer, err)
                                                                                err.ErrorContext.Handled = True
                                                                            End Sub}).ToString
@@ -905,14 +905,14 @@ Partial Public Class Http
                     If RemotePlayServer.EPLicence.isValid Then
                         Dim matched As Boolean = False
                         rawurl = rawurl.Replace("/srcname?", "")
-                        Dim buildSrcID As String = request.QueryString("src")
+                        Dim sourceIp As String = request.QueryString("src")
                         For Each term In advd._Terminals
 
-                            If term.Value.Sources.Where(Function(kvp) kvp.Key.Equals(System.Net.IPAddress.Parse(buildSrcID))).Any() = True Then
+                            If term.Value.Sources.Where(Function(kvp) kvp.Key.Equals(System.Net.IPAddress.Parse(sourceIp))).Any() = True Then
 
                                 Try
 
-                                    Dim dv As IEnumerable(Of KeyValuePair(Of System.Net.IPAddress, LivewireSource)) = term.Value.Sources.Where(Function(kvp) kvp.Key.Equals(System.Net.IPAddress.Parse(buildSrcID)))
+                                    Dim dv As IEnumerable(Of KeyValuePair(Of System.Net.IPAddress, LivewireSource)) = term.Value.Sources.Where(Function(kvp) kvp.Key.Equals(System.Net.IPAddress.Parse(sourceIp)))
                                     matched = True
                                     buffer = System.Text.Encoding.UTF8.GetBytes(buildJsonArray_currentsource(request.QueryString("src"), request.QueryString("name")))
 
@@ -972,12 +972,12 @@ Partial Public Class Http
                     rawurl = rawurl.Replace("/soundcard?", "")
 
 
-                    Dim fxx As String() = Split(rawurl, "&")
+                    Dim queryParts As String() = Split(rawurl, "&")
                     Try
 
-                        extendedCookie.guid = fxx(1).Replace("guid=", "")
+                        extendedCookie.guid = queryParts(1).Replace("guid=", "")
 
-                        Dim tmplame As LameMP3FileWriter1 = LameList.Find(Function(x) x.currentsource = fxx(0).Replace("src=", ""))
+                        Dim tmplame As LameMP3FileWriter1 = LameList.Find(Function(x) x.currentsource = queryParts(0).Replace("src=", ""))
 
                         If tmplame IsNot Nothing Then
 
@@ -990,7 +990,7 @@ Partial Public Class Http
                         ' javascript players shift this on the next line as it reads the metadata information.
 
                         ' The only way to get it working correctly is to get the player to ignow icy
-                        WriteIcy(fxx(1).Replace("guid=", ""), response.httplisenter)
+                        WriteIcy(queryParts(1).Replace("guid=", ""), response.httplisenter)
 
                         ' Stream till it drops
 
@@ -999,7 +999,7 @@ Partial Public Class Http
 
                         'Here we add the user to the encoder queue
 
-                        Dim lame As New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, fxx(0).Replace("src=", ""), extendedCookie, settings, LameList, fxx(2).Replace("bitrate=", ""), True)
+                        Dim lame As New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, queryParts(0).Replace("src=", ""), extendedCookie, settings, LameList, queryParts(2).Replace("bitrate=", ""), True)
                         LameList.Add(lame)
                         ' The connection is the writer's until the listener goes: websocket-sharp would end it when this returns
                         lame.Done.WaitOne()
@@ -1026,14 +1026,14 @@ Partial Public Class Http
                     rawurl = rawurl.Replace("/wavesoundcard?", "")
 
 
-                    Dim fxx As String() = Split(rawurl, "&")
+                    Dim queryParts As String() = Split(rawurl, "&")
 
 
                     Try
 
-                        extendedCookie.guid = fxx(1).Replace("guid=", "")
+                        extendedCookie.guid = queryParts(1).Replace("guid=", "")
 
-                        Dim tmplame As LameMP3FileWriter1 = LameList.Find(Function(x) x.currentsource = fxx(0).Replace("src=", ""))
+                        Dim tmplame As LameMP3FileWriter1 = LameList.Find(Function(x) x.currentsource = queryParts(0).Replace("src=", ""))
 
                         If tmplame IsNot Nothing Then
 
@@ -1041,13 +1041,13 @@ Partial Public Class Http
                             LameList.Remove(tmplame)
 
                         End If
-                        WriteWave(fxx(1).Replace("guid=", ""), response.httplisenter)
+                        WriteWave(queryParts(1).Replace("guid=", ""), response.httplisenter)
                         ' Stream till it drops
 
                         ' Use this command to flush the headers
                         Utils.GetBaseStream(response.httplisenter).Flush()
 
-                        Dim writer As New WaveFileWriter1(response, New WaveFormat(48000, 16, 2), fxx(0).Replace("src=", ""), extendedCookie, settings, True)
+                        Dim writer As New WaveFileWriter1(response, New WaveFormat(48000, 16, 2), queryParts(0).Replace("src=", ""), extendedCookie, settings, True)
                         writer.Done.WaitOne()
                         Return
                     Catch ex As Exception
@@ -1076,19 +1076,19 @@ Partial Public Class Http
                     rawurl = rawurl.Replace("/src?", "")
 
 
-                    Dim fxx As String() = Split(rawurl, "&")
+                    Dim queryParts As String() = Split(rawurl, "&")
                     Try
 
-                        Dim str As LiteCollection(Of RPList) = db.GetCollection(Of RPList)("customlists")
-                        str.EnsureIndex(Function(x) x._guid)
+                        Dim customLists As LiteCollection(Of RPList) = db.GetCollection(Of RPList)("customlists")
+                        customLists.EnsureIndex(Function(x) x._guid)
 
 
-                        Dim srcid As String = fxx(0).Replace("src=", "")
-                        Dim Cb As IEnumerable(Of RPList) = str.Find(Function(x) x.TreeList.Contains(srcid))
-                        For g = 0 To Cb.Count - 1
+                        Dim srcid As String = queryParts(0).Replace("src=", "")
+                        Dim listsWithSource As IEnumerable(Of RPList) = customLists.Find(Function(x) x.TreeList.Contains(srcid))
+                        For g = 0 To listsWithSource.Count - 1
 
 
-                            If Cb.ElementAtOrDefault(g).AllowedUsers.Count = 0 Then
+                            If listsWithSource.ElementAtOrDefault(g).AllowedUsers.Count = 0 Then
 
 
                                 listFound = True
@@ -1105,9 +1105,9 @@ Partial Public Class Http
                         If listFound Then
 
 
-                            extendedCookie.guid = fxx(1).Replace("guid=", "")
+                            extendedCookie.guid = queryParts(1).Replace("guid=", "")
 
-                            Dim tmplame As LameMP3FileWriter1 = LameList.Find(Function(x) x.currentsource = fxx(0).Replace("src=", ""))
+                            Dim tmplame As LameMP3FileWriter1 = LameList.Find(Function(x) x.currentsource = queryParts(0).Replace("src=", ""))
 
                             If tmplame IsNot Nothing Then
 
@@ -1121,7 +1121,7 @@ Partial Public Class Http
 
 
                             ' The only way to get it working correctly is to get the player to ignow icy
-                            WriteIcy(fxx(1).Replace("guid=", ""), response.httplisenter)
+                            WriteIcy(queryParts(1).Replace("guid=", ""), response.httplisenter)
 
                             ' Stream till it drops
 
@@ -1130,7 +1130,7 @@ Partial Public Class Http
 
                             'Here we add the user to the encoder queue
 
-                            Dim lame As New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, fxx(0).Replace("src=", ""), extendedCookie, settings, LameList, fxx(2).Replace("bitrate=", ""), False)
+                            Dim lame As New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, queryParts(0).Replace("src=", ""), extendedCookie, settings, LameList, queryParts(2).Replace("bitrate=", ""), False)
                             LameList.Add(lame)
                             ' The connection is the writer's until the listener goes: websocket-sharp would end it when this returns
                             lame.Done.WaitOne()
@@ -1155,10 +1155,10 @@ Partial Public Class Http
 
                 If RemotePlayServer.EPLicence.isValid Then
 
-                    Dim xxx = Split(rawurl, "&")
+                    Dim queryParts = Split(rawurl, "&")
 
 
-                    UpdateEncoderQuality(xxx(1).Replace("quality=", ""), xxx(2).Replace("guid=", ""))
+                    UpdateEncoderQuality(queryParts(1).Replace("quality=", ""), queryParts(2).Replace("guid=", ""))
 
 
                     buffer = System.Text.Encoding.UTF8.GetBytes("Encoder updated")
@@ -1177,10 +1177,10 @@ Partial Public Class Http
 
                 If RemotePlayServer.EPLicence.isValid Then
 
-                    Dim xxx = Split(rawurl, "&")
+                    Dim queryParts = Split(rawurl, "&")
 
 
-                    UpdateEncoderBitrate(xxx(1).Replace("bitrate=", ""), xxx(2).Replace("guid=", ""))
+                    UpdateEncoderBitrate(queryParts(1).Replace("bitrate=", ""), queryParts(2).Replace("guid=", ""))
 
                     buffer = System.Text.Encoding.UTF8.GetBytes("Encoder updated")
                     response.httplisenter.StatusCode = 200
@@ -1310,21 +1310,21 @@ Partial Public Class Http
         ' A redirect to the login page is answered as it is, without looking for a file.
         If buffer Is Nothing AndAlso response.httplisenter.StatusCode <> 302 Then
 
-            Dim fn As String = rawurl.Replace("/", ".")
-            Dim filename As String() = fn.Split(".")
+            Dim resourceName As String = rawurl.Replace("/", ".")
+            Dim nameParts As String() = resourceName.Split(".")
 
-            If GetEmbeddedResource(fn) IsNot Nothing Then
+            If GetEmbeddedResource(resourceName) IsNot Nothing Then
 
-                buffer = ReadAllBytes(GetEmbeddedResource(fn))
+                buffer = ReadAllBytes(GetEmbeddedResource(resourceName))
 
-                response.httplisenter.ContentType = GetFileType(filename(1))
+                response.httplisenter.ContentType = GetFileType(nameParts(1))
 
 
             Else
 
-                Dim namea() As String = rawurl.Split("/")
+                Dim urlParts() As String = rawurl.Split("/")
                 ' Only the www folder beside the program is searched, not the folder with the database and settings.
-                Dim files = Helpers.SearchForFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "www"), New String() {namea(namea.Count - 1)})
+                Dim files = Helpers.SearchForFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "www"), New String() {urlParts(urlParts.Count - 1)})
 
 
                 If files.Count <> 0 Then
@@ -1333,7 +1333,7 @@ Partial Public Class Http
 
                     ' Add Content-Disposition header for large files
                     If buffer.Count > 5000000 Then
-                        response.httplisenter.AddHeader("Content-Disposition", "attachment; filename=" & namea(1) & "")
+                        response.httplisenter.AddHeader("Content-Disposition", "attachment; filename=" & urlParts(1) & "")
                     End If
 
                     response.httplisenter.ContentType = GetFileType(files(0))
