@@ -642,7 +642,7 @@ Partial Public Class Http
                                                                                                                                             .Error = Sub(serializer, err)
                                                                                                                                                          err.ErrorContext.Handled = True
                                                                                                                                                      End Sub})
-                    buffer = Encoding.UTF8.GetBytes(JsonString.ToString())
+                    buffer = Encoding.UTF8.GetBytes(JsonString)
 
                 Else
                     response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
@@ -718,7 +718,7 @@ Partial Public Class Http
                                                                                                                                                      End Sub
                                                                                                                                             })
 
-                    buffer = Encoding.UTF8.GetBytes(JsonString.ToString())
+                    buffer = Encoding.UTF8.GetBytes(JsonString)
 
                 Else
 
@@ -773,7 +773,7 @@ Partial Public Class Http
                                                                                                                                                     End Sub
                                                                                                                                            })
 
-                    buffer = Encoding.UTF8.GetBytes(JsonString.ToString())
+                    buffer = Encoding.UTF8.GetBytes(JsonString)
 
 
                 Else
@@ -852,7 +852,7 @@ Partial Public Class Http
                                                                            End Sub})
 
 
-                            If rawurl <> "login.html" Then buffer = System.Text.Encoding.UTF8.GetBytes(jstring.ToString())
+                            If rawurl <> "login.html" Then buffer = System.Text.Encoding.UTF8.GetBytes(jstring)
 
                         End If
 
@@ -871,7 +871,7 @@ Partial Public Class Http
                         Dim jstring = JsonConvert.SerializeObject(customLists, Formatting.Indented, New JsonSerializerSettings With {.ContractResolver = New IgnoreGuidsResolver(),
                                                                   .Error = Sub(serializer, err)
                                                                                err.ErrorContext.Handled = True
-                                                                           End Sub}).ToString
+                                                                           End Sub})
 
                         ' Aggregate with federation if enabled
                         If federationManager IsNot Nothing Then
@@ -912,7 +912,6 @@ Partial Public Class Http
 
                                 Try
 
-                                    Dim dv As IEnumerable(Of KeyValuePair(Of System.Net.IPAddress, LivewireSource)) = term.Value.Sources.Where(Function(kvp) kvp.Key.Equals(System.Net.IPAddress.Parse(sourceIp)))
                                     matched = True
                                     buffer = System.Text.Encoding.UTF8.GetBytes(buildJsonArray_currentsource(request.QueryString("src"), request.QueryString("name")))
 
