@@ -29,7 +29,6 @@ Partial Public Class Http
 
         Dim response As New DordaTroHttpListnerResponse(e.Response)
 
-        Dim cookieheaders = response.httplisenter.Cookies
 
 
         Dim User As New rpuser
@@ -97,12 +96,11 @@ Partial Public Class Http
 
             If filePath IsNot Nothing Then
                 Try
-                    Dim fileBytes() As Byte = File.ReadAllBytes(filePath)
+                    buffer = File.ReadAllBytes(filePath)
 
                     e.Response.ContentType = "application/octet-stream"
                     e.Response.AddHeader("Content-Disposition", $"attachment; filename={Path.GetFileName(filePath)}")
 
-                    buffer = fileBytes
                 Catch ex As FileNotFoundException
                     ' File not found
                 Catch ex As IOException
@@ -166,12 +164,11 @@ Partial Public Class Http
 
             If filePath IsNot Nothing Then
                 Try
-                    Dim fileBytes() As Byte = File.ReadAllBytes(filePath)
+                    buffer = File.ReadAllBytes(filePath)
                     e.Response.ContentType = "application/octet-stream"
                     e.Response.AddHeader("Content-Disposition", $"attachment; filename={Path.GetFileName(filePath)}")
 
 
-                    buffer = fileBytes
 
                 Catch ex As FileNotFoundException
                     ' File not found
@@ -217,10 +214,9 @@ Partial Public Class Http
 
             If filePath IsNot Nothing Then
                 Try
-                    Dim fileBytes() As Byte = File.ReadAllBytes(filePath)
+                    buffer = File.ReadAllBytes(filePath)
 
 
-                    buffer = fileBytes
 
                 Catch ex As FileNotFoundException
                     ' File not found

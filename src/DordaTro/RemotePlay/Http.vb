@@ -110,7 +110,6 @@ Namespace DordaTro.RemotePlay
             Dim cookie As New ExtendedCookie With {.cookie = req.Cookies}
 
             Dim res As New DordaTroHttpListnerResponse(e.Response)
-            Dim httplistenercookies = res.httplisenter.Cookies
             Dim reqpath = req.RawUrl
             Dim origin = req.Headers("Origin")
             If Not String.IsNullOrWhiteSpace(origin) AndAlso origin = req.Url.GetLeftPart(UriPartial.Authority) Then
