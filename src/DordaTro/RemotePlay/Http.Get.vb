@@ -606,25 +606,25 @@ Partial Public Class Http
                 If checkIsLoggedInandAdmin(extendedCookie) = True Then
 
                     Dim listUsers As IEnumerable(Of rpuser) = db.GetCollection(Of rpuser)("users").Find(Query.All(Query.Descending))
-                    Dim listUserssSorted As IOrderedEnumerable(Of rpuser) = listUsers.OrderBy(Function(x) x.Username)
+                    Dim listUsersSorted As IOrderedEnumerable(Of rpuser) = listUsers.OrderBy(Function(x) x.Username)
 
                     ' Create a JArray to hold the JObjects
                     Dim jsonArray As New JArray
 
                     ' Loop through the data and add each JObject to the JArray
-                    For i = 0 To listUserssSorted.Count - 1
+                    For i = 0 To listUsersSorted.Count - 1
                         Dim rowArray As New JObject
 
                         ' Add values to the JObject
-                        rowArray.Add("_guid", listUserssSorted(i)._guid)
-                        rowArray.Add("Id", listUserssSorted(i).Id)
-                        rowArray.Add("isAdmin", listUserssSorted(i).isAdmin)
-                        rowArray.Add("Username", listUserssSorted(i).Username)
-                        rowArray.Add("adUser", listUserssSorted(i).adUser)
-                        rowArray.Add("localSources", listUserssSorted(i).localSources)
-                        rowArray.Add("adGroup", listUserssSorted(i).adGroup)
+                        rowArray.Add("_guid", listUsersSorted(i)._guid)
+                        rowArray.Add("Id", listUsersSorted(i).Id)
+                        rowArray.Add("isAdmin", listUsersSorted(i).isAdmin)
+                        rowArray.Add("Username", listUsersSorted(i).Username)
+                        rowArray.Add("adUser", listUsersSorted(i).adUser)
+                        rowArray.Add("localSources", listUsersSorted(i).localSources)
+                        rowArray.Add("adGroup", listUsersSorted(i).adGroup)
 
-                        Dim password As String = PasswordHash.Decode(listUserssSorted(i).Password)
+                        Dim password As String = PasswordHash.Decode(listUsersSorted(i).Password)
                         Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(password)
                         rowArray.Add("Password", Convert.ToBase64String(bytes))
 
