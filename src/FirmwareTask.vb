@@ -86,7 +86,7 @@ Public Class FirmwareTask
         Dim elapsedWatch = System.Diagnostics.Stopwatch.StartNew()
 
         Try
-            ' Step 1: Check if the device needs to commit to Bank 0
+            ' Check if the device needs to commit to Bank 0
             RpServer.logger.Info($"[TaskManager] - Checking if Firmware needs to be committed to Bank 0 on Device {TerminalName} on IP {IP.ToString()}, type FirmwareTask, deviceType {DeviceType}")
             ' Item1 False means nothing needs committing. Item2 is the bank passed to
             ' CommitFirmwareBank_SelectBank.
@@ -113,7 +113,7 @@ Public Class FirmwareTask
             End If
 
             If successfulCommit Then
-                ' Step 4: Assuming the firmware was committed to Bank 1, get the status of bank 2 and if not commited commit
+                ' Assuming the firmware was committed to Bank 1, get the status of bank 2 and if not commited commit
                 firmwareBankStatus = AxiaDeviceManagementFirmwareControl.CheckForCommitInput(URL, IP, Username, Password)
                 If Not firmwareBankStatus.Item1 Then
 
@@ -124,7 +124,7 @@ Public Class FirmwareTask
                     Else
                         RpServer.logger.Info($"[TaskManager] - Successfully committed firmware {Payload} to Bank 1 on Device {TerminalName} on IP {IP.ToString()}, type FirmwareTask, deviceType {DeviceType}")
 
-                        ' Step 5: Setup polling timer to monitor firmware status on Bank 1
+                        ' Setup polling timer to monitor firmware status on Bank 1
                         pollingTimer.Enabled = True
                         pollingTimer.Start()
 

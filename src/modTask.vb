@@ -46,7 +46,7 @@ Public Class TaskManager
     Private Sub ManageTasks()
         Dim currentTime = DateTime.Now
 
-        ' Original loop for tasks waiting to be started
+        ' Start the next queued task that is due
         SyncLock _tasks
             If _tasks.Count > 0 AndAlso _semaphore.CurrentCount > 0 Then
                 Dim taskPair As (ITask, CancellationTokenSource) = Nothing
