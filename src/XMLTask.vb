@@ -86,9 +86,9 @@ Public Class XMLTask
                     Status = TaskStatus.Failed
                     Exit Sub
                 End Try
-                ' On this path, status comes back only through AFC via the shared sender event; AFC
-                ' takes only this task's sender and removes itself once the send has ended.
-                AddHandler TcpLWSendConfig.StatusChanged, AddressOf AFC
+                ' On this path, status comes back only through OnSendConfigStatusChanged via the shared
+                ' sender event; it takes only this task's sender and removes itself once the send has ended.
+                AddHandler TcpLWSendConfig.StatusChanged, AddressOf OnSendConfigStatusChanged
             Else
                 Dim client As New Net.Http.HttpClient
                 ' Basic credentials are "Username:Password" in ASCII, then Base64: "user:pw"
@@ -137,10 +137,10 @@ Public Class XMLTask
         End If
     End Sub
 
-    Private Sub AFC(s As Object, e As TaskStatusChangedEventArgs)
+    Private Sub OnSendConfigStatusChanged(s As Object, e As TaskStatusChangedEventArgs)
         If s IsNot _sendConfig Then Exit Sub
         Status = e.NewStatus
-        If e.NewStatus = TaskStatus.Completed OrElse e.NewStatus = TaskStatus.Failed Then RemoveHandler TcpLWSendConfig.StatusChanged, AddressOf AFC
+        If e.NewStatus = TaskStatus.Completed OrElse e.NewStatus = TaskStatus.Failed Then RemoveHandler TcpLWSendConfig.StatusChanged, AddressOf OnSendConfigStatusChanged
     End Sub
 
 End Class
