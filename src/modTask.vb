@@ -338,16 +338,16 @@ Public Class XMLRestoreTask : Implements ITask
                 Dim content = New StringContent(Payload, Encoding.UTF8, "text/xml")
 
                 ' Wait for the response to get a completion status
-                Dim responsek = httpClient.PostAsync($"http://{IP}/{URL}", content, _cancellationToken).GetAwaiter().GetResult()
+                Dim response = httpClient.PostAsync($"http://{IP}/{URL}", content, _cancellationToken).GetAwaiter().GetResult()
 
                 ' Only 200 and 204 count as success. Every other code, including other 2xx codes,
                 ' marks the task Failed.
-                If responsek.StatusCode = HttpStatusCode.NoContent Or responsek.StatusCode = HttpStatusCode.OK Then
+                If response.StatusCode = HttpStatusCode.NoContent Or response.StatusCode = HttpStatusCode.OK Then
                     Status = TaskStatus.Completed
                     RpServer.logger.Info($"[TaskManager] - Task successfully completed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}")
                 Else
-                    RpServer.logger.Info($"[TaskManager] - Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode {responsek.StatusCode}")
-                    ErrorMessage = $"Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode {responsek.StatusCode}"
+                    RpServer.logger.Info($"[TaskManager] - Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode {response.StatusCode}")
+                    ErrorMessage = $"Task failed for device {TerminalName} on IP {IP.ToString}, type XMLRestoreTask, deviceType {DeviceType}, errorCode {response.StatusCode}"
                     Status = TaskStatus.Failed
                 End If
             Catch ex As OperationCanceledException
