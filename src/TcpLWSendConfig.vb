@@ -1,6 +1,5 @@
 Imports System.Net.Sockets
 Imports System.Xml
-Imports RemotePlayServer.DeviceAutomationTask
 Imports System.Text
 Imports System.Net
 
@@ -170,8 +169,8 @@ Public Class TcpLWSendConfig
            SendMessage(vbCrLf & "LOGIN user" & vbCrLf)
            ' Matches lwrpCommand at any depth, in document order; with none, only the login is
            ' sent.
-           For Each m As XmlNode In xml.SelectNodes("//lwrpCommand")
-               SendMessage(m.InnerText & vbCrLf)
+           For Each lwrpCommand As XmlNode In xml.SelectNodes("//lwrpCommand")
+               SendMessage(lwrpCommand.InnerText & vbCrLf)
            Next
            ' Completed means every command has been sent; replies are not awaited.
            Me.Status = TaskStatus.Completed
@@ -199,12 +198,12 @@ Public Class TcpLWSendConfig
    End Sub
 
    Public Sub OnDisconnect(ar As IAsyncResult)
-       Dim _client As Socket = TryCast(ar.AsyncState, LWConnectMode).sock
+       Dim sock As Socket = TryCast(ar.AsyncState, LWConnectMode).sock
        RpServer.logger.Info("[TcpLWSendConfig] - " & ip & " - TcpLW Disconnected")
        Try
            Me.Status = TaskStatus.Completed
-           _client.EndDisconnect(ar)
-           _client.Close()
+           sock.EndDisconnect(ar)
+           sock.Close()
            ' Raised only when EndDisconnect and Close both succeed.
            RaiseEvent Disconnected(Me, New EventArgs)
        Catch ex As Exception
