@@ -81,12 +81,12 @@ Imports RemotePlayServer.RPDevices
             If ip = "" Then
                 terminals = Me.advd.Terminals
             Else
-                Dim x As LivewireTerminal = advd.Terminals.ToList.FirstOrDefault(Function(entry) entry.Value.IpAddress.ToString = ip).Value
-                If x Is Nothing Then
+                Dim terminal As LivewireTerminal = advd.Terminals.ToList.FirstOrDefault(Function(entry) entry.Value.IpAddress.ToString = ip).Value
+                If terminal Is Nothing Then
                     terminals = Me.advd.Terminals
                 Else
                     terminals = New SortedList(Of Integer, LivewireTerminal)
-                    terminals(0) = x
+                    terminals(0) = terminal
                 End If
             End If
             t.Start(terminals)
@@ -97,10 +97,10 @@ Imports RemotePlayServer.RPDevices
 
     End Sub
 
-    Public Sub runDeviceBackup(ByVal terminal As SortedList(Of Integer, LivewireTerminal))
+    Public Sub runDeviceBackup(ByVal terminals As SortedList(Of Integer, LivewireTerminal))
         If EPLicence.DeviceMgmt Then
-            For Each tx In terminal.Values
-                Dim clientObject = New ClientServerObject(tx.IpAddress.ToString) With {.hwid = tx.HardwareId}
+            For Each terminal In terminals.Values
+                Dim clientObject = New ClientServerObject(terminal.IpAddress.ToString) With {.hwid = terminal.HardwareId}
                 Dim t As Threading.Thread = New Threading.Thread(AddressOf Me.ClientBegin)
                 threads.Add(t)
                 t.Start(clientObject)
@@ -126,10 +126,10 @@ Imports RemotePlayServer.RPDevices
     End Sub
 
     Public Sub HttpBegin(ByVal client As httpServerObject)
-        Dim x As RPDeviceCred = db.GetCollection(Of RPDeviceCred)("devicebackup").Find(LiteDB.Query.All(-1), 0, Integer.MaxValue).OrderBy(Function(c) c.DeviceIP).ToList.Find(Function(s) s.DeviceIP = client.ip)
+        Dim cred As RPDeviceCred = db.GetCollection(Of RPDeviceCred)("devicebackup").Find(LiteDB.Query.All(-1), 0, Integer.MaxValue).OrderBy(Function(c) c.DeviceIP).ToList.Find(Function(s) s.DeviceIP = client.ip)
         Dim device As deviceHttp
-        If x IsNot Nothing Then
-            device = New deviceHttp(client.ip, client.ver, client.dns, di.FullName, client.hwid, x.User, PasswordHash.Decode(x.Password))
+        If cred IsNot Nothing Then
+            device = New deviceHttp(client.ip, client.ver, client.dns, di.FullName, client.hwid, cred.User, PasswordHash.Decode(cred.Password))
         Else
 
             device = New deviceHttp(client.ip, client.ver, client.dns, di.FullName, client.hwid, RpServer.settings.defaultusername, RpServer.settings.defaultpassword)
@@ -253,12 +253,12 @@ Public Class deviceHttp
         startpos = msg.IndexOf(tag)
         If startpos > 0 Then
             If GetChar(msg, startpos + taglength + 1) = ":" Or GetChar(msg, startpos + taglength + 1) = "=" Then
-                Dim limitstrt As Integer = startpos + taglength + 3
-                Dim strtcntr As Integer = 0
-                Do While (strtcntr + limitstrt <= msg.Length) AndAlso (GetChar(msg, limitstrt + strtcntr) <> """"c) AndAlso (GetChar(msg, limitstrt + strtcntr) <> vbLf) AndAlso (GetChar(msg, limitstrt + strtcntr) <> vbCr)
-                    strtcntr += 1
+                Dim valueStart As Integer = startpos + taglength + 3
+                Dim valueLength As Integer = 0
+                Do While (valueLength + valueStart <= msg.Length) AndAlso (GetChar(msg, valueStart + valueLength) <> """"c) AndAlso (GetChar(msg, valueStart + valueLength) <> vbLf) AndAlso (GetChar(msg, valueStart + valueLength) <> vbCr)
+                    valueLength += 1
                 Loop
-                tagreturned = Mid(msg, startpos + taglength + 2, strtcntr + 2)
+                tagreturned = Mid(msg, startpos + taglength + 2, valueLength + 2)
             Else
                 tagreturned = ""
             End If
