@@ -117,12 +117,12 @@ Public Class AxiaDeviceManagementFirmwareControl
 
         Dim content As New MultipartFormDataContent()
         Dim firmwareFolder As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "firmware")).TrimEnd(System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar
-        Dim firmwareFile As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(firmwareFolder, $"{filePath}"))
+        Dim firmwareFile As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(firmwareFolder, filePath))
         If Not firmwareFile.StartsWith(firmwareFolder, StringComparison.OrdinalIgnoreCase) Then
             Throw New IO.IOException($"File name '{filePath}' resolves outside the firmware folder.")
         End If
-        Dim bankContent As Byte() = IO.File.ReadAllBytes(firmwareFile)
-        content.Add(New ByteArrayContent(bankContent), "FIRMWARE", $"{filePath}")
+        Dim firmwareContent As Byte() = IO.File.ReadAllBytes(firmwareFile)
+        content.Add(New ByteArrayContent(firmwareContent), "FIRMWARE", filePath)
 
         ' Send the POST request
         Try
@@ -133,8 +133,7 @@ Public Class AxiaDeviceManagementFirmwareControl
                     ' Follow the redirect
                     Dim redirectClient As New HttpClient()
                     redirectClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.ASCII.GetBytes($"{user}:{password}")))
-                    Dim redirectResponse As HttpResponseMessage = redirectClient.GetAsync($"http://{ipaddr}{redirectLocation}").GetAwaiter().GetResult()
-                    Return redirectResponse
+                    Return redirectClient.GetAsync($"http://{ipaddr}{redirectLocation}").GetAwaiter().GetResult()
                 Else
                     Console.WriteLine("Redirection location missing.")
                 End If

@@ -64,8 +64,7 @@ Public Class DeviceFTPResult
 
                                     ' Update progress if file size is known
                                     If fileSize > 0 Then
-                                        Dim percentComplete As Integer = CInt((totalBytesRead / fileSize) * 100)
-                                        updateInfo.DowloadedPercentage = percentComplete
+                                        updateInfo.DowloadedPercentage = CInt((totalBytesRead / fileSize) * 100)
                                         RaiseEvent UpdateFileDownloaded(Me, New UpdateInfoEventArgs(updateInfo))
                                     End If
 
