@@ -67,7 +67,6 @@ Public Class XMLBackupTask
         End If
         Me.Username = username
         Me.Password = password
-        Me.Payload = Payload
         Me.StartTime = startTime
         Me.HasStarted = False
         Me._cancellationToken = cancellationToken
