@@ -198,14 +198,14 @@ Public Class deviceHttp
 
         devn = get_lwrpquotes(ver, "DEVN").Replace("""", "")
         Me.hwid = hwid
-        Dim str As String = Nothing
+        Dim response As String = Nothing
 
         url = loadURLS()
         If Not devn = "lwwd" Then
             For u = 0 To url.Count - 1
-                str = runrequest(url(u))
-                If Not str = "False" Then
-                    writeXML(directory, str)
+                response = runrequest(url(u))
+                If Not response = "False" Then
+                    writeXML(directory, response)
                     Exit For
                 End If
             Next
@@ -213,10 +213,10 @@ Public Class deviceHttp
 
             Dim x As New TcpLW(ip, directory, devn, dns, hwid)
             AddHandler TcpLW.FileUpdate, AddressOf FileUpdate_
-            str = "IPDriver"
+            response = "IPDriver"
         End If
 
-        If (str Is Nothing) Or str = "False" Then
+        If (response Is Nothing) Or response = "False" Then
             logger.Info("[DeviceBackup] - " & Me.ip & " - All URL Requests Failed - Running LWCP  ")
             Dim x As New TcpLW(ip, directory, devn, dns, hwid)
             AddHandler TcpLW.FileUpdate, AddressOf FileUpdate_
@@ -238,11 +238,11 @@ Public Class deviceHttp
 
     End Function
 
-    Public Sub FileUpdate_(str As String, hwid As String)
+    Public Sub FileUpdate_(file As String, hwid As String)
         ' TcpLW.FileUpdate is Shared: only this device's file is passed on, once.
         If hwid <> Me.hwid Then Return
         RemoveHandler TcpLW.FileUpdate, AddressOf FileUpdate_
-        RaiseEvent FileUpdate(str, hwid)
+        RaiseEvent FileUpdate(file, hwid)
     End Sub
 
 
