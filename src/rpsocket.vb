@@ -360,7 +360,7 @@ Public Class rpsocket
             Return False
         End If
 
-        ' 2. Validate the session ID
+        ' Validate the session ID
 
         Dim rpcookie As RPCookie = Utils.getTokenBySessionID(settings.db, sessionId)
 
@@ -393,7 +393,7 @@ Public Class rpsocket
         If sessionCookie Is Nothing Then Return False
 
         Dim sessionId = sessionCookie.Value
-        ' 2. Validate the session ID
+        ' Validate the session ID
 
         Dim rpcookie As RPCookie = Utils.getTokenBySessionID(settings.db, sessionId)
 
@@ -466,7 +466,7 @@ Public Class rpsocket
 
         Dim sessionId = authHeader.Substring("Bearer ".Length).Trim()
 
-        ' 2. Validate the session ID
+        ' Validate the session ID
 
         Dim rpcookie As RPCookie = Utils.getTokenBySessionID(settings.db, sessionId)
 
@@ -501,7 +501,7 @@ Public Class rpsocket
             Return False
         End If
 
-        ' 2. Validate the session ID
+        ' Validate the session ID
         Dim rpcookie As RPCookie = Utils.getTokenBySessionID(settings.db, sessionId)
 
         If rpcookie Is Nothing Then
