@@ -156,7 +156,7 @@ Namespace DordaTro.RemotePlay
             For Each address In source.Split(","c)
                 If Not Utils.IsValidIPAddress(address) Then Continue For
                 Dim stream As New RTPStream(address, settings.axiabind)
-                If mixer.MixerInputs.Count = 0 Then AddHandler stream.DataReceived2, AddressOf Mix
+                If mixer.MixerInputs.Count = 0 Then AddHandler stream.DataReceived, AddressOf Mix
                 mixer.AddMixerInput(stream)
             Next
         End Sub

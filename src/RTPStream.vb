@@ -7,7 +7,7 @@ Public Class RTPStream
     Public buff As BufferedWaveProvider
     Public rtp As NF.MulticastReceiver
     Dim _waveformat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
-    Public Event DataReceived2(ByVal length As Integer)
+    Public Event DataReceived(ByVal length As Integer)
 
     Public Sub New(ByVal source As String, ByVal axiabind As String)
         rtp = New NF.MulticastReceiver(4096)
@@ -30,7 +30,7 @@ Public Class RTPStream
         Dim b As Integer = rpk.Length
 
         buff.AddSamples(rpk, 0, b)
-        RaiseEvent DataReceived2(b)
+        RaiseEvent DataReceived(b)
     End Sub
 
     Public Sub UpdateMcast(ByVal source As String)

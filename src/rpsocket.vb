@@ -247,7 +247,7 @@ Public Class rpsocket
                 mixer.AddMixerInput(stream)
 
                 If i = 0 Then
-                    AddHandler stream.DataReceived2, Sub(length As Integer)
+                    AddHandler stream.DataReceived, Sub(length As Integer)
 
 
                                                          Encode(length)

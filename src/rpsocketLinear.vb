@@ -190,7 +190,7 @@ Public Class rpsocketLinear
             If IsValidIPAddress(ips(i)) = True Then
                 Dim rtpstream As New RemotePlayServer.RTPStream(ips(i), settings.axiabind)
                 mixer.AddMixerInput(rtpstream)
-                If i = 0 Then AddHandler rtpstream.DataReceived2, AddressOf Me.Encode
+                If i = 0 Then AddHandler rtpstream.DataReceived, AddressOf Me.Encode
 
             End If
 
