@@ -25,12 +25,12 @@ Public Class RTPStream
     End Property
 
     Public Sub RecieveRTPBytesMixer(rx As NF.MulticastReceiver, bytes() As Byte)
-        Dim p As NF.RTPPacket = New NF.RTPPacket(bytes)
-        Dim rpk As Byte() = NF.MulticastReceiver.RepackStream(p.Data, 16, 2)
-        Dim b As Integer = rpk.Length
+        Dim packet As NF.RTPPacket = New NF.RTPPacket(bytes)
+        Dim pcm As Byte() = NF.MulticastReceiver.RepackStream(packet.Data, 16, 2)
+        Dim length As Integer = pcm.Length
 
-        buff.AddSamples(rpk, 0, b)
-        RaiseEvent DataReceived(b)
+        buff.AddSamples(pcm, 0, length)
+        RaiseEvent DataReceived(length)
     End Sub
 
     Public Sub UpdateMcast(ByVal source As String)

@@ -200,17 +200,17 @@ Public Class rpsocket
     End Sub
 
     Function GetAddress(source As String) As List(Of String)
-        Dim l As New List(Of String)
+        Dim addresses As New List(Of String)
         Dim sources() As String = If(source, "").Split(",")
 
         For i = 0 To sources.Count - 1
             If Utils.IsValidIPAddress(sources(i)) Then
-                l.Add(sources(i))
+                addresses.Add(sources(i))
 
             End If
         Next
 
-        Return l
+        Return addresses
     End Function
 
     Public Sub UpdateSourceSoundCard(Source As Integer)
@@ -234,15 +234,15 @@ Public Class rpsocket
 
         RemoveSoundCardReceiver()
 
-        Dim l As List(Of String) = GetAddress(source)
+        Dim addresses As List(Of String) = GetAddress(source)
 
         mixer.RemoveAllMixerInputs()
 
-        For i = 0 To l.Count - 1
+        For i = 0 To addresses.Count - 1
 
-            If Utils.IsValidIPAddress(l.Item(i)) Then
+            If Utils.IsValidIPAddress(addresses.Item(i)) Then
 
-                Dim stream As New RTPStream(l.Item(i), settings.axiabind)
+                Dim stream As New RTPStream(addresses.Item(i), settings.axiabind)
 
                 mixer.AddMixerInput(stream)
 
@@ -262,10 +262,10 @@ Public Class rpsocket
     Public Sub RecieveRTPBytes(rx As NF.MulticastReceiver, bytes() As Byte)
 
         Dim rtpPacket As New NF.RTPPacket(bytes)
-        Dim bytes1() As Byte = NF.MulticastReceiver.RepackStream(rtpPacket.Data, 16, 2)
-        Dim length As Integer = bytes1.Length
+        Dim pcm() As Byte = NF.MulticastReceiver.RepackStream(rtpPacket.Data, 16, 2)
+        Dim length As Integer = pcm.Length
 
-        buffer.AddSamples(bytes1, 0, length)
+        buffer.AddSamples(pcm, 0, length)
         Encode(length)
 
     End Sub
@@ -641,8 +641,8 @@ Public Class rpsocket
         End Try
     End Sub
 
-    Private Sub SendError(v As String)
-        Context.WebSocket.Send(v)
+    Private Sub SendError(message As String)
+        Context.WebSocket.Send(message)
     End Sub
 
 

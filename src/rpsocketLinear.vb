@@ -144,14 +144,14 @@ Public Class rpsocketLinear
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetAddress(ByVal source As String) As List(Of String)
-        Dim l As New List(Of String)
-        Dim s As String() = If(source, "").Split(",")
-        For i As Integer = 0 To s.Count - 1
-            If IsValidIPAddress(s(i)) = True Then
-                l.Add(s(i))
+        Dim addresses As New List(Of String)
+        Dim sources As String() = If(source, "").Split(",")
+        For i As Integer = 0 To sources.Count - 1
+            If IsValidIPAddress(sources(i)) = True Then
+                addresses.Add(sources(i))
             End If
         Next
-        Return l
+        Return addresses
 
     End Function
 
@@ -200,12 +200,12 @@ Public Class rpsocketLinear
     End Sub
 
     Public Sub RecieveRTPBytes(rx As MulticastReceiver, bytes() As Byte)
-        Dim p As RTPPacket = New RTPPacket(bytes)
-        Dim rpk As Byte() = MulticastReceiver.RepackStream(p.Data, 16, 2)
-        Dim b As Integer = rpk.Length
+        Dim packet As RTPPacket = New RTPPacket(bytes)
+        Dim pcm As Byte() = MulticastReceiver.RepackStream(packet.Data, 16, 2)
+        Dim length As Integer = pcm.Length
 
-        buffer.AddSamples(rpk, 0, b)
-        Encode(b)
+        buffer.AddSamples(pcm, 0, length)
+        Encode(length)
     End Sub
 
     ''' <summary>
@@ -341,19 +341,19 @@ Public Class rpsocketLinear
 
         Dim jsonObj As JObject = JsonConvert.DeserializeObject(e.Data)
 
-        For Each _item As JProperty In jsonObj.Properties()
-            Dim propertyname As String = _item.Name
-            Dim propertyvalue = _item.Value
+        For Each prop As JProperty In jsonObj.Properties()
+            Dim propertyname As String = prop.Name
+            Dim propertyvalue = prop.Value
             Select Case propertyname.ToLower()
                 Case "encodingrate"
-                    updateEncodingRate(_item.Value)
+                    updateEncodingRate(prop.Value)
                 Case "rtpsource"
                     RemoveSoundCardReciever()
 
-                    UpdateSourceMcast(_item.Value)
+                    UpdateSourceMcast(prop.Value)
                 Case "soundcardsource"
                     RemoveMcastReciever()
-                    UpdateSourceSoundCard(_item.Value)
+                    UpdateSourceSoundCard(prop.Value)
 
             End Select
         Next

@@ -19,13 +19,13 @@ Public Class websocket
         Me.port = port
 
         Try
-            Dim c = Utils.TryLoadCert(settings)
+            Dim cert = Utils.TryLoadCert(settings)
 
             ' TLS is turned on only when a certificate actually loaded, so usessl without a
             ' usable certificate gives a plain, non-TLS server.
-            server = New WebSocketServer(System.Net.IPAddress.Any, port, If(c IsNot Nothing, usessl, False))
-            If server.IsSecure And c IsNot Nothing Then
-                server.SslConfiguration.ServerCertificate = c
+            server = New WebSocketServer(System.Net.IPAddress.Any, port, If(cert IsNot Nothing, usessl, False))
+            If server.IsSecure And cert IsNot Nothing Then
+                server.SslConfiguration.ServerCertificate = cert
             End If
 
             ' The factory runs once per incoming connection, so each client gets its own
