@@ -163,7 +163,7 @@ Public Class rpsocket
     End Sub
     Public Sub UpdateSourceMcast(Source As String, lock As Boolean)
 
-        If lock = "true" Then 'Only Administrators can take over locked
+        If lock Then 'Only Administrators can take over locked
 
             If user IsNot Nothing AndAlso user.isAdmin Then
 
@@ -579,8 +579,7 @@ Public Class rpsocket
 
     Protected Overrides Sub OnMessage(e As WebSocketSharp.MessageEventArgs)
         Try
-            Dim jsonData = JsonConvert.DeserializeObject(e.Data)
-            Dim message = DirectCast(jsonData, JObject)
+            Dim message = DirectCast(JsonConvert.DeserializeObject(e.Data), JObject)
 
             Dim msg_source As String
             Dim msg_audiotype As Integer

@@ -66,11 +66,8 @@ Public Class rpsocketLinear
         Try
 
             Dim data As Byte()
-            Dim asyncLength As Integer
 
-            asyncLength = length
-
-            ReDim data(asyncLength - 1)
+            ReDim data(length - 1)
             mixer.ToWaveProvider16().Read(data, 0, length)
 
             If MyBase.Context Is Nothing = False Then MyBase.Context.WebSocket.Send(data)
@@ -147,7 +144,7 @@ Public Class rpsocketLinear
         Dim addresses As New List(Of String)
         Dim sources As String() = If(source, "").Split(",")
         For i As Integer = 0 To sources.Count - 1
-            If IsValidIPAddress(sources(i)) = True Then
+            If IsValidIPAddress(sources(i)) Then
                 addresses.Add(sources(i))
             End If
         Next
@@ -343,7 +340,6 @@ Public Class rpsocketLinear
 
         For Each prop As JProperty In jsonObj.Properties()
             Dim propertyname As String = prop.Name
-            Dim propertyvalue = prop.Value
             Select Case propertyname.ToLower()
                 Case "encodingrate"
                     updateEncodingRate(prop.Value)
