@@ -125,8 +125,6 @@ Public Class rpsocketLinear
     ''' <param name="Source">The IP of the mulitcast address</param>
     ''' <remarks>The source can contain multiple addresses separated by commas</remarks>
     Public Sub UpdateSourceMcast(ByVal Source As String)
-        Dim ips As List(Of String) = GetAddress(Source)
-
         RemoveMcastReciever()
 
         currentsource = Source
