@@ -7,7 +7,7 @@ Public Class RTPStream
     Public buff As BufferedWaveProvider
     Public rtp As NF.MulticastReceiver
     Dim _waveformat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
-    Public Event DataReceived2(ByVal length As Integer)
+    Public Event DataReceived(ByVal length As Integer)
 
     Public Sub New(ByVal source As String, ByVal axiabind As String)
         rtp = New NF.MulticastReceiver(4096)
@@ -25,12 +25,12 @@ Public Class RTPStream
     End Property
 
     Public Sub RecieveRTPBytesMixer(rx As NF.MulticastReceiver, bytes() As Byte)
-        Dim p As NF.RTPPacket = New NF.RTPPacket(bytes)
-        Dim rpk As Byte() = NF.MulticastReceiver.RepackStream(p.Data, 16, 2)
-        Dim b As Integer = rpk.Length
+        Dim packet As NF.RTPPacket = New NF.RTPPacket(bytes)
+        Dim pcm As Byte() = NF.MulticastReceiver.RepackStream(packet.Data, 16, 2)
+        Dim length As Integer = pcm.Length
 
-        buff.AddSamples(rpk, 0, b)
-        RaiseEvent DataReceived2(b)
+        buff.AddSamples(pcm, 0, length)
+        RaiseEvent DataReceived(length)
     End Sub
 
     Public Sub UpdateMcast(ByVal source As String)
