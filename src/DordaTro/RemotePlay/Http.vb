@@ -41,7 +41,7 @@ Namespace DordaTro.RemotePlay
         Public settings As RemoteServerSettings
         Public advd As LivewireAdvertismentClient
         'this is a list of ecs devices that are connected
-        Public RPProList As List(Of DVCProTCP.TCP_Client) 'list of devices
+        Public RPProList As List(Of CCUtilities.TCP_Client) 'list of devices
         Public site As String
         Public debug As String
         Public Event RestartServices As RestartServicesEventHandler
@@ -64,7 +64,7 @@ Namespace DordaTro.RemotePlay
         Public Event requestDeviceUpdate As requestDeviceUpdateEventHandler
         Public Event requestDeviceDownload As requestDeviceDownloadEventHandler
         Public Event SendEmail As EventHandler(Of TaskStatusChangedEventArgs)
-        Sub New(ByRef rp_pro_clients As List(Of DVCProTCP.TCP_Client), site As String, ByVal db As LiteDB.LiteDatabase, ByVal settings As RemoteServerSettings, ByRef ws As websocket, ByRef terminals As Dictionary(Of String, AxiaDeviceManagementPattern), ByVal useSSL As Boolean, Optional cert As X509Certificate2 = Nothing)
+        Sub New(ByRef rp_pro_clients As List(Of CCUtilities.TCP_Client), site As String, ByVal db As LiteDB.LiteDatabase, ByVal settings As RemoteServerSettings, ByRef ws As websocket, ByRef terminals As Dictionary(Of String, AxiaDeviceManagementPattern), ByVal useSSL As Boolean, Optional cert As X509Certificate2 = Nothing)
             Me.settings = settings
             Me.site = site
             Me.RPProList = rp_pro_clients
