@@ -9,7 +9,7 @@ Public Class CMsgPacket
         ' same bytes (Encoding.Default is UTF-8 under Mono).
         Friend Shared ReadOnly Latin1 As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
         Private Shared ReadOnly SPECIALTAG1 As String = Latin1.GetString(New Byte() {255, 255, 255, 255})
-        Private Shared ReadOnly SPECIALTAG2 As String = Latin1.GetString(New Byte() {255, 255, 255, 254})
+        Friend Shared ReadOnly SPECIALTAG2 As String = Latin1.GetString(New Byte() {255, 255, 255, 254})
 
         Public ReadOnly Values As New Dictionary(Of String, Object)
     Public TypePrefix() As String = {"n", "d", "s", "bv", "wv", "dv", "m", "b", "w", "q"}
@@ -210,7 +210,6 @@ Public Class CMsgPacket
 
         Public Sub AddTags(ByVal values As Object(,))
             For i As Integer = 0 To values.GetLength(0) - 1
-                Dim tag As Object = values(i, 0)
                 Me.AddTag(Convert.ToString(values(i, 0)), values(i, 1))
             Next
         End Sub
