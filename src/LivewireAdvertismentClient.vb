@@ -73,7 +73,7 @@ Public Class LivewireAdvertismentClient
 
             ' Join the multicast group
             Dim multicastOption As MulticastOption
-            multicastOption = New MulticastOption(IPAddress.Parse("239.192.255.3"), LocalIP)
+            multicastOption = New MulticastOption(DefaultMulticastGroup, LocalIP)
             mcastSocket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, multicastOption)
             advdv_version = 1
         Catch e As Exception
@@ -704,7 +704,7 @@ Public Class LivewireAdvertismentClient
         readMsg.Values.Add("PVER", Convert.ToUInt16(3))
         NestMsg.Values.Add("READ", readMsg)
         ' The READ is nested in a NEST message and sent to the multicast group on port 4001.
-        SendMsg(NestMsg, New System.Net.IPEndPoint(IPAddress.Parse("239.192.255.3"), 4001))
+        SendMsg(NestMsg, New System.Net.IPEndPoint(DefaultMulticastGroup, 4001))
 
 
     End Sub
@@ -723,7 +723,7 @@ Public Class LivewireAdvertismentClient
         'MARK: - Busy offset
         Dim busyValueBytes() As Byte = {allocatedAddressBytes(1), allocatedAddressBytes(0), portBytes(0), portBytes(1), allocatedAddressBytes(3), allocatedAddressBytes(2), 2, 0}
         Dim busyValue As Int64 = BitConverter.ToInt64(busyValueBytes, 0)
-        inner.Values.Add("PSID", CInt(psid))
+        inner.Values.Add("PSID", psid)
         inner.Values.Add("BUSY", busyValue)
 
         NestMsg.Values.Add("S001", inner)
@@ -751,11 +751,11 @@ Public Class LivewireAdvertismentClient
         Dim subAddressBytes() As Byte = {allocatedAddressBytes(1), allocatedAddressBytes(0), portBytes(0), portBytes(1), allocatedAddressBytes(3), allocatedAddressBytes(2), 2, 0}
         Dim subAddress As Int64 = BitConverter.ToInt64(subAddressBytes, 0)
 
-        inner.Values.Add("PSID", CInt(psid))
+        inner.Values.Add("PSID", psid)
         inner.Values.Add("BUSY", busyValue)
 
         NestMsg.Values.Add("S001", inner)
-        NestMsg.Values.Add(CMsgPacket.Latin1.GetString(New Byte() {&HFF, &HFF, &HFF, &HFE}), subAddress)
+        NestMsg.Values.Add(CMsgPacket.SPECIALTAG2, subAddress)
 
 
         SendMsg(NestMsg, New System.Net.IPEndPoint(nodeAddress, 4000))
