@@ -122,8 +122,7 @@ Public Class LivewireAdvertismentClient
     ''' </summary>
     Public Sub Raisefullad(client As LivewireAdvertismentClient)
 
-        Dim sargs As New StartEventArgs
-        RaiseEvent FullAdvertismentRequestReceived(client, sargs)
+        RaiseEvent FullAdvertismentRequestReceived(client, New StartEventArgs)
     End Sub
     Private Sub ReceiveMulticastCallback(ByVal ar As IAsyncResult)
 
@@ -179,8 +178,7 @@ Public Class LivewireAdvertismentClient
                                     Dim val As Int16 = Convert.ToInt16(bADVD)
                                     If val = 1 Then
                                         'This is a full advert request
-                                        Dim sargs As New StartEventArgs
-                                        RaiseEvent FullAdvertismentRequestReceived(Me, sargs)
+                                        RaiseEvent FullAdvertismentRequestReceived(Me, New StartEventArgs)
                                     End If
                                 End If
 
@@ -267,8 +265,7 @@ Public Class LivewireAdvertismentClient
                                     Dim val As Int16 = Convert.ToInt16(bADVD)
                                     If val = 1 Then
                                         'This is a full advert request
-                                        Dim sargs As New StartEventArgs
-                                        RaiseEvent FullAdvertismentRequestReceived(Me, sargs)
+                                        RaiseEvent FullAdvertismentRequestReceived(Me, New StartEventArgs)
                                     End If
                                 End If
 
@@ -375,12 +372,12 @@ Public Class LivewireAdvertismentClient
                 ' cached nor counted again.
                 For Each entry In cMsg.Values
                     If entry.Key.StartsWith("mS") Then
-                        Dim mSouce As CMsgPacket = DirectCast(entry.Value, CMsgPacket)
-                        Dim wPSID As Integer = Convert.ToInt32(mSouce.Values("dPSID"))
-                        Dim dfsid As System.Net.IPAddress = Common.GetIp(Convert.ToInt32(mSouce.Values("dFSID")))
+                        Dim mSourceMsg As CMsgPacket = DirectCast(entry.Value, CMsgPacket)
+                        Dim dPSID As Integer = Convert.ToInt32(mSourceMsg.Values("dPSID"))
+                        Dim dfsid As System.Net.IPAddress = Common.GetIp(Convert.ToInt32(mSourceMsg.Values("dFSID")))
                         If Not term.CachedSourceMessages.ContainsKey(dfsid) Then
                             term.ProcessCount += 1
-                            term.CachedSourceMessages.Add(dfsid, mSouce)
+                            term.CachedSourceMessages.Add(dfsid, mSourceMsg)
                             term.CachedSourceMessagesChanged = DateTime.UtcNow
                         End If
 
@@ -491,10 +488,10 @@ Public Class LivewireAdvertismentClient
                         Dim mSourceMsg As CMsgPacket = DirectCast(entry.Value, CMsgPacket)
 
                         Dim source As LivewireSource = Nothing
-                        Dim wPSID As IPAddress = Common.ToLivewireAddress(Convert.ToInt32(mSourceMsg.Values("dPSID")))
+                        Dim sourceAddress As IPAddress = Common.ToLivewireAddress(Convert.ToInt32(mSourceMsg.Values("dPSID")))
                         ' Sources are looked up by the address Common.ToLivewireAddress gives for
                         ' dPSID. Entries for unknown terminals or sources are ignored.
-                        If term.Sources.TryGetValue(wPSID, source) Then
+                        If term.Sources.TryGetValue(sourceAddress, source) Then
                             Dim qBUSY As Int64 = Convert.ToInt64(mSourceMsg.Values("qBUSY"))
 
                             ' SAChanged fires on the first allocation report for a source or
@@ -602,12 +599,12 @@ Public Class LivewireAdvertismentClient
         Array.Reverse(bytes)
 
 
-        Dim msb As UInt16 = BitConverter.ToUInt16(bytes, 0)
+        Dim hardwareId As UInt16 = BitConverter.ToUInt16(bytes, 0)
 
         ' This reads _Terminals without taking _TerminalsSync; the call from
         ' ProcessSACAdvertisment already holds it. When no terminal has that id, the dotted
         ' address is returned instead.
-        Dim terminal As LivewireTerminal = _Terminals.Values.FirstOrDefault(Function(p) p.HardwareId = msb)
+        Dim terminal As LivewireTerminal = _Terminals.Values.FirstOrDefault(Function(p) p.HardwareId = hardwareId)
 
 
         If terminal Is Nothing Then
