@@ -134,11 +134,11 @@ Public Class LivewireTerminal
                            ByVal sourceAddress As Net.IPAddress, ByVal backfeedAddress As Net.IPAddress,
                            ByVal format As LivewireSource.encodeFormat, _
                            ByRef locklist As Dictionary(Of System.Net.IPAddress, String),
-                           ByVal iPortGroup As Integer)
+                           ByVal portGroup As Integer)
 
 
         Dim src As New LivewireSource(Me, _AdvertismentVersion, sourceName, fast, sourceAddress, backfeedAddress,
-                                      Sources.Count + 1, format, iPortGroup)
+                                      Sources.Count + 1, format, portGroup)
 
         Sources.Add(sourceAddress, src)
 
@@ -184,7 +184,7 @@ Enum encodeFormat
 Public Sub New(ByVal term As LivewireTerminal, ByVal version As Integer, ByVal name As String, ByVal fast As Byte, _
     ByVal sourceaddress As System.Net.IPAddress,
     ByVal backfeedaddress As System.Net.IPAddress,
-   ByVal count As Integer, ByVal encode As encodeFormat, ByVal int As Integer, Optional ByVal group As String = "")
+   ByVal count As Integer, ByVal encode As encodeFormat, ByVal portGroup As Integer, Optional ByVal group As String = "")
     Me.version = version
     Me.name = name
     Me.fast = fast
@@ -192,7 +192,6 @@ Public Sub New(ByVal term As LivewireTerminal, ByVal version As Integer, ByVal n
     backfeed = backfeedaddress
     Terminal = term
     Me.Group = group
-    Me.locked = locked
 End Sub
 Public Sub Update(ByVal advertismentVer As Integer, ByVal sourceName As String, _
     ByVal fast As Byte, ByVal sourceAddress As System.Net.IPAddress, _
