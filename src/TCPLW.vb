@@ -46,10 +46,10 @@ Public Class TcpLW
         ' must stay in step with it.
         xml = New XmlDocument
         Dim root As XmlNode = xml.CreateElement("configuration")
-        Dim global1 As XmlNode = xml.CreateElement("global")
-        Dim global1_att As XmlAttribute = xml.CreateAttribute("description")
-        global1_att.Value = "Global Parameters"
-        global1.Attributes.Append(global1_att)
+        Dim globalParameters As XmlNode = xml.CreateElement("global")
+        Dim globalParameters_att As XmlAttribute = xml.CreateAttribute("description")
+        globalParameters_att.Value = "Global Parameters"
+        globalParameters.Attributes.Append(globalParameters_att)
         Dim audioSources As XmlNode = xml.CreateElement("audioSources")
         Dim audioSources_att As XmlAttribute = xml.CreateAttribute("description")
         audioSources_att.Value = "Audio Sources"
@@ -58,7 +58,7 @@ Public Class TcpLW
         Dim audioDestinations_att As XmlAttribute = xml.CreateAttribute("description")
         audioDestinations_att.Value = "Audio Destinations"
         audiodestinations.Attributes.Append(audioDestinations_att)
-        root.AppendChild(global1)
+        root.AppendChild(globalParameters)
         root.AppendChild(audioSources)
         root.AppendChild(audiodestinations)
         root.AppendChild(xml.CreateElement("cfgGpo"))
@@ -129,17 +129,17 @@ Public Class TcpLW
                     BuildXML()
                     Dim settings As XmlWriterSettings = New XmlWriterSettings()
                     settings.Indent = True
-                    Dim datetime1 As Date = Date.Now
+                    Dim backupTime As Date = Date.Now
                     Dim format As String = "yyyy-M-dd_HH-mm"
                     ' The name looks like "<date>_HH-mm [devn] ip.xml". The month has no leading
                     ' zero, and the time stops at minutes. Two backups of one device within the
                     ' same minute get the same name, and the later one replaces the file.
-                    Dim writer As XmlWriter = XmlWriter.Create(directory + "\" + datetime1.ToString(format) + " [" + devn + "] " + ip + ".xml", settings)
+                    Dim writer As XmlWriter = XmlWriter.Create(directory + "\" + backupTime.ToString(format) + " [" + devn + "] " + ip + ".xml", settings)
                     xml.Save(writer)
                     writer.Close()
                     ' Only the file name is passed, not the directory. The event is Shared, so
                     ' handlers hear it from every instance.
-                    RaiseEvent FileUpdate(datetime1.ToString(format) + " [" + devn + "] " + ip + ".xml", hwid)
+                    RaiseEvent FileUpdate(backupTime.ToString(format) + " [" + devn + "] " + ip + ".xml", hwid)
                     disconnect()
                 End If
                 SetupRecieveCallback(lwc)
