@@ -66,8 +66,8 @@ Public Class DeviceTcp
             ' Create the callback only once.
             Dim myCallBack As New AsyncCallback(AddressOf OnConnect)
             clientSocket.BeginConnect(ipAddress, 93, myCallBack, _connectmode)
-        Catch x As Exception
-            RaiseEvent RaiseLogEntry(ip & " TcpAsyncvb - Connect() Failed - " & x.ToString)
+        Catch ex As Exception
+            RaiseEvent RaiseLogEntry(ip & " TcpAsyncvb - Connect() Failed - " & ex.ToString)
             Return False
         End Try
         ' True only means the attempt started; the outcome comes through Connected or
@@ -78,9 +78,9 @@ Public Class DeviceTcp
     Public Sub SendMessage(ByVal msg As String)
         Try
 
-            Dim strData As Byte() = Encoding.UTF8.GetBytes(msg)
+            Dim bytes As Byte() = Encoding.UTF8.GetBytes(msg)
             RaiseEvent RaiseLogEntry(ip & " TX - " & msg)
-            clientSocket.BeginSend(strData, 0, strData.Length, SocketFlags.None, New AsyncCallback(AddressOf OnSend), Nothing)
+            clientSocket.BeginSend(bytes, 0, bytes.Length, SocketFlags.None, New AsyncCallback(AddressOf OnSend), Nothing)
 
         Catch ex As Exception
             RaiseEvent RaiseLogEntry(ip & " SendMessage() Failed - " & ex.ToString)
@@ -93,11 +93,11 @@ Public Class DeviceTcp
 
         Try
 
-            Dim x As Integer = dc.sock.EndReceive(ar)
-            If x > 0 Then
+            Dim bytesReceived As Integer = dc.sock.EndReceive(ar)
+            If bytesReceived > 0 Then
                 ' Each receive is decoded on its own, and the whole chunk, not one line, is passed
                 ' on as the version text.
-                Dim msg As String = Encoding.ASCII.GetString(byteData, 0, x)
+                Dim msg As String = Encoding.ASCII.GetString(byteData, 0, bytesReceived)
                 RaiseEvent RaiseLogEntry(ip & " RX - " & msg)
                 If msg.Contains("VER") Then
                     RaiseEvent HwidUpdate(msg, hwid, ip)
