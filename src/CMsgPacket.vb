@@ -34,20 +34,20 @@ Public Class CMsgPacket
         Protected Sub New(ByVal bin As BinaryReader)
             Id = ReadHeader(bin)
             For i As Integer = 0 To ReadInt16(bin) - 1
-            Dim h As String = ReadHeader(bin)
+            Dim key As String = ReadHeader(bin)
             Dim type As DataTypes = bin.ReadByte()
             If type < TypePrefix.Length Then
-                h = String.Format("{0}{1}", TypePrefix(type), h)
+                key = String.Format("{0}{1}", TypePrefix(type), key)
             Else
-                h = String.Format("{0}{1}", "?", h)
+                key = String.Format("{0}{1}", "?", key)
             End If
             bin.BaseStream.Position -= 1
             If type = DataTypes.NestMessage Then
                 Dim l As UInt16 = Convert.ToUInt16(ReadValue(bin))
                 Dim msg As CMsgPacket = CMsgPacket.GetCMsg(bin.ReadBytes(l))
-                Values.Add(h, msg)
+                Values.Add(key, msg)
             Else
-                Values.Add(h, ReadValue(bin))
+                Values.Add(key, ReadValue(bin))
         End If
             Next
         End Sub
@@ -184,7 +184,7 @@ Public Class CMsgPacket
 
         Public Sub AddTag(ByVal tag As String, ByVal value As Object)
             Dim prefix As String = tag.Substring(0, tag.Length - 4)
-            Dim hashtag As String = tag.Substring(prefix.Length, tag.Length - prefix.Length)
+            Dim key As String = tag.Substring(prefix.Length, tag.Length - prefix.Length)
             Select Case prefix
                 Case "b" ' Byte
                     value = Convert.ToByte(value)
@@ -205,7 +205,7 @@ Public Class CMsgPacket
                 Case Else
                     Throw New NotSupportedException(String.Format("No data type prefix on tag '{0}'", tag))
             End Select
-            Me.Values.Add(hashtag, value)
+            Me.Values.Add(key, value)
         End Sub
 
         Public Sub AddTags(ByVal values As Object(,))
