@@ -73,7 +73,7 @@ Public Class LivewireAdvertismentClient
 
             ' Join the multicast group
             Dim multicastOption As MulticastOption
-            multicastOption = New MulticastOption(IPAddress.Parse("239.192.255.3"), LocalIP)
+            multicastOption = New MulticastOption(DefaultMulticastGroup, LocalIP)
             mcastSocket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, multicastOption)
             advdv_version = 1
         Catch e As Exception
@@ -122,8 +122,7 @@ Public Class LivewireAdvertismentClient
     ''' </summary>
     Public Sub Raisefullad(client As LivewireAdvertismentClient)
 
-        Dim sargs As New StartEventArgs
-        RaiseEvent FullAdvertismentRequestReceived(client, sargs)
+        RaiseEvent FullAdvertismentRequestReceived(client, New StartEventArgs)
     End Sub
     Private Sub ReceiveMulticastCallback(ByVal ar As IAsyncResult)
 
@@ -179,8 +178,7 @@ Public Class LivewireAdvertismentClient
                                     Dim val As Int16 = Convert.ToInt16(bADVD)
                                     If val = 1 Then
                                         'This is a full advert request
-                                        Dim sargs As New StartEventArgs
-                                        RaiseEvent FullAdvertismentRequestReceived(Me, sargs)
+                                        RaiseEvent FullAdvertismentRequestReceived(Me, New StartEventArgs)
                                     End If
                                 End If
 
@@ -267,8 +265,7 @@ Public Class LivewireAdvertismentClient
                                     Dim val As Int16 = Convert.ToInt16(bADVD)
                                     If val = 1 Then
                                         'This is a full advert request
-                                        Dim sargs As New StartEventArgs
-                                        RaiseEvent FullAdvertismentRequestReceived(Me, sargs)
+                                        RaiseEvent FullAdvertismentRequestReceived(Me, New StartEventArgs)
                                     End If
                                 End If
 
@@ -375,12 +372,12 @@ Public Class LivewireAdvertismentClient
                 ' cached nor counted again.
                 For Each entry In cMsg.Values
                     If entry.Key.StartsWith("mS") Then
-                        Dim mSouce As CMsgPacket = DirectCast(entry.Value, CMsgPacket)
-                        Dim wPSID As Integer = Convert.ToInt32(mSouce.Values("dPSID"))
-                        Dim dfsid As System.Net.IPAddress = Common.GetIp(Convert.ToInt32(mSouce.Values("dFSID")))
+                        Dim mSourceMsg As CMsgPacket = DirectCast(entry.Value, CMsgPacket)
+                        Dim dPSID As Integer = Convert.ToInt32(mSourceMsg.Values("dPSID"))
+                        Dim dfsid As System.Net.IPAddress = Common.GetIp(Convert.ToInt32(mSourceMsg.Values("dFSID")))
                         If Not term.CachedSourceMessages.ContainsKey(dfsid) Then
                             term.ProcessCount += 1
-                            term.CachedSourceMessages.Add(dfsid, mSouce)
+                            term.CachedSourceMessages.Add(dfsid, mSourceMsg)
                             term.CachedSourceMessagesChanged = DateTime.UtcNow
                         End If
 
@@ -491,10 +488,10 @@ Public Class LivewireAdvertismentClient
                         Dim mSourceMsg As CMsgPacket = DirectCast(entry.Value, CMsgPacket)
 
                         Dim source As LivewireSource = Nothing
-                        Dim wPSID As IPAddress = Common.ToLivewireAddress(Convert.ToInt32(mSourceMsg.Values("dPSID")))
+                        Dim sourceAddress As IPAddress = Common.ToLivewireAddress(Convert.ToInt32(mSourceMsg.Values("dPSID")))
                         ' Sources are looked up by the address Common.ToLivewireAddress gives for
                         ' dPSID. Entries for unknown terminals or sources are ignored.
-                        If term.Sources.TryGetValue(wPSID, source) Then
+                        If term.Sources.TryGetValue(sourceAddress, source) Then
                             Dim qBUSY As Int64 = Convert.ToInt64(mSourceMsg.Values("qBUSY"))
 
                             ' SAChanged fires on the first allocation report for a source or
@@ -602,12 +599,12 @@ Public Class LivewireAdvertismentClient
         Array.Reverse(bytes)
 
 
-        Dim msb As UInt16 = BitConverter.ToUInt16(bytes, 0)
+        Dim hardwareId As UInt16 = BitConverter.ToUInt16(bytes, 0)
 
         ' This reads _Terminals without taking _TerminalsSync; the call from
         ' ProcessSACAdvertisment already holds it. When no terminal has that id, the dotted
         ' address is returned instead.
-        Dim terminal As LivewireTerminal = _Terminals.Values.FirstOrDefault(Function(p) p.HardwareId = msb)
+        Dim terminal As LivewireTerminal = _Terminals.Values.FirstOrDefault(Function(p) p.HardwareId = hardwareId)
 
 
         If terminal Is Nothing Then
@@ -704,7 +701,7 @@ Public Class LivewireAdvertismentClient
         readMsg.Values.Add("PVER", Convert.ToUInt16(3))
         NestMsg.Values.Add("READ", readMsg)
         ' The READ is nested in a NEST message and sent to the multicast group on port 4001.
-        SendMsg(NestMsg, New System.Net.IPEndPoint(IPAddress.Parse("239.192.255.3"), 4001))
+        SendMsg(NestMsg, New System.Net.IPEndPoint(DefaultMulticastGroup, 4001))
 
 
     End Sub
@@ -723,7 +720,7 @@ Public Class LivewireAdvertismentClient
         'MARK: - Busy offset
         Dim busyValueBytes() As Byte = {allocatedAddressBytes(1), allocatedAddressBytes(0), portBytes(0), portBytes(1), allocatedAddressBytes(3), allocatedAddressBytes(2), 2, 0}
         Dim busyValue As Int64 = BitConverter.ToInt64(busyValueBytes, 0)
-        inner.Values.Add("PSID", CInt(psid))
+        inner.Values.Add("PSID", psid)
         inner.Values.Add("BUSY", busyValue)
 
         NestMsg.Values.Add("S001", inner)
@@ -751,11 +748,11 @@ Public Class LivewireAdvertismentClient
         Dim subAddressBytes() As Byte = {allocatedAddressBytes(1), allocatedAddressBytes(0), portBytes(0), portBytes(1), allocatedAddressBytes(3), allocatedAddressBytes(2), 2, 0}
         Dim subAddress As Int64 = BitConverter.ToInt64(subAddressBytes, 0)
 
-        inner.Values.Add("PSID", CInt(psid))
+        inner.Values.Add("PSID", psid)
         inner.Values.Add("BUSY", busyValue)
 
         NestMsg.Values.Add("S001", inner)
-        NestMsg.Values.Add(CMsgPacket.Latin1.GetString(New Byte() {&HFF, &HFF, &HFF, &HFE}), subAddress)
+        NestMsg.Values.Add(CMsgPacket.SPECIALTAG2, subAddress)
 
 
         SendMsg(NestMsg, New System.Net.IPEndPoint(nodeAddress, 4000))
