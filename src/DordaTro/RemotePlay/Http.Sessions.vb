@@ -52,7 +52,6 @@ Partial Public Class Http
         Dim password As String = ""
         Dim domain As String = ""
         Dim expiryDate As Date = Date.UtcNow.AddDays(1)
-        Dim selectorGuid = ""
         Dim saveAdGroupName As String = ""
 
 
@@ -77,8 +76,8 @@ Partial Public Class Http
             Dim col = db.GetCollection(Of rpuser)("users")
             col.EnsureIndex(Function(x) x.Username)
 
-            Dim extendeduserlow = username.ToLower
-            Dim res = col.Find(Function(x) x.Username.ToLower.Equals(extendeduserlow), 0, Integer.MaxValue)
+            Dim lowerUsername = username.ToLower
+            Dim res = col.Find(Function(x) x.Username.ToLower.Equals(lowerUsername), 0, Integer.MaxValue)
 
             logger.Info($"User lookup results count: {res.Count}")
 
@@ -87,12 +86,11 @@ Partial Public Class Http
                 rpuser = res.FirstOrDefault()
                 logger.Info($"User found: {rpuser.Username}")
 
-                Dim extendedPassword As String = password
                 Dim errorString As String
                 If rpuser.adUser = True Then
                     logger.Info($"Attempting AD authentication for AD user: {rpuser.Username}")
 
-                    errorString = AuthenticateUser(domain, rpuser.Username, extendedPassword)
+                    errorString = AuthenticateUser(domain, rpuser.Username, password)
                     If errorString = "" Then
                         loggedin = True
                         logger.Info("AD authentication successful")
@@ -102,7 +100,7 @@ Partial Public Class Http
 
                             Dim dbpass As String
                             dbpass = PasswordHash.Decode(rpuser.Password)
-                            If String.Equals(extendedPassword, dbpass, StringComparison.Ordinal) Then
+                            If String.Equals(password, dbpass, StringComparison.Ordinal) Then
                                 loggedin = True
                                 logger.Info("Password fallback successful")
                             Else
@@ -120,7 +118,7 @@ Partial Public Class Http
 
                     Dim dbpass As String
                     dbpass = PasswordHash.Decode(rpuser.Password)
-                    If String.Equals(extendedPassword, dbpass, StringComparison.Ordinal) Then
+                    If String.Equals(password, dbpass, StringComparison.Ordinal) Then
                         loggedin = True
                         logger.Info("Password matched successfully")
                     Else
@@ -132,29 +130,29 @@ Partial Public Class Http
             Else
                 logger.Info("User not found in DB, attempting AD Group lookup")
 
-                Dim retlist = AuthenticateAdGroup(domain, username, password)
-                If Not retlist Is Nothing Then
-                    Dim groupresults As List(Of String) = GetADGroups(retlist)
+                Dim userSearcher = AuthenticateAdGroup(domain, username, password)
+                If Not userSearcher Is Nothing Then
+                    Dim groupresults As List(Of String) = GetADGroups(userSearcher)
                     logger.Info($"AD group list retrieved. Group count: {groupresults.Count}")
                     col = db.GetCollection(Of rpuser)("users")
                     col.EnsureIndex(Function(x) x.Username)
                     res = col.Find(Function(x) x.adGroup = True, 0, Integer.MaxValue)
 
-                    For [cint] As Integer = 0 To res.Count - 1
-                        If groupresults.Contains(res([cint]).Username) = True Then
+                    For i As Integer = 0 To res.Count - 1
+                        If groupresults.Contains(res(i).Username) = True Then
                             loggedin = True
-                            logger.Info($"User matched to AD group: {res([cint]).Username}")
+                            logger.Info($"User matched to AD group: {res(i).Username}")
                             If rpuser Is Nothing Then
                                 rpuser = New rpuser
                             End If
-                            rpuser.isAdmin = res([cint]).isAdmin
-                            rpuser.localSources = res([cint]).localSources
-                            rpuser.presets = res([cint]).presets
+                            rpuser.isAdmin = res(i).isAdmin
+                            rpuser.localSources = res(i).localSources
+                            rpuser.presets = res(i).presets
                             rpuser.Username = username
-                            rpuser.adGroup = res([cint]).adGroup
-                            rpuser.adUser = res([cint]).adUser
-                            rpuser._guid = res([cint])._guid
-                            saveAdGroupName = res([cint]).Username
+                            rpuser.adGroup = res(i).adGroup
+                            rpuser.adUser = res(i).adUser
+                            rpuser._guid = res(i)._guid
+                            saveAdGroupName = res(i).Username
                             Exit For
                         End If
                     Next
@@ -177,10 +175,9 @@ Partial Public Class Http
             ' Calculate the sessionid and expirey date 
 
             Dim sessionID As String = Guid.NewGuid().ToString
-            Dim selectorToken As String
-            Dim selctorToken As String = Guid.NewGuid().ToString
-            Dim encyptedSessionID As String = PasswordHash.Encode(sessionID)
-            Dim encyptedSelectorID As String = PasswordHash.Encode(selctorToken)
+            Dim selectorToken As String = Guid.NewGuid().ToString
+            Dim encryptedSessionID As String = PasswordHash.Encode(sessionID)
+            Dim encryptedSelectorID As String = PasswordHash.Encode(selectorToken)
 
             Dim col = db.GetCollection(Of RPCookie)("cookies")
             col.EnsureIndex(Function(x) x.Username)
@@ -188,8 +185,8 @@ Partial Public Class Http
             Dim res = col.Find(Function(x) x.Username.Equals(username) AndAlso x.IsExpired = False, 0, Integer.MaxValue).ToList
             logger.Info($"Found existing cookies: {res.Count}")
             If res IsNot Nothing AndAlso res.Count > 0 Then
-                For [cint] As Integer = 0 To res.Count() - 1
-                    Dim rpcook As RPCookie = res([cint])
+                For i As Integer = 0 To res.Count() - 1
+                    Dim rpcook As RPCookie = res(i)
                     rpcook.IsExpired = True
                     col.Update(rpcook)
                     logger.Info($"Expired an old session of {rpcook.Username}")
@@ -207,9 +204,9 @@ Partial Public Class Http
             header.httplisenter.AppendCookie(cookie)
 
 
-            Dim encr As New RPCookie With {.Username = username, .PasswordHash = encyptedSessionID, .SelectorHash = encyptedSelectorID, .Expirey = expiryDate.ToString("yyyy-MM-ddTHH:mm:ssZ"), .SessionID = sid, .adGroup = saveAdGroupName}
-            col.Insert(encr)
-            header.rpuser = New CookieUser With {.cookie = encr}
+            Dim newCookie As New RPCookie With {.Username = username, .PasswordHash = encryptedSessionID, .SelectorHash = encryptedSelectorID, .Expirey = expiryDate.ToString("yyyy-MM-ddTHH:mm:ssZ"), .SessionID = sid, .adGroup = saveAdGroupName}
+            col.Insert(newCookie)
+            header.rpuser = New CookieUser With {.cookie = newCookie}
             logger.Info($"User logged in: {username}")
 
             Return sendIndexPageLoggedIn(username, rpuser)
@@ -222,10 +219,9 @@ Partial Public Class Http
 
     Public Function expireSessionfromID(ByVal id As String)
         'deletes cookie and returns true oir false depending upon what happens
-        Dim user As String = id
         Dim col = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.SessionID)
-        Dim res = col.Find(Function(x) x.SessionID.Equals(user), 0, Integer.MaxValue)
+        Dim res = col.Find(Function(x) x.SessionID.Equals(id), 0, Integer.MaxValue)
         If res IsNot Nothing And res.Count > 0 Then
             col.Delete(res(0).Id)
             Return True
@@ -269,8 +265,8 @@ Partial Public Class Http
             Return False
         End If
     End Function
-    Public Function checkIsLoggedInandAdmin(rpuser As ExtendedCookie) As Object
-        If rpuser.isAdmin = True Then
+    Public Function checkIsLoggedInandAdmin(user As ExtendedCookie) As Object
+        If user.isAdmin = True Then
             Return True
         Else
             Return False
@@ -311,10 +307,10 @@ Partial Public Class Http
     End Function
 
     Public Function cookieCollectionToList(ByVal cookie As WebSocketSharp.Net.CookieCollection) As Dictionary(Of String, String)
-        If cookie IsNot Nothing = True Then
+        If cookie IsNot Nothing Then
             Dim dict As New Dictionary(Of String, String)
-            For [cint] As Integer = 0 To cookie.Count - 1
-                dict.Add(cookie([cint]).Name, cookie([cint]).Value)
+            For i As Integer = 0 To cookie.Count - 1
+                dict.Add(cookie(i).Name, cookie(i).Value)
             Next
             Return dict
         Else
@@ -361,7 +357,7 @@ Partial Public Class Http
                     End If
 
                     ' Check cookie expiration
-                    Dim rpuser As New CookieUser With {.cookie = cook}
+                    Dim cookieUser As New CookieUser With {.cookie = cook}
 
                     Dim expiryDate As DateTime
                     If DateTime.TryParseExact(
@@ -375,7 +371,7 @@ Partial Public Class Http
 
                         If DateTime.Compare(expiryDate, DateTime.UtcNow) > 0 Then
                             logger.Info("Cookie expiry date is valid")
-                            rpuser.isExpiryDateVerified = True
+                            cookieUser.isExpiryDateVerified = True
                         Else
                             logger.Warn($"Cookie has expired: {expiryDate.ToString("u")}")
                         End If
@@ -383,9 +379,9 @@ Partial Public Class Http
                         logger.Warn($"Failed to parse expiry date: {cook.Expirey}")
                     End If
 
-                    If rpuser.isExpiryDateVerified Then
-                        rpuser.isLoggedIn = True
-                        header.rpuser = rpuser
+                    If cookieUser.isExpiryDateVerified Then
+                        cookieUser.isLoggedIn = True
+                        header.rpuser = cookieUser
                         header.user = lookupuser
                         header.isLoggedin = True
                         If lookupuser IsNot Nothing Then
@@ -489,16 +485,16 @@ Partial Public Class Http
 
         Try
 
-            Dim startTimeout As Integer = Environment.TickCount
+            Dim startTicks As Integer = Environment.TickCount
             Dim timeout As TimeSpan = TimeSpan.FromMilliseconds(timeoutMilliseconds)
 
             service.[Stop]()
             service.WaitForStatus(ServiceControllerStatus.Stopped, timeout)
 
-            Dim stopTimeout As Integer = Environment.TickCount
+            Dim stopTicks As Integer = Environment.TickCount
 
             ' start the service again
-            timeout = TimeSpan.FromMilliseconds(timeoutMilliseconds - (stopTimeout - startTimeout))
+            timeout = TimeSpan.FromMilliseconds(timeoutMilliseconds - (stopTicks - startTicks))
             service.Start()
             service.WaitForStatus(ServiceControllerStatus.Running, timeout)
 
