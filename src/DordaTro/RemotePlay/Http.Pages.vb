@@ -70,7 +70,7 @@ Partial Public Class Http
             Return ""
         Catch ex As Exception
             logger.Error($"Authentication failed with error: {ex.Message}")
-            Return ex.Message.ToString
+            Return ex.Message
         End Try
     End Function
 
@@ -87,9 +87,9 @@ Partial Public Class Http
         End If
     End Function
 
-    Public Function sendIndexPageLoggedIn(rpuser As String, Optional user As rpuser = Nothing) As String
+    Public Function sendIndexPageLoggedIn(username As String, Optional user As rpuser = Nothing) As String
         If user Is Nothing Then
-            user = getUserFromCookie(rpuser)
+            user = getUserFromCookie(username)
         End If
 
         Dim jsonObject As JObject = Nothing
@@ -160,8 +160,8 @@ Partial Public Class Http
         If user.localSources Then
             ' Add in the local sources option
             link = doc.DocumentNode.SelectSingleNode("//div[@class='src dropdown-container']")
-            Dim anchorNode1 As HtmlNode = HtmlNode.CreateNode("<a data-guid=""soundcard"" class=""customlist""><i class=""fa fa-music"" aria-hidden=""true""></i><span data-i18n=""localSources"">Local Sources</span></a>")
-            link.AppendChild(anchorNode1)
+            Dim anchorNode As HtmlNode = HtmlNode.CreateNode("<a data-guid=""soundcard"" class=""customlist""><i class=""fa fa-music"" aria-hidden=""true""></i><span data-i18n=""localSources"">Local Sources</span></a>")
+            link.AppendChild(anchorNode)
         End If
 
         ' Add in the custom lists
@@ -189,8 +189,7 @@ Partial Public Class Http
             presets = JArray.Parse(user.presets)
         End If
 
-        Dim returnstring As String = doc.DocumentNode.OuterHtml
-        Return returnstring
+        Return doc.DocumentNode.OuterHtml
     End Function
 
     Sub DrawImageFromBase64(gfx As PdfSharp.Drawing.XGraphics, base64String As String, x As Double, y As Double, width As Double, height As Double)
@@ -293,34 +292,34 @@ Partial Public Class Http
         End Try
     End Function
 
-    Public Sub writeRedirect(outputStream As StreamWriter, location As String, Optional content_type As String = "text/html", Optional content_type1 As String = "")
+    Public Sub writeRedirect(outputStream As StreamWriter, location As String, Optional content_type As String = "text/html")
         'First line to write is the http response
         If content_type = "" Then content_type = "text/html"
         ' 301 is a permanent redirect, and clients may cache it. With Connection: close and no
         ' Content-Length, the body ends when the connection closes.
         outputStream.WriteLine("HTTP/1.1 301 Moved Permanently")
         outputStream.WriteLine("Location: " & location)
-        outputStream.WriteLine(Convert.ToString("Content-Type: ") & content_type)
+        outputStream.WriteLine("Content-Type: " & content_type)
         outputStream.WriteLine("Connection: close")
         'Write the blank line to signify the end of the HTTP response
         outputStream.WriteLine("")
         outputStream.Flush()
     End Sub
 
-    Public Sub writeSuccess(outputStream As StreamWriter, Optional content_type As String = "text/html", Optional content_type1 As String = "")
+    Public Sub writeSuccess(outputStream As StreamWriter, Optional content_type As String = "text/html")
         'First line to write is the http response
         If content_type = "" Then content_type = "text/html"
         ' The StreamWriter ends each line with its NewLine setting, which defaults to CRLF on
         ' Windows.
         outputStream.WriteLine("HTTP/1.0 200 OK")
-        outputStream.WriteLine(Convert.ToString("Content-Type: ") & content_type)
+        outputStream.WriteLine("Content-Type: " & content_type)
         outputStream.WriteLine("Connection: close")
         'Write the blank line to signify the end of the HTTP response
         outputStream.WriteLine("")
         outputStream.Flush()
     End Sub
 
-    Public Sub writeSuccess(outputStream As Stream, Optional content_type As String = "text/html", Optional content_type1 As String = "")
+    Public Sub writeSuccess(outputStream As Stream, Optional content_type As String = "text/html")
         'First line to write is the http response
         If content_type = "" Then content_type = "text/html"
         ' Each header line is UTF-8 encoded and ends with an explicit CRLF. The final bare CRLF
