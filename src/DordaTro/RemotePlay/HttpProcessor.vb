@@ -61,15 +61,14 @@ Partial Public Class Http
 
             ' TreeList holds the sources array as a JSON string, not as nested JSON, so clients
             ' must parse it a second time.
-            Dim _return As String = (New JObject(
+            ' Every failure returns an empty string instead of JSON, so callers must check for it
+            ' before parsing.
+            Return (New JObject(
                      New JProperty("_guid", Guid.NewGuid().ToString()),
                         New JProperty("Id", 255),
                         New JProperty("AllowedUsers", ""),
                      New JProperty("ListName", "Local Sources"),
                      New JProperty("TreeList", jarray.ToString()))).ToString()
-            ' Every failure returns an empty string instead of JSON, so callers must check for it
-            ' before parsing.
-            Return _return
         Catch ex As Exception
 
         End Try
@@ -99,9 +98,8 @@ Partial Public Class Http
                 ))
 
             Next
-            Dim array As JObject = New JObject(
-                     New JProperty("devices", jarray))
-            Return array.ToString()
+            Return New JObject(
+                     New JProperty("devices", jarray)).ToString()
         Catch ex As Exception
         End Try
         Return ""
@@ -153,11 +151,9 @@ Partial Public Class Http
                 jarray.Add(deviceObj)
             Next
 
-            Dim array As JObject = New JObject From {
+            Return (New JObject From {
     New JProperty("devices", jarray)
-}
-
-            Return array.ToString()
+}).ToString()
         Catch ex As Exception
         End Try
         Return ""
@@ -205,15 +201,13 @@ Partial Public Class Http
                     New JProperty("language", settings.language)
             ))
 
-            Dim _return As String = (New JObject(
+            Return (New JObject(
                         New JProperty("settings", jarray))).ToString()
-            Return _return
         Catch ex As Exception
             ' Unlike the other builders, a failure here returns an error object rather than an
             ' empty string.
-            Dim _return As String = (New JObject(
+            Return (New JObject(
                        New JProperty("error", "An error occurred"))).ToString()
-            Return _return
         End Try
     End Function
 
@@ -246,7 +240,7 @@ Partial Public Class Http
                 clientsList.Add(New JObject(
                  New JProperty("sourcename", currentsourcenamefrommulticast(l.currentsource)),
                 New JProperty("source", l.currentsource),
-                New JProperty("user", JsonConvert.SerializeObject(l.rpuser).ToString()),
+                New JProperty("user", JsonConvert.SerializeObject(l.rpuser)),
                     New JProperty("guid", l.guid),
                     New JProperty("sessionid", l.sessionid),
                      New JProperty("ip", ""),
@@ -268,9 +262,8 @@ Partial Public Class Http
 
             jarray.Add(New JObject(New JProperty("clients", clientsList)))
             ' The client list is wrapped under "settings", the same key the server settings use.
-            Dim _return As String = (New JObject(
+            Return (New JObject(
                        New JProperty("settings", jarray))).ToString()
-            Return _return
         Catch ex As Exception
             logger.Debug(ex.ToString)
         End Try
@@ -396,7 +389,7 @@ Partial Public Class Http
         Next
     End Sub
 
-    Public Function GetFQDN(ByVal dm As String) As String
+    Public Function GetFQDN(ByVal domain As String) As String
         logger.Info("Attempting to retrieve FQDN...")
 
         Dim mc As New ManagementObjectSearcher("SELECT ServiceName,DNSDomainSuffixSearchOrder FROM Win32_NetworkAdapterConfiguration")
@@ -408,8 +401,8 @@ Partial Public Class Http
             If domains.Value Is Nothing Then Continue For
             Console.WriteLine(nic("ServiceName"))
             For Each str As String In TryCast(domains.Value, String())
-                ' Check if the domain contains the specified dm string
-                If str.Contains(dm) Then
+                ' Check if the domain contains the specified domain string
+                If str.Contains(domain) Then
                     ' Default to the first matching domain
                     logger.Info($"Found matching domain: {str}")
                     Return str
