@@ -18,10 +18,10 @@ Namespace DordaTro.RemotePlay
 
     Partial Public Class Http
 
-        Public Function AuthenticateFromBasicAuth(context As HttpListenerRequest) As Boolean
+        Public Function AuthenticateFromBasicAuth(request As HttpListenerRequest) As Boolean
 
 
-            Dim basicAuth As String = context.Headers("Authorization")
+            Dim basicAuth As String = request.Headers("Authorization")
             If basicAuth IsNot Nothing AndAlso basicAuth.StartsWith("Basic") Then
 
                 Dim encoded As String = basicAuth.Substring("Basic ".Length).Trim()
@@ -71,9 +71,9 @@ Namespace DordaTro.RemotePlay
         End Function
 
 
-        Public Function GetUserFromBasicAuth(context As HttpListenerRequest) As rpuser
+        Public Function GetUserFromBasicAuth(request As HttpListenerRequest) As rpuser
 
-            Dim basicAuth As String = context.Headers("Authorization")
+            Dim basicAuth As String = request.Headers("Authorization")
             If basicAuth IsNot Nothing AndAlso basicAuth.StartsWith("Basic") Then
 
                 Dim encoded As String = basicAuth.Substring("Basic ".Length).Trim()
