@@ -28,28 +28,27 @@ Public Class Helpers
         ' Mono has no CertificateRequest, so the key pair and the certificate come from BouncyCastle.
         Dim keyGenerator As New Org.BouncyCastle.Crypto.Generators.RsaKeyPairGenerator()
         keyGenerator.Init(New Org.BouncyCastle.Crypto.KeyGenerationParameters(New Org.BouncyCastle.Security.SecureRandom(), 2048))
-        Dim rsa = keyGenerator.GenerateKeyPair()
-        Dim certificateRequest As New Org.BouncyCastle.X509.X509V3CertificateGenerator()
+        Dim keyPair = keyGenerator.GenerateKeyPair()
+        Dim certificateGenerator As New Org.BouncyCastle.X509.X509V3CertificateGenerator()
         Dim subject As New Org.BouncyCastle.Asn1.X509.X509Name("CN=" & host)
 
         Dim startDate As DateTimeOffset = DateTimeOffset.Now
         Dim endDate As DateTimeOffset = startDate.AddYears(1)
 
         Dim serialNumber As Byte() = BitConverter.GetBytes(DateTime.Now.Ticks)
-        certificateRequest.SetSerialNumber(New Org.BouncyCastle.Math.BigInteger(1, serialNumber))
-        certificateRequest.SetIssuerDN(subject)
-        certificateRequest.SetSubjectDN(subject)
-        certificateRequest.SetNotBefore(startDate.UtcDateTime)
-        certificateRequest.SetNotAfter(endDate.UtcDateTime)
-        certificateRequest.SetPublicKey(rsa.Public)
-        Dim signed = certificateRequest.Generate(New Org.BouncyCastle.Crypto.Operators.Asn1SignatureFactory("SHA256WITHRSA", rsa.Private))
+        certificateGenerator.SetSerialNumber(New Org.BouncyCastle.Math.BigInteger(1, serialNumber))
+        certificateGenerator.SetIssuerDN(subject)
+        certificateGenerator.SetSubjectDN(subject)
+        certificateGenerator.SetNotBefore(startDate.UtcDateTime)
+        certificateGenerator.SetNotAfter(endDate.UtcDateTime)
+        certificateGenerator.SetPublicKey(keyPair.Public)
+        Dim signed = certificateGenerator.Generate(New Org.BouncyCastle.Crypto.Operators.Asn1SignatureFactory("SHA256WITHRSA", keyPair.Private))
         Dim store = New Org.BouncyCastle.Pkcs.Pkcs12StoreBuilder().Build()
-        store.SetKeyEntry(host, New Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(rsa.Private), {New Org.BouncyCastle.Pkcs.X509CertificateEntry(signed)})
+        store.SetKeyEntry(host, New Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(keyPair.Private), {New Org.BouncyCastle.Pkcs.X509CertificateEntry(signed)})
         Dim pfxPassword = Guid.NewGuid.ToString
         Using pfx As New System.IO.MemoryStream()
             store.Save(pfx, pfxPassword.ToCharArray, New Org.BouncyCastle.Security.SecureRandom())
-            Dim certificate = New X509Certificate2(pfx.ToArray, pfxPassword, X509KeyStorageFlags.Exportable)
-            Return certificate
+            Return New X509Certificate2(pfx.ToArray, pfxPassword, X509KeyStorageFlags.Exportable)
         End Using
     End Function
 
@@ -105,8 +104,8 @@ Public Class Helpers
     Public Shared Function SearchFiles(_directory As String, ipAddress As String) As List(Of FileDetails)
         Dim fileList As New List(Of FileDetails)
         If System.IO.Directory.Exists(_directory) Then
-            For Each diag In System.IO.Directory.GetDirectories(_directory)
-                For Each xmlFile In System.IO.Directory.GetFiles(diag, "*.xml")
+            For Each subDirectory In System.IO.Directory.GetDirectories(_directory)
+                For Each xmlFile In System.IO.Directory.GetFiles(subDirectory, "*.xml")
                     If ipAddress = "*.xml" OrElse System.IO.Path.GetFileName(xmlFile).Contains(ipAddress) Then
                         Dim fi As New System.IO.FileInfo(xmlFile)
                         fileList.Add(New FileDetails With {
@@ -196,25 +195,25 @@ Public Class Helpers
         End If
     End Sub
 
-    Friend Shared Function writeXML(newDirectory As String, sResult As String, devn As String, ip As String, term As String) As Boolean
-        RpServer.logger.Info($"[TaskManager] - Writing XML for IP: {ip} on Device {term}, type ConfigBackupTask, deviceType {devn}")
+    Friend Shared Function writeXML(newDirectory As String, xml As String, deviceType As String, ip As String, terminalName As String) As Boolean
+        RpServer.logger.Info($"[TaskManager] - Writing XML for IP: {ip} on Device {terminalName}, type ConfigBackupTask, deviceType {deviceType}")
         Try
             Dim xmlDoc As New XmlDocument
             ' Parsing first means a response that is not XML fails before any file is created.
-            xmlDoc.LoadXml(sResult)
+            xmlDoc.LoadXml(xml)
 
             Dim settings As New XmlWriterSettings With {
                     .Indent = True
                 }
             ' The name has a month without a leading zero and a minute-level time. A second backup
             ' of the same device and IP in the same minute gets the same path.
-            Dim xmlWriter As XmlWriter = XmlWriter.Create($"{newDirectory}\{DateTime.Now.ToString("yyyy-M-dd_HH-mm")} [{devn}] {ip}.xml", settings)
+            Dim xmlWriter As XmlWriter = XmlWriter.Create($"{newDirectory}\{DateTime.Now.ToString("yyyy-M-dd_HH-mm")} [{deviceType}] {ip}.xml", settings)
             xmlDoc.Save(xmlWriter)
             xmlWriter.Close()
             xmlDoc = Nothing
             Return True
         Catch ex As Exception
-            RpServer.logger.Error($"[TaskManager] - Failed Writing XML for IP: {ip} on Device {term}, type ConfigBackupTask, deviceType {devn}, Error: {ex.ToString}")
+            RpServer.logger.Error($"[TaskManager] - Failed Writing XML for IP: {ip} on Device {terminalName}, type ConfigBackupTask, deviceType {deviceType}, Error: {ex.ToString}")
             Return False
         End Try
     End Function
@@ -259,11 +258,11 @@ Public Class Helpers
     Public Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As X509Certificates.X509Certificate, ByVal chain As X509Certificates.X509Chain, ByVal sslPolicyErrors As Net.Security.SslPolicyErrors) As Boolean
         Return True
     End Function
-    Public Shared Function getTokenBySessionID(db As LiteDatabase, sessionsid As String) As RPCookie
+    Public Shared Function getTokenBySessionID(db As LiteDatabase, sessionID As String) As RPCookie
         Dim col = db.GetCollection(Of RPCookie)("cookies")
         ' Creates the index only on the first call. Later calls leave it unchanged.
         col.EnsureIndex(Function(x) x.SessionID)
-        Dim qry = col.Find(Function(x) x.SessionID.Equals(sessionsid), 0, Integer.MaxValue)
+        Dim qry = col.Find(Function(x) x.SessionID.Equals(sessionID), 0, Integer.MaxValue)
         If Not qry Is Nothing And qry.Count > 0 Then
             ' The first matching cookie is returned. Otherwise the result is Nothing.
             Return qry(0)
