@@ -41,7 +41,7 @@ Partial Public Class Http
 
     End Sub
 
-    Public Function processintialGet(ByVal data As String, ByVal sw As Stream, ByVal header As DordaTroHttpListnerResponse) As String
+    Public Function processintialGet(ByVal data As String, ByVal sw As Stream, ByVal response As DordaTroHttpListnerResponse) As String
 
         Dim username As String
         logger.Info("Entered processintialGet")
@@ -201,12 +201,12 @@ Partial Public Class Http
                 logger.Info($"Remember me is enabled. Cookie expires at: {expiryDate.ToString("yyyy-MM-ddTHH:mm:ssZ")}")
             End If
 
-            header.httplisenter.AppendCookie(cookie)
+            response.httplisenter.AppendCookie(cookie)
 
 
             Dim newCookie As New RPCookie With {.Username = username, .PasswordHash = encryptedSessionID, .SelectorHash = encryptedSelectorID, .Expirey = expiryDate.ToString("yyyy-MM-ddTHH:mm:ssZ"), .SessionID = sid, .adGroup = saveAdGroupName}
             col.Insert(newCookie)
-            header.rpuser = New CookieUser With {.cookie = newCookie}
+            response.cookieUser = New CookieUser With {.cookie = newCookie}
             logger.Info($"User logged in: {username}")
 
             Return sendIndexPageLoggedIn(username, rpuser)

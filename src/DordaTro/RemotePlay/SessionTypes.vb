@@ -26,7 +26,7 @@ Namespace DordaTro.RemotePlay
     ''' </summary>
     Public Class DordaTroHttpListnerResponse
         Public httplisenter As WebSocketSharp.Net.HttpListenerResponse
-        Public rpuser As CookieUser
+        Public cookieUser As CookieUser
 
         Sub New(response As WebSocketSharp.Net.HttpListenerResponse)
             httplisenter = response
