@@ -1277,7 +1277,7 @@ Partial Public Class Http
 
                 ' Here a user sending a cookie may exist but the password may have been changed
 
-                If extendedCookie.rpuser IsNot Nothing Then
+                If extendedCookie.cookieUser IsNot Nothing Then
 
                     If extendedCookie.isLoggedin = True Then
 

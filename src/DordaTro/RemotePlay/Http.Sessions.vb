@@ -381,7 +381,7 @@ Partial Public Class Http
 
                     If cookieUser.isExpiryDateVerified Then
                         cookieUser.isLoggedIn = True
-                        header.rpuser = cookieUser
+                        header.cookieUser = cookieUser
                         header.user = lookupuser
                         header.isLoggedin = True
                         If lookupuser IsNot Nothing Then

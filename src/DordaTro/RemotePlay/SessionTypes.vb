@@ -5,7 +5,7 @@ Namespace DordaTro.RemotePlay
     Public Class ExtendedCookie
         Public cookie As WebSocketSharp.Net.CookieCollection
         Public user As rpuser
-        Public rpuser As CookieUser
+        Public cookieUser As CookieUser
         Public isLoggedin As Boolean = False
         Public isAdmin As Boolean = False
         Public guid As String = System.Guid.NewGuid.ToString
