@@ -39,7 +39,7 @@ Namespace DordaTro.RemotePlay
             Dim body = Function() If(GetRequestPostData(req), "")
             Try
                 If reqpath = "/" Or reqpath = "/login.html" Then
-                    page = processintialGet(body(), Nothing, res)
+                    page = processLoginForm(body(), Nothing, res)
                 ElseIf reqpath = "/guestlogin" Then
                     page = If(settings.allowGuestLogin, GuestLogin(res), sendLoginFormError(Nothing, "Guest Login Disabled"))
                 ElseIf reqpath = "/logout" Then
@@ -198,7 +198,7 @@ Namespace DordaTro.RemotePlay
             guest.isAdmin = False : guest.adUser = False : guest.adGroup = False
             guest.Password = PasswordHash.Encode(password)
             If guest.Id = 0 Then col.Insert(guest) Else col.Update(guest)
-            Return processintialGet("member_name=guest&member_password=" & password, Nothing, res)
+            Return processLoginForm("member_name=guest&member_password=" & password, Nothing, res)
         End Function
 
         ''' <summary>

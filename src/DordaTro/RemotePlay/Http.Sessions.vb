@@ -41,10 +41,10 @@ Partial Public Class Http
 
     End Sub
 
-    Public Function processintialGet(ByVal data As String, ByVal sw As Stream, ByVal response As DordaTroHttpListnerResponse) As String
+    Public Function processLoginForm(ByVal data As String, ByVal sw As Stream, ByVal response As DordaTroHttpListnerResponse) As String
 
         Dim username As String
-        logger.Info("Entered processintialGet")
+        logger.Info("Entered processLoginForm")
         Dim rpuser As rpuser = Nothing
         username = ""
         Dim loggedin As Boolean = False
