@@ -33,7 +33,7 @@ Namespace DordaTro.RemotePlay
             Me.list = list
             Me.preset = preset
             Integer.TryParse(bitrate, Me.bitrate)
-            output = Utils.GetBaseStream(response.httplisenter)
+            output = Utils.GetBaseStream(response.listenerResponse)
             Me.source = New SourceReader(source, settings, soundcard, AddressOf Write)
             encoder = NewEncoder()
         End Sub
@@ -88,7 +88,7 @@ Namespace DordaTro.RemotePlay
             SyncLock list
                 list.Remove(Me)
             End SyncLock
-            response.httplisenter.Abort()
+            response.listenerResponse.Abort()
             Done.Set()
         End Sub
     End Class
@@ -105,7 +105,7 @@ Namespace DordaTro.RemotePlay
 
         Public Sub New(response As DordaTroHttpListnerResponse, format As NAudio.Wave.WaveFormat, source As String, cookie As ExtendedCookie, settings As RemoteServerSettings, soundcard As Boolean)
             Me.response = response
-            output = Utils.GetBaseStream(response.httplisenter)
+            output = Utils.GetBaseStream(response.listenerResponse)
             ' The RIFF and data sizes are left at their largest: the stream has no end.
             Dim header As New IO.BinaryWriter(New IO.MemoryStream)
             header.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
@@ -129,7 +129,7 @@ Namespace DordaTro.RemotePlay
 
         Public Sub Dispose()
             source.Drop()
-            response.httplisenter.Abort()
+            response.listenerResponse.Abort()
             Done.Set()
         End Sub
     End Class

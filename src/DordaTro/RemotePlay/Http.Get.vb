@@ -36,16 +36,16 @@ Partial Public Class Http
         Dim origin As String = request.Headers("Origin")
         ' The pages are served from this server, so only its own origin is allowed credentials.
         If String.IsNullOrWhiteSpace(origin) = False AndAlso origin = request.Url.GetLeftPart(UriPartial.Authority) Then
-            response.httplisenter.AddHeader("Access-Control-Allow-Origin", origin)
-            response.httplisenter.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
-            response.httplisenter.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
-            response.httplisenter.AddHeader("Access-Control-Allow-Credentials", "true")
+            response.listenerResponse.AddHeader("Access-Control-Allow-Origin", origin)
+            response.listenerResponse.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
+            response.listenerResponse.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
+            response.listenerResponse.AddHeader("Access-Control-Allow-Credentials", "true")
         End If
 
 
         If readCookies(extendedCookie) = False Then
-            response.httplisenter.AppendCookie(New WebSocketSharp.Net.Cookie("JSESSIONID", ""))
-            response.httplisenter.Close()
+            response.listenerResponse.AppendCookie(New WebSocketSharp.Net.Cookie("JSESSIONID", ""))
+            response.listenerResponse.Close()
             Exit Sub
         End If
 
@@ -57,14 +57,14 @@ Partial Public Class Http
         ElseIf rawurl = "/loadLanguage" Then
 
 
-            response.httplisenter.ContentType = "text/json"
+            response.listenerResponse.ContentType = "text/json"
 
             buffer = ReadAllBytes(GetEmbeddedResource(".lang." & RpServer.settings.language & ".json"))
 
 
         ElseIf rawurl = "/css?family=Lato:400" Then
 
-            response.httplisenter.ContentType = "text/css"
+            response.listenerResponse.ContentType = "text/css"
 
             buffer = ReadAllBytes(GetEmbeddedResource(".css.font2.css"))
 
@@ -266,8 +266,8 @@ Partial Public Class Http
                 buffer = System.Text.Encoding.UTF8.GetBytes(responseContent)
             End If
 
-            response.httplisenter.StatusCode = 200
-            response.httplisenter.ContentType = "application/json"
+            response.listenerResponse.StatusCode = 200
+            response.listenerResponse.ContentType = "application/json"
         ElseIf rawurl.Contains("/defaultIcons") Then
 
             Dim imagepath As String = My.Application.Info.DirectoryPath & "\defaultIcons\" & Path.GetFileName(rawurl)
@@ -380,19 +380,19 @@ Partial Public Class Http
 
             ElseIf rawurl.Contains("/favicon.ico") Then
 
-                response.httplisenter.ContentType = "image/x-icon"
+                response.listenerResponse.ContentType = "image/x-icon"
 
                 buffer = ReadAllBytes(GetEmbeddedResource(".favicon.ico"))
             ElseIf rawurl.Equals("/api/sources") Then
 
                 ' API endpoint for sources - returns JSON with error handling
                 If Me.isApiAuthenticated(extendedCookie, request) Then
-                    response.httplisenter.ContentType = "application/json"
+                    response.listenerResponse.ContentType = "application/json"
                     buffer = System.Text.Encoding.UTF8.GetBytes(buildJsonArray_deviceadvdsrc(checkIsLoggedInandAdmin(extendedCookie)))
 
                 Else
-                    response.httplisenter.StatusCode = 401
-                    response.httplisenter.ContentType = "application/json"
+                    response.listenerResponse.StatusCode = 401
+                    response.listenerResponse.ContentType = "application/json"
                     buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Unauthorized""}")
 
                 End If
@@ -400,12 +400,12 @@ Partial Public Class Http
 
                 ' API endpoint for devices - returns JSON with error handling
                 If Me.isApiAuthenticated(extendedCookie, request) Then
-                    response.httplisenter.ContentType = "application/json"
+                    response.listenerResponse.ContentType = "application/json"
                     buffer = System.Text.Encoding.UTF8.GetBytes(buildJsonArray_devices(checkIsLoggedInandAdmin(extendedCookie)))
 
                 Else
-                    response.httplisenter.StatusCode = 401
-                    response.httplisenter.ContentType = "application/json"
+                    response.listenerResponse.StatusCode = 401
+                    response.listenerResponse.ContentType = "application/json"
                     buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Unauthorized""}")
 
                 End If
@@ -435,22 +435,22 @@ Partial Public Class Http
                         Try
                             Dim tokenResult = federationManager.GetRemoteTokenAsync(serverName).Result
                             If tokenResult IsNot Nothing Then
-                                response.httplisenter.ContentType = "application/json"
+                                response.listenerResponse.ContentType = "application/json"
                                 buffer = System.Text.Encoding.UTF8.GetBytes(tokenResult.ToString())
                             Else
-                                response.httplisenter.StatusCode = 404
+                                response.listenerResponse.StatusCode = 404
                                 buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Server not found or auth failed""}")
                             End If
                         Catch ex As Exception
-                            response.httplisenter.StatusCode = 500
+                            response.listenerResponse.StatusCode = 500
                             buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""" & ex.Message.Replace("""", "'") & """}")
                         End Try
                     Else
-                        response.httplisenter.StatusCode = 400
+                        response.listenerResponse.StatusCode = 400
                         buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Missing server parameter""}")
                     End If
                 Else
-                    response.httplisenter.StatusCode = 401
+                    response.listenerResponse.StatusCode = 401
                     buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Unauthorized""}")
                 End If
 
@@ -466,26 +466,26 @@ Partial Public Class Http
                             Dim serverName As String = urlParts(4) ' Server name is after /api/federation/servers/
                             Dim sourcesResult = federationManager.GetServerSourcesAsync(serverName).Result
                             If sourcesResult IsNot Nothing Then
-                                response.httplisenter.ContentType = "application/json"
+                                response.listenerResponse.ContentType = "application/json"
                                 buffer = System.Text.Encoding.UTF8.GetBytes(sourcesResult.ToString())
                             Else
-                                response.httplisenter.StatusCode = 404
-                                response.httplisenter.ContentType = "application/json"
+                                response.listenerResponse.StatusCode = 404
+                                response.listenerResponse.ContentType = "application/json"
                                 buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Server not found""}")
                             End If
                         Catch ex As Exception
-                            response.httplisenter.StatusCode = 500
-                            response.httplisenter.ContentType = "application/json"
+                            response.listenerResponse.StatusCode = 500
+                            response.listenerResponse.ContentType = "application/json"
                             buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""" & ex.Message.Replace("""", "'") & """}")
                         End Try
                     Else
-                        response.httplisenter.StatusCode = 400
-                        response.httplisenter.ContentType = "application/json"
+                        response.listenerResponse.StatusCode = 400
+                        response.listenerResponse.ContentType = "application/json"
                         buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Federation not configured""}")
                     End If
                 Else
-                    response.httplisenter.StatusCode = 401
-                    response.httplisenter.ContentType = "application/json"
+                    response.listenerResponse.StatusCode = 401
+                    response.listenerResponse.ContentType = "application/json"
                     buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Unauthorized""}")
                 End If
 
@@ -501,26 +501,26 @@ Partial Public Class Http
                             Dim serverName As String = urlParts(4) ' Server name is after /api/federation/servers/
                             Dim devicesResult = federationManager.GetServerDevicesAsync(serverName).Result
                             If devicesResult IsNot Nothing Then
-                                response.httplisenter.ContentType = "application/json"
+                                response.listenerResponse.ContentType = "application/json"
                                 buffer = System.Text.Encoding.UTF8.GetBytes(devicesResult.ToString())
                             Else
-                                response.httplisenter.StatusCode = 404
-                                response.httplisenter.ContentType = "application/json"
+                                response.listenerResponse.StatusCode = 404
+                                response.listenerResponse.ContentType = "application/json"
                                 buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Server not found""}")
                             End If
                         Catch ex As Exception
-                            response.httplisenter.StatusCode = 500
-                            response.httplisenter.ContentType = "application/json"
+                            response.listenerResponse.StatusCode = 500
+                            response.listenerResponse.ContentType = "application/json"
                             buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""" & ex.Message.Replace("""", "'") & """}")
                         End Try
                     Else
-                        response.httplisenter.StatusCode = 400
-                        response.httplisenter.ContentType = "application/json"
+                        response.listenerResponse.StatusCode = 400
+                        response.listenerResponse.ContentType = "application/json"
                         buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Federation not configured""}")
                     End If
                 Else
-                    response.httplisenter.StatusCode = 401
-                    response.httplisenter.ContentType = "application/json"
+                    response.listenerResponse.StatusCode = 401
+                    response.listenerResponse.ContentType = "application/json"
                     buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Unauthorized""}")
                 End If
 
@@ -528,13 +528,13 @@ Partial Public Class Http
 
                 ' API endpoint for server status - returns JSON with connection status
                 If checkIsLoggedInandAdmin(extendedCookie) = True AndAlso federationManager IsNot Nothing Then
-                    response.httplisenter.ContentType = "application/json"
+                    response.listenerResponse.ContentType = "application/json"
                     buffer = System.Text.Encoding.UTF8.GetBytes(federationManager.GetServerStatuses().ToString())
                 ElseIf federationManager Is Nothing Then
-                    response.httplisenter.ContentType = "application/json"
+                    response.listenerResponse.ContentType = "application/json"
                     buffer = System.Text.Encoding.UTF8.GetBytes("[]")
                 Else
-                    response.httplisenter.StatusCode = 401
+                    response.listenerResponse.StatusCode = 401
                     buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Unauthorized""}")
                 End If
 
@@ -547,22 +547,22 @@ Partial Public Class Http
                         Try
                             Dim testResult = federationManager.TestServerAsync(serverName).Result
                             If testResult IsNot Nothing Then
-                                response.httplisenter.ContentType = "application/json"
+                                response.listenerResponse.ContentType = "application/json"
                                 buffer = System.Text.Encoding.UTF8.GetBytes(testResult.ToString())
                             Else
-                                response.httplisenter.StatusCode = 404
+                                response.listenerResponse.StatusCode = 404
                                 buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Server not found""}")
                             End If
                         Catch ex As Exception
-                            response.httplisenter.StatusCode = 500
+                            response.listenerResponse.StatusCode = 500
                             buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""" & ex.Message.Replace("""", "'") & """}")
                         End Try
                     Else
-                        response.httplisenter.StatusCode = 400
+                        response.listenerResponse.StatusCode = 400
                         buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Missing server parameter""}")
                     End If
                 Else
-                    response.httplisenter.StatusCode = 401
+                    response.listenerResponse.StatusCode = 401
                     buffer = System.Text.Encoding.UTF8.GetBytes("{""error"":""Unauthorized""}")
                 End If
 
@@ -573,7 +573,7 @@ Partial Public Class Http
 
             ElseIf rawurl = "/fonts/fontello" Then
 
-                response.httplisenter.ContentType = "text/css"
+                response.listenerResponse.ContentType = "text/css"
 
                 buffer = ReadAllBytes(GetEmbeddedResource(".css.font.css"))
 
@@ -641,7 +641,7 @@ Partial Public Class Http
                     buffer = Encoding.UTF8.GetBytes(JsonString)
 
                 Else
-                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                    response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -684,13 +684,13 @@ Partial Public Class Http
                     document.Save(stream, False)
                     buffer = stream.ToArray()
 
-                    response.httplisenter.ContentType = "application/pdf"
+                    response.listenerResponse.ContentType = "application/pdf"
 
 
                 End Using
             ElseIf rawurl.Contains("/getdeviceschedules") Then
 
-                response.httplisenter.StatusCode = 200
+                response.listenerResponse.StatusCode = 200
 
 
                 Dim schedulesRaw = db.GetCollection(Of ITask)("deviceSchedule").FindAll.ToList
@@ -723,9 +723,9 @@ Partial Public Class Http
                     Dim newUri As Uri = request.Url
 
                     Dim newUrl As String = $"{newUri.Scheme}://{newUri.Authority}{newPath}"
-                    response.httplisenter.StatusCode = 302
-                    response.httplisenter.Redirect(newUrl)
-                    response.httplisenter.Close()
+                    response.listenerResponse.StatusCode = 302
+                    response.listenerResponse.Redirect(newUrl)
+                    response.listenerResponse.Close()
                     Return
 
 
@@ -774,7 +774,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                    response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                 End If
 
@@ -800,7 +800,7 @@ Partial Public Class Http
 
                         Else
 
-                            response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                            response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                         End If
 
@@ -821,7 +821,7 @@ Partial Public Class Http
                         If results.Count < 1 Then
 
                             buffer = System.Text.Encoding.UTF8.GetBytes("Error - List not found")
-                            response.httplisenter.StatusCode = 400
+                            response.listenerResponse.StatusCode = 400
 
                         Else
 
@@ -883,7 +883,7 @@ Partial Public Class Http
 
                     Else
 
-                        response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                        response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                     End If
@@ -931,14 +931,14 @@ Partial Public Class Http
                     Else
 
                         buffer = Encoding.UTF8.GetBytes("Licence Not Valid")
-                        response.httplisenter.StatusCode = 400
+                        response.listenerResponse.StatusCode = 400
 
                     End If
 
 
                 Else
 
-                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                    response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                 End If
 
@@ -955,7 +955,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                    response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -985,12 +985,12 @@ Partial Public Class Http
                         ' javascript players shift this on the next line as it reads the metadata information.
 
                         ' The only way to get it working correctly is to get the player to ignow icy
-                        WriteIcy(queryParts(1).Replace("guid=", ""), response.httplisenter)
+                        WriteIcy(queryParts(1).Replace("guid=", ""), response.listenerResponse)
 
                         ' Stream till it drops
 
                         ' Use this command to flush the headers
-                        Utils.GetBaseStream(response.httplisenter).Flush()
+                        Utils.GetBaseStream(response.listenerResponse).Flush()
 
                         'Here we add the user to the encoder queue
 
@@ -1009,7 +1009,7 @@ Partial Public Class Http
                 Else
 
                     buffer = Encoding.UTF8.GetBytes("Licence Not Valid")
-                    response.httplisenter.StatusCode = 400
+                    response.listenerResponse.StatusCode = 400
 
                 End If
 
@@ -1036,11 +1036,11 @@ Partial Public Class Http
                             LameList.Remove(tmplame)
 
                         End If
-                        WriteWave(queryParts(1).Replace("guid=", ""), response.httplisenter)
+                        WriteWave(queryParts(1).Replace("guid=", ""), response.listenerResponse)
                         ' Stream till it drops
 
                         ' Use this command to flush the headers
-                        Utils.GetBaseStream(response.httplisenter).Flush()
+                        Utils.GetBaseStream(response.listenerResponse).Flush()
 
                         Dim writer As New WaveFileWriter1(response, New WaveFormat(48000, 16, 2), queryParts(0).Replace("src=", ""), extendedCookie, settings, True)
                         writer.Done.WaitOne()
@@ -1054,7 +1054,7 @@ Partial Public Class Http
                 Else
 
                     buffer = Encoding.UTF8.GetBytes("Licence Not Valid")
-                    response.httplisenter.StatusCode = 400
+                    response.listenerResponse.StatusCode = 400
 
                 End If
 
@@ -1116,12 +1116,12 @@ Partial Public Class Http
 
 
                             ' The only way to get it working correctly is to get the player to ignow icy
-                            WriteIcy(queryParts(1).Replace("guid=", ""), response.httplisenter)
+                            WriteIcy(queryParts(1).Replace("guid=", ""), response.listenerResponse)
 
                             ' Stream till it drops
 
                             ' Use this command to flush the headers
-                            Utils.GetBaseStream(response.httplisenter).Flush()
+                            Utils.GetBaseStream(response.listenerResponse).Flush()
 
                             'Here we add the user to the encoder queue
 
@@ -1142,7 +1142,7 @@ Partial Public Class Http
                 Else
 
                     buffer = Encoding.UTF8.GetBytes("Licence Not Valid")
-                    response.httplisenter.StatusCode = 400
+                    response.listenerResponse.StatusCode = 400
 
                 End If
 
@@ -1157,12 +1157,12 @@ Partial Public Class Http
 
 
                     buffer = System.Text.Encoding.UTF8.GetBytes("Encoder updated")
-                    response.httplisenter.StatusCode = 200
+                    response.listenerResponse.StatusCode = 200
 
                 Else
 
                     buffer = System.Text.Encoding.UTF8.GetBytes("Licence not Valid")
-                    response.httplisenter.StatusCode = 400
+                    response.listenerResponse.StatusCode = 400
 
 
                 End If
@@ -1178,13 +1178,13 @@ Partial Public Class Http
                     UpdateEncoderBitrate(queryParts(1).Replace("bitrate=", ""), queryParts(2).Replace("guid=", ""))
 
                     buffer = System.Text.Encoding.UTF8.GetBytes("Encoder updated")
-                    response.httplisenter.StatusCode = 200
+                    response.listenerResponse.StatusCode = 200
 
 
                 Else
 
                     buffer = System.Text.Encoding.UTF8.GetBytes("Licence not Valid")
-                    response.httplisenter.StatusCode = 400
+                    response.listenerResponse.StatusCode = 400
 
 
                 End If
@@ -1204,8 +1204,8 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
-                    response.httplisenter.RedirectLocation = New Uri(request.Url, "/login.html").ToString
+                    response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
+                    response.listenerResponse.RedirectLocation = New Uri(request.Url, "/login.html").ToString
 
 
                 End If
@@ -1219,7 +1219,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                    response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -1234,7 +1234,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                    response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -1249,7 +1249,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                    response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -1268,7 +1268,7 @@ Partial Public Class Http
 
                 Else
 
-                    response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                    response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
 
                 End If
@@ -1282,13 +1282,13 @@ Partial Public Class Http
                     If extendedCookie.isLoggedin = True Then
 
                         Dim userpanel As Byte() = System.Text.Encoding.UTF8.GetBytes(sendIndexPageLoggedIn(extendedCookie.user.Username, extendedCookie.user))
-                        response.httplisenter.ContentLength64 = userpanel.Length
-                        response.httplisenter.Close(userpanel, True)
+                        response.listenerResponse.ContentLength64 = userpanel.Length
+                        response.listenerResponse.Close(userpanel, True)
                         Return
 
                     Else
 
-                        response.httplisenter.Redirect(New Uri(request.Url, "/login.html").ToString)
+                        response.listenerResponse.Redirect(New Uri(request.Url, "/login.html").ToString)
 
                     End If
 
@@ -1303,7 +1303,7 @@ Partial Public Class Http
 
 
         ' A redirect to the login page is answered as it is, without looking for a file.
-        If buffer Is Nothing AndAlso response.httplisenter.StatusCode <> 302 Then
+        If buffer Is Nothing AndAlso response.listenerResponse.StatusCode <> 302 Then
 
             Dim resourceName As String = rawurl.Replace("/", ".")
             Dim nameParts As String() = resourceName.Split(".")
@@ -1312,7 +1312,7 @@ Partial Public Class Http
 
                 buffer = ReadAllBytes(GetEmbeddedResource(resourceName))
 
-                response.httplisenter.ContentType = GetFileType(nameParts(1))
+                response.listenerResponse.ContentType = GetFileType(nameParts(1))
 
 
             Else
@@ -1328,16 +1328,16 @@ Partial Public Class Http
 
                     ' Add Content-Disposition header for large files
                     If buffer.Count > 5000000 Then
-                        response.httplisenter.AddHeader("Content-Disposition", "attachment; filename=" & urlParts(1) & "")
+                        response.listenerResponse.AddHeader("Content-Disposition", "attachment; filename=" & urlParts(1) & "")
                     End If
 
-                    response.httplisenter.ContentType = GetFileType(files(0))
+                    response.listenerResponse.ContentType = GetFileType(files(0))
 
 
                 Else
 
 
-                    response.httplisenter.StatusCode = 404
+                    response.listenerResponse.StatusCode = 404
 
                 End If
 
@@ -1346,29 +1346,29 @@ Partial Public Class Http
         End If
 
         If rawurl.EndsWith(".html") = True Then
-            response.httplisenter.ContentType = "text/html"
-            response.httplisenter.ContentEncoding = System.Text.Encoding.UTF8
+            response.listenerResponse.ContentType = "text/html"
+            response.listenerResponse.ContentEncoding = System.Text.Encoding.UTF8
         ElseIf rawurl.EndsWith(".js") = True Then
-            response.httplisenter.ContentType = "application/javascript"
-            response.httplisenter.ContentEncoding = System.Text.Encoding.UTF8
+            response.listenerResponse.ContentType = "application/javascript"
+            response.listenerResponse.ContentEncoding = System.Text.Encoding.UTF8
         ElseIf rawurl.EndsWith(".css") = True Then
-            response.httplisenter.ContentType = "text/css"
-            response.httplisenter.ContentEncoding = System.Text.Encoding.UTF8
+            response.listenerResponse.ContentType = "text/css"
+            response.listenerResponse.ContentEncoding = System.Text.Encoding.UTF8
         ElseIf rawurl.EndsWith(".woff") = True Then
-            response.httplisenter.ContentType = "font-woff"
+            response.listenerResponse.ContentType = "font-woff"
         ElseIf rawurl.EndsWith(".woff2") = True Then
-            response.httplisenter.ContentType = "application/font-woff2"
+            response.listenerResponse.ContentType = "application/font-woff2"
         ElseIf rawurl.EndsWith(".ttf") = True Then
-            response.httplisenter.ContentType = "application/font-ttf"
+            response.listenerResponse.ContentType = "application/font-ttf"
         ElseIf rawurl.EndsWith(".svg") = True Then
-            response.httplisenter.ContentType = "application/font-svg"
+            response.listenerResponse.ContentType = "application/font-svg"
         End If
 
 
         ' A redirect, a refusal or a missing file leaves no body; the headers still have to go out.
         If buffer Is Nothing Then buffer = New Byte() {}
-        response.httplisenter.ContentLength64 = buffer.Length
-        response.httplisenter.Close(buffer, True)
+        response.listenerResponse.ContentLength64 = buffer.Length
+        response.listenerResponse.Close(buffer, True)
 
     End Sub
 

@@ -25,10 +25,10 @@ Namespace DordaTro.RemotePlay
             Dim reqpath = req.RawUrl.Split("?"c)(0)
             Dim origin = req.Headers("Origin")
             If Not String.IsNullOrWhiteSpace(origin) AndAlso origin = req.Url.GetLeftPart(UriPartial.Authority) Then
-                res.httplisenter.AddHeader("Access-Control-Allow-Origin", origin)
-                res.httplisenter.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
-                res.httplisenter.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
-                res.httplisenter.AddHeader("Access-Control-Allow-Credentials", "true")
+                res.listenerResponse.AddHeader("Access-Control-Allow-Origin", origin)
+                res.listenerResponse.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
+                res.listenerResponse.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
+                res.listenerResponse.AddHeader("Access-Control-Allow-Credentials", "true")
             End If
             readCookies(cookie)
 
@@ -44,7 +44,7 @@ Namespace DordaTro.RemotePlay
                     page = If(settings.allowGuestLogin, GuestLogin(res), sendLoginFormError(Nothing, "Guest Login Disabled"))
                 ElseIf reqpath = "/logout" Then
                     If cookie.sessionid IsNot Nothing Then ExpireSession(cookie)
-                    res.httplisenter.AppendCookie(New WebSocketSharp.Net.Cookie("JSESSIONID", ""))
+                    res.listenerResponse.AppendCookie(New WebSocketSharp.Net.Cookie("JSESSIONID", ""))
                     page = sendLoginForm()
                 ElseIf reqpath = "/oauth/token" Then
                     answer = IssueToken(HttpUtility.ParseQueryString(body()), res)
@@ -52,7 +52,7 @@ Namespace DordaTro.RemotePlay
                     answer = If(checkIsLoggedIn(cookie), SavePresets(cookie, body(), res), Refuse(res, 401, "Unauthorized"))
                 ElseIf reqpath.StartsWith("/api/") AndAlso Not adminRoutes.Contains(reqpath) Then
                     If checkIsLoggedIn(cookie) OrElse CheckBearerToken(req, "Write").isSuccess OrElse AuthenticateFromBasicAuth(req) Then
-                        ProcessApiPost(req, res.httplisenter)
+                        ProcessApiPost(req, res.listenerResponse)
                         Return
                     End If
                     answer = Refuse(res, 401, "Unauthorized")
@@ -69,7 +69,7 @@ Namespace DordaTro.RemotePlay
                 ElseIf reqpath = "/serversettings" Then
                     answer = SaveServerSettings(JObject.Parse(body()), reload, restart)
                 ElseIf reqpath = "/testemail" Then
-                    res.httplisenter.ContentType = "text/plain"
+                    res.listenerResponse.ContentType = "text/plain"
                     data = System.Text.Encoding.UTF8.GetBytes(Helpers.TestEmail())
                 ElseIf reqpath = "/getcerts" Then
                     answer = PostCertificate(req, res, reload)
@@ -96,17 +96,17 @@ Namespace DordaTro.RemotePlay
             End Try
 
             If page IsNot Nothing Then
-                res.httplisenter.ContentType = "text/html"
+                res.listenerResponse.ContentType = "text/html"
                 data = System.Text.Encoding.UTF8.GetBytes(page)
             ElseIf answer IsNot Nothing Then
-                res.httplisenter.ContentType = "application/json"
+                res.listenerResponse.ContentType = "application/json"
                 data = System.Text.Encoding.UTF8.GetBytes(answer)
             ElseIf data Is Nothing Then
-                res.httplisenter.StatusCode = 404
+                res.listenerResponse.StatusCode = 404
                 data = New Byte() {}
             End If
-            res.httplisenter.ContentLength64 = data.Length
-            res.httplisenter.Close(data, True)
+            res.listenerResponse.ContentLength64 = data.Length
+            res.listenerResponse.Close(data, True)
 
             ' Raised after the answer is sent: the handlers stop this web server or the services.
             If reload Then RaiseEvent ReloadWebService()
@@ -114,7 +114,7 @@ Namespace DordaTro.RemotePlay
         End Sub
 
         Private Function Refuse(res As DordaTroHttpListnerResponse, status As Integer, message As String) As String
-            res.httplisenter.StatusCode = status
+            res.listenerResponse.StatusCode = status
             Return New JObject From {{"error", message}}.ToString
         End Function
 

@@ -201,7 +201,7 @@ Partial Public Class Http
                 logger.Info($"Remember me is enabled. Cookie expires at: {expiryDate.ToString("yyyy-MM-ddTHH:mm:ssZ")}")
             End If
 
-            response.httplisenter.AppendCookie(cookie)
+            response.listenerResponse.AppendCookie(cookie)
 
 
             Dim newCookie As New RPCookie With {.Username = username, .PasswordHash = encryptedSessionID, .SelectorHash = encryptedSelectorID, .Expirey = expiryDate.ToString("yyyy-MM-ddTHH:mm:ssZ"), .SessionID = sid, .adGroup = saveAdGroupName}

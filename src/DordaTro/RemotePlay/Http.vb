@@ -113,10 +113,10 @@ Namespace DordaTro.RemotePlay
             Dim reqpath = req.RawUrl
             Dim origin = req.Headers("Origin")
             If Not String.IsNullOrWhiteSpace(origin) AndAlso origin = req.Url.GetLeftPart(UriPartial.Authority) Then
-                res.httplisenter.AddHeader("Access-Control-Allow-Origin", origin)
-                res.httplisenter.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
-                res.httplisenter.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
-                res.httplisenter.AddHeader("Access-Control-Allow-Credentials", "true")
+                res.listenerResponse.AddHeader("Access-Control-Allow-Origin", origin)
+                res.listenerResponse.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
+                res.listenerResponse.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
+                res.listenerResponse.AddHeader("Access-Control-Allow-Credentials", "true")
             End If
             readCookies(cookie)
             'findes the body data of the post
@@ -134,26 +134,26 @@ Namespace DordaTro.RemotePlay
                     Dim serverguid As String = req.QueryString("guid")
                     If Not String.IsNullOrEmpty(serverguid) Then
                         federationManager.RemoveServer(serverguid)
-                        res.httplisenter.ContentType = "application/json"
+                        res.listenerResponse.ContentType = "application/json"
                         data = System.Text.Encoding.UTF8.GetBytes("{""status"":""removed""}")
                     Else
-                        res.httplisenter.StatusCode = 400
+                        res.listenerResponse.StatusCode = 400
                         data = System.Text.Encoding.UTF8.GetBytes("{""error"":""Missing guid parameter""}")
                     End If
                 Else
-                    res.httplisenter.StatusCode = 401
+                    res.listenerResponse.StatusCode = 401
                     data = System.Text.Encoding.UTF8.GetBytes("{""error"":""Unauthorized""}")
                 End If
             End If
 
             If data Is Nothing Then
                 If Not e.TryReadFile(reqpath, data) Then
-                    res.httplisenter.StatusCode = 404
+                    res.listenerResponse.StatusCode = 404
                     data = New Byte() {}
                 End If
             End If
-            res.httplisenter.ContentLength64 = data.Length
-            res.httplisenter.Close(data, True)
+            res.listenerResponse.ContentLength64 = data.Length
+            res.listenerResponse.Close(data, True)
         End Sub
 
         Public Sub BroadcastMessage(ByVal message As Byte())

@@ -25,11 +25,11 @@ Namespace DordaTro.RemotePlay
     ''' The response of one request, with the session cookie a login sets on it.
     ''' </summary>
     Public Class DordaTroHttpListnerResponse
-        Public httplisenter As WebSocketSharp.Net.HttpListenerResponse
+        Public listenerResponse As WebSocketSharp.Net.HttpListenerResponse
         Public cookieUser As CookieUser
 
         Sub New(response As WebSocketSharp.Net.HttpListenerResponse)
-            httplisenter = response
+            listenerResponse = response
         End Sub
     End Class
 
