@@ -972,7 +972,7 @@ Partial Public Class Http
 
                         extendedCookie.guid = queryParts(1).Replace("guid=", "")
 
-                        Dim tmplame As LameMP3FileWriter1 = LameList.Find(Function(x) x.currentsource = queryParts(0).Replace("src=", ""))
+                        Dim tmplame As Mp3Listener = LameList.Find(Function(x) x.currentsource = queryParts(0).Replace("src=", ""))
 
                         If tmplame IsNot Nothing Then
 
@@ -994,7 +994,7 @@ Partial Public Class Http
 
                         'Here we add the user to the encoder queue
 
-                        Dim lame As New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, queryParts(0).Replace("src=", ""), extendedCookie, settings, LameList, queryParts(2).Replace("bitrate=", ""), True)
+                        Dim lame As New Mp3Listener(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, queryParts(0).Replace("src=", ""), extendedCookie, settings, LameList, queryParts(2).Replace("bitrate=", ""), True)
                         LameList.Add(lame)
                         ' The connection is the writer's until the listener goes: websocket-sharp would end it when this returns
                         lame.Done.WaitOne()
@@ -1028,7 +1028,7 @@ Partial Public Class Http
 
                         extendedCookie.guid = queryParts(1).Replace("guid=", "")
 
-                        Dim tmplame As LameMP3FileWriter1 = LameList.Find(Function(x) x.currentsource = queryParts(0).Replace("src=", ""))
+                        Dim tmplame As Mp3Listener = LameList.Find(Function(x) x.currentsource = queryParts(0).Replace("src=", ""))
 
                         If tmplame IsNot Nothing Then
 
@@ -1102,7 +1102,7 @@ Partial Public Class Http
 
                             extendedCookie.guid = queryParts(1).Replace("guid=", "")
 
-                            Dim tmplame As LameMP3FileWriter1 = LameList.Find(Function(x) x.currentsource = queryParts(0).Replace("src=", ""))
+                            Dim tmplame As Mp3Listener = LameList.Find(Function(x) x.currentsource = queryParts(0).Replace("src=", ""))
 
                             If tmplame IsNot Nothing Then
 
@@ -1125,7 +1125,7 @@ Partial Public Class Http
 
                             'Here we add the user to the encoder queue
 
-                            Dim lame As New LameMP3FileWriter1(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, queryParts(0).Replace("src=", ""), extendedCookie, settings, LameList, queryParts(2).Replace("bitrate=", ""), False)
+                            Dim lame As New Mp3Listener(response, New WaveFormat(48000, 16, 2), LAMEPreset.V9, queryParts(0).Replace("src=", ""), extendedCookie, settings, LameList, queryParts(2).Replace("bitrate=", ""), False)
                             LameList.Add(lame)
                             ' The connection is the writer's until the listener goes: websocket-sharp would end it when this returns
                             lame.Done.WaitOne()

@@ -37,7 +37,7 @@ Namespace DordaTro.RemotePlay
         'tunable
         Dim myPort As Integer = 80
 
-        Public LameList As New List(Of LameMP3FileWriter1)
+        Public LameList As New List(Of Mp3Listener)
         Public settings As RemoteServerSettings
         Public advd As LivewireAdvertismentClient
         'this is a list of ecs devices that are connected

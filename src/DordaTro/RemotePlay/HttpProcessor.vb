@@ -236,7 +236,7 @@ Partial Public Class Http
 
             Next
 
-            For Each l As LameMP3FileWriter1 In LameList
+            For Each l As Mp3Listener In LameList
                 clientsList.Add(New JObject(
                  New JProperty("sourcename", currentsourcenamefrommulticast(l.currentsource)),
                 New JProperty("source", l.currentsource),
@@ -371,7 +371,7 @@ Partial Public Class Http
         RaiseEvent OnData(data, sz)
     End Sub
     Public Sub UpdateEncoderQuality(ByVal quality As Integer, ByVal guid As String)
-        For Each enc As LameMP3FileWriter1 In LameList
+        For Each enc As Mp3Listener In LameList
             ' Option Compare Text makes this = case-insensitive. Every encoder whose guid matches
             ' is updated, not just the first. An unknown guid changes nothing and reports nothing.
             If (enc.guid = guid) Then
@@ -381,7 +381,7 @@ Partial Public Class Http
     End Sub
 
     Public Sub UpdateEncoderBitrate(ByVal quality As Integer, ByVal guid As String)
-        For Each enc As LameMP3FileWriter1 In LameList
+        For Each enc As Mp3Listener In LameList
             If (enc.guid = guid) Then
                 ' The value passed as quality is handed on as the bitrate.
                 enc.UpdateEncoderBitrate(quality)

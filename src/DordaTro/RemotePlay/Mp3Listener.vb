@@ -7,7 +7,7 @@ Namespace DordaTro.RemotePlay
     ''' card of that number. It writes until the listener goes, then lets go of the source, leaves list and
     ''' closes the connection; Done is set then.
     ''' </summary>
-    Public Class LameMP3FileWriter1
+    Public Class Mp3Listener
         Public currentsource As String
         Public guid As String
         Public sessionid As String
@@ -17,13 +17,13 @@ Namespace DordaTro.RemotePlay
         Private ReadOnly response As DordaTroHttpListnerResponse
         Private ReadOnly output As IO.Stream
         Private ReadOnly format As WaveFormat
-        Private ReadOnly list As List(Of LameMP3FileWriter1)
+        Private ReadOnly list As List(Of Mp3Listener)
         Private ReadOnly source As SourceReader
         Private preset As LAMEPreset
         Private bitrate As Integer
         Private encoder As LameMP3FileWriter
 
-        Public Sub New(response As DordaTroHttpListnerResponse, format As NAudio.Wave.WaveFormat, preset As LAMEPreset, source As String, cookie As ExtendedCookie, settings As RemoteServerSettings, list As List(Of LameMP3FileWriter1), bitrate As String, soundcard As Boolean)
+        Public Sub New(response As DordaTroHttpListnerResponse, format As NAudio.Wave.WaveFormat, preset As LAMEPreset, source As String, cookie As ExtendedCookie, settings As RemoteServerSettings, list As List(Of Mp3Listener), bitrate As String, soundcard As Boolean)
             currentsource = source
             guid = cookie.guid
             sessionid = cookie.sessionid
