@@ -1042,7 +1042,7 @@ Partial Public Class Http
                         ' Use this command to flush the headers
                         Utils.GetBaseStream(response.listenerResponse).Flush()
 
-                        Dim writer As New WaveFileWriter1(response, New WaveFormat(48000, 16, 2), queryParts(0).Replace("src=", ""), extendedCookie, settings, True)
+                        Dim writer As New WaveListener(response, New WaveFormat(48000, 16, 2), queryParts(0).Replace("src=", ""), extendedCookie, settings, True)
                         writer.Done.WaitOne()
                         Return
                     Catch ex As Exception

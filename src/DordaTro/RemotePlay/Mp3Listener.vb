@@ -97,7 +97,7 @@ Namespace DordaTro.RemotePlay
     ''' Streams a source as 16-bit PCM in a WAV stream on a listener's connection, whose headers WriteWave has
     ''' written, until the listener goes; Done is set then.
     ''' </summary>
-    Public Class WaveFileWriter1
+    Public Class WaveListener
         Public ReadOnly Done As New Threading.ManualResetEvent(False)
         Private ReadOnly response As DordaTroHttpListnerResponse
         Private ReadOnly output As IO.Stream
