@@ -1,7 +1,6 @@
 Option Compare Text
 
 Imports System.Xml
-Imports RemotePlayServer.RPDevices
 
 <Serializable()> Public Class deviceBackup
     Public enabled As Boolean = False

@@ -7,11 +7,7 @@ Imports WebSocketSharp
 Imports WebSocketSharp.Net
 Imports System.Security.Cryptography
 Imports LiteDB
-Imports RemotePlayServer.DordaTro.RemotePlay.RPFileListByIDReq
-Imports RemotePlayServer.DordaTro.RemotePlay.RPFavoritesGet
-Imports RemotePlayServer.DordaTro.RemotePlay.RPConfigUpdate
 Imports System.Web
-Imports HttpMultipartParser
 Imports System.Text
 
 Namespace DordaTro.RemotePlay

@@ -12,7 +12,6 @@ Imports System.Net
 Imports System.Text
 Imports NAudio.Wave
 Imports WebSocketSharp.Server
-Imports RemotePlayServer.DordaTro.RemotePlay.Api.RemotePlayApi
 
 
 Namespace DordaTro.RemotePlay

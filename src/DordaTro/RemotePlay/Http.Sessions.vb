@@ -24,7 +24,6 @@ Imports System.Management
 Imports System.Web.HttpUtility
 Imports System.Net.Http.Headers
 Imports System.Net.Http
-Imports RemotePlayServer.DordaTro.RemotePlay.Utils
 
 
 Namespace DordaTro.RemotePlay

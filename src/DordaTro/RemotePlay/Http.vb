@@ -7,8 +7,6 @@ Imports System.Threading
 Imports System.Collections.Specialized
 Imports log4net.Core.Level
 Imports Newtonsoft.Json
-Imports RemotePlayServer.DordaTro.RemotePlay.api
-Imports StringFormatter
 Imports WebSocketSharp
 Imports WebSocketSharp.Server
 Imports System.Security.Cryptography.X509Certificates

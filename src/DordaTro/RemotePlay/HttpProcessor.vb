@@ -10,12 +10,10 @@ Imports LiteDB
 Imports System.Web.HttpUtility
 Imports System.Xml
 Imports NAudio.Wave
-Imports RemotePlayServer.DordaTro.RemotePlay.rp_opus1
 Imports CCUtilities
 Imports WebSocketSharp
 Imports WebSocketSharp.Server
 Imports NAudio.Wave.SampleProviders
-Imports RemotePlayServer.DordaTro.RemotePlay.Audio_Backend
 Imports System.Net.Mail
 Imports System.Text.RegularExpressions
 Imports System.Web
