@@ -13,7 +13,7 @@ Public Class Logger4net
         l.AddAppender(appender)
     End Sub
 
-    Public Shared Sub AddAppender2(ByVal log As ILog, ByVal appender As IAppender)
+    Public Shared Sub AddAppender(ByVal log As ILog, ByVal appender As IAppender)
 
         Dim l As Log4net.Repository.Hierarchy.Logger = CType(log.Logger, Log4net.Repository.Hierarchy.Logger)
         l.AddAppender(appender)

@@ -42,7 +42,7 @@ Public Class RemotePlayService
     ''' </summary>
     Public Sub Start(folder As String)
         logger = LogManager.GetLogger("RemotePlayServer")
-        Logger4net.AddAppender2(logger, Logger4net.CreateFileAppender("RemotePlayServer", IO.Path.Combine(folder, "RemotePlayServer.log")))
+        Logger4net.AddAppender(logger, Logger4net.CreateFileAppender("RemotePlayServer", IO.Path.Combine(folder, "RemotePlayServer.log")))
         Logger4net.SetLevel("RemotePlayServer", "INFO")
         DirectCast(LogManager.GetRepository(), log4net.Repository.Hierarchy.Hierarchy).Configured = True
         logger.Info("[RemotePlay] - Starting RemotePlayServer " & My.Application.Info.Version.ToString)
