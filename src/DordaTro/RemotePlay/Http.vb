@@ -275,72 +275,72 @@ Namespace DordaTro.RemotePlay
         End Function
 
         Public Sub SaveSettings()
-            Dim DvcDoc = New System.Xml.XmlDocument()
-            DvcDoc.Load(My.Application.Info.DirectoryPath & "\Settings.xml")
+            Dim settingsDoc = New System.Xml.XmlDocument()
+            settingsDoc.Load(My.Application.Info.DirectoryPath & "\Settings.xml")
 
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/webPort") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/webPort").InnerText = settings.webservport
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/webPort") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/webPort").InnerText = settings.webservport
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/axiaBindAddress") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/axiaBindAddress").InnerText = settings.axiabind
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/axiaBindAddress") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/axiaBindAddress").InnerText = settings.axiabind
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/siteName") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/siteName").InnerText = settings.site
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/siteName") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/siteName").InnerText = settings.site
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/controlPort") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/controlPort").InnerText = settings.ctlport
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/controlPort") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/controlPort").InnerText = settings.ctlport
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/useSSL") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/useSSL").InnerText = settings.usessl
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/useSSL") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/useSSL").InnerText = settings.usessl
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/sslCertPath") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/sslCertPath").InnerText = settings.sslcertpath
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/sslCertPath") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/sslCertPath").InnerText = settings.sslcertpath
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/sslCertPass") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/sslCertPass").InnerText = settings.sslpassword
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/sslCertPass") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/sslCertPass").InnerText = settings.sslpassword
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/deviceBackup") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/deviceBackup").InnerText = backupserver.enabled
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/deviceBackup") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/deviceBackup").InnerText = backupserver.enabled
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("deviceBackup", backupserver.enabled, DvcDoc))
+                settingsDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("deviceBackup", backupserver.enabled, settingsDoc))
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/deviceBackupFrequency") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/deviceBackupFrequency").InnerText = CInt(backupserver.freq)
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/deviceBackupFrequency") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/deviceBackupFrequency").InnerText = CInt(backupserver.freq)
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("deviceBackupFrequency", CInt(backupserver.freq), DvcDoc))
+                settingsDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("deviceBackupFrequency", CInt(backupserver.freq), settingsDoc))
             End If
 
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/defaultDeviceUsername") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/defaultDeviceUsername").InnerText = settings.defaultusername
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/defaultDeviceUsername") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/defaultDeviceUsername").InnerText = settings.defaultusername
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("defaultDeviceUsername", settings.defaultusername, DvcDoc))
+                settingsDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("defaultDeviceUsername", settings.defaultusername, settingsDoc))
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/defaultDevicePassword") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/defaultDevicePassword").InnerText = settings.defaultpassword
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/defaultDevicePassword") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/defaultDevicePassword").InnerText = settings.defaultpassword
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("defaultDevicePassword", settings.defaultpassword, DvcDoc))
+                settingsDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("defaultDevicePassword", settings.defaultpassword, settingsDoc))
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/allowGuestLogin") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/allowGuestLogin").InnerText = settings.allowGuestLogin
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/allowGuestLogin") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/allowGuestLogin").InnerText = settings.allowGuestLogin
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("allowGuestLogin", settings.allowGuestLogin, DvcDoc))
+                settingsDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("allowGuestLogin", settings.allowGuestLogin, settingsDoc))
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/purgeBackups") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/purgeBackups").InnerText = settings.purgeBackups
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/purgeBackups") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/purgeBackups").InnerText = settings.purgeBackups
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("purgeBackups", settings.purgeBackups, DvcDoc))
+                settingsDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("purgeBackups", settings.purgeBackups, settingsDoc))
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/purgeLogs") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/purgeLogs").InnerText = settings.purgeLogs
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/purgeLogs") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/purgeLogs").InnerText = settings.purgeLogs
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("purgeLogs", settings.purgeLogs, DvcDoc))
+                settingsDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("purgeLogs", settings.purgeLogs, settingsDoc))
             End If
-            If Not DvcDoc.SelectSingleNode("/configuration/globalSettings/language") Is Nothing Then
-                DvcDoc.SelectSingleNode("/configuration/globalSettings/language").InnerText = settings.language
+            If Not settingsDoc.SelectSingleNode("/configuration/globalSettings/language") Is Nothing Then
+                settingsDoc.SelectSingleNode("/configuration/globalSettings/language").InnerText = settings.language
             Else
-                DvcDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("language", settings.language, DvcDoc))
+                settingsDoc.SelectSingleNode("/configuration/globalSettings").AppendChild(Utils.CreateSetting("language", settings.language, settingsDoc))
             End If
-            DvcDoc.Save(My.Application.Info.DirectoryPath & "\Settings.xml")
+            settingsDoc.Save(My.Application.Info.DirectoryPath & "\Settings.xml")
         End Sub
     End Class
 End Namespace
