@@ -118,10 +118,10 @@ Public Class DeviceTcp
 
     End Sub
 
-    Public Sub SetupRecieveCallback(sock As ConnectMode)
+    Public Sub SetupRecieveCallback(state As ConnectMode)
         Try
             ' The state passed is always _connectmode, whichever ConnectMode is given.
-            sock.sock.BeginReceive(byteData, 0, byteData.Length, SocketFlags.None, New AsyncCallback(AddressOf OnRecievedData), _connectmode)
+            state.sock.BeginReceive(byteData, 0, byteData.Length, SocketFlags.None, New AsyncCallback(AddressOf OnRecievedData), _connectmode)
         Catch ex As Exception
 
         End Try

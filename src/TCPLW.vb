@@ -206,11 +206,11 @@ Public Class TcpLW
             RpServer.logger.Error(String.Format("[DeviceBackup] - {0} - TCPLW BuildXML Error - ", ip) + ex.ToString)
         End Try
     End Sub
-    Public Sub SetupRecieveCallback(sock As LWConnectMode)
+    Public Sub SetupRecieveCallback(state As LWConnectMode)
         Try
             ' The state object is always the shared _LWConnectMode, whose sock is clientSocket,
             ' whatever argument is passed.
-            sock.sock.BeginReceive(byteData, 0, byteData.Length, SocketFlags.None, New AsyncCallback(AddressOf OnRecievedData), _LWConnectMode)
+            state.sock.BeginReceive(byteData, 0, byteData.Length, SocketFlags.None, New AsyncCallback(AddressOf OnRecievedData), _LWConnectMode)
         Catch ex As Exception
             RpServer.logger.Error(String.Format("[DeviceBackup] - {0} - TCPLW Setup Recieve Callback failed!", ip))
         End Try

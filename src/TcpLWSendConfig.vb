@@ -132,9 +132,9 @@ Public Class TcpLWSendConfig
 
    End Sub
 
-   Public Sub SetupRecieveCallback(sock As LWConnectMode)
+   Public Sub SetupRecieveCallback(state As LWConnectMode)
        Try
-           sock.sock.BeginReceive(byteData, 0, byteData.Length, SocketFlags.None, AddressOf OnRecievedData, _LWConnectMode)
+           state.sock.BeginReceive(byteData, 0, byteData.Length, SocketFlags.None, AddressOf OnRecievedData, _LWConnectMode)
        Catch ex As Exception
            Me.Status = TaskStatus.Failed
            RpServer.logger.Error("[TcpLWSendConfig] - " & ip & " - TCPLW Setup Recieve Callback failed!")
