@@ -32,14 +32,7 @@ Partial Public Class Http
 
         Dim User As New rpuser
 
-        Dim origin As String = request.Headers("Origin")
-        ' The pages are served from this server, so only its own origin is allowed credentials.
-        If String.IsNullOrWhiteSpace(origin) = False AndAlso origin = request.Url.GetLeftPart(UriPartial.Authority) Then
-            response.listenerResponse.AddHeader("Access-Control-Allow-Origin", origin)
-            response.listenerResponse.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
-            response.listenerResponse.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
-            response.listenerResponse.AddHeader("Access-Control-Allow-Credentials", "true")
-        End If
+        AllowOwnOrigin(request, response)
 
 
         If readCookies(extendedCookie) = False Then

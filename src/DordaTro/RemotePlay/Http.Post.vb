@@ -23,13 +23,7 @@ Namespace DordaTro.RemotePlay
 
             Dim res As New DordaTroHttpListnerResponse(e.Response)
             Dim reqpath = req.RawUrl.Split("?"c)(0)
-            Dim origin = req.Headers("Origin")
-            If Not String.IsNullOrWhiteSpace(origin) AndAlso origin = req.Url.GetLeftPart(UriPartial.Authority) Then
-                res.listenerResponse.AddHeader("Access-Control-Allow-Origin", origin)
-                res.listenerResponse.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
-                res.listenerResponse.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
-                res.listenerResponse.AddHeader("Access-Control-Allow-Credentials", "true")
-            End If
+            AllowOwnOrigin(req, res)
             readCookies(cookie)
 
             Dim adminRoutes = {"/users", "/customlists", "/serversettings", "/testemail", "/getcerts", "/getapikeys", "/api/federation/servers", "/getdevicebackup", "/getFirmware", "/getdeviceschedules"}

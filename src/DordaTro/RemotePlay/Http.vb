@@ -109,13 +109,7 @@ Namespace DordaTro.RemotePlay
 
             Dim res As New DordaTroHttpListnerResponse(e.Response)
             Dim reqpath = req.RawUrl
-            Dim origin = req.Headers("Origin")
-            If Not String.IsNullOrWhiteSpace(origin) AndAlso origin = req.Url.GetLeftPart(UriPartial.Authority) Then
-                res.listenerResponse.AddHeader("Access-Control-Allow-Origin", origin)
-                res.listenerResponse.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
-                res.listenerResponse.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
-                res.listenerResponse.AddHeader("Access-Control-Allow-Credentials", "true")
-            End If
+            AllowOwnOrigin(req, res)
             readCookies(cookie)
             'findes the body data of the post
             Dim body As Stream = req.InputStream
@@ -152,6 +146,17 @@ Namespace DordaTro.RemotePlay
             End If
             res.listenerResponse.ContentLength64 = data.Length
             res.listenerResponse.Close(data, True)
+        End Sub
+
+        ''' <summary>The pages are served from this server, so only its own origin is allowed credentials.</summary>
+        Private Sub AllowOwnOrigin(req As WebSocketSharp.Net.HttpListenerRequest, res As DordaTroHttpListnerResponse)
+            Dim origin = req.Headers("Origin")
+            If Not String.IsNullOrWhiteSpace(origin) AndAlso origin = req.Url.GetLeftPart(UriPartial.Authority) Then
+                res.listenerResponse.AddHeader("Access-Control-Allow-Origin", origin)
+                res.listenerResponse.AddHeader("Access-Control-Allow-Methods", "GET, POST, OPTIONS, DELETE")
+                res.listenerResponse.AddHeader("Access-Control-Allow-Headers", "Content-Type, Authorization")
+                res.listenerResponse.AddHeader("Access-Control-Allow-Credentials", "true")
+            End If
         End Sub
 
         Public Sub BroadcastMessage(ByVal message As Byte())
