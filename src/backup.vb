@@ -10,7 +10,6 @@ Imports System.Xml
     Public db As LiteDB.LiteDatabase
     <NonSerialized()> Public advd As LivewireAdvertismentClient
     <NonSerialized()> Public threads As New List(Of Threading.Thread)
-    <NonSerialized()> Public tcp_client As DeviceTcp
     Dim di As IO.DirectoryInfo
     Public timeformat As String = "yyyy-M-dd_HH-mm"
 
